@@ -10,8 +10,9 @@ Module readConfiguration
     ''' </summary>
     Function readIniValue(iniPath As String, section As String, key As String) As String
         Dim validValueLength As Integer
-        Dim sValue As New StringBuilder
-        ' Padding sizes the buffer the API writes into.
+        Dim sValue As New StringBuilder(255)
+        ' Padding sizes the buffer the API writes into; one chunk of 255, as Mono marshals back only a
+        ' StringBuilder that is not chunked.
         sValue.Append(Space(255))
         validValueLength = sValue.Capacity
 

@@ -1,0 +1,15 @@
+#!/usr/bin/env bash
+# Builds the whole suite and runs every part's tests under Mono (windows under Xvfb), with the
+# stand-ins the tests need running; ends with the line "N passed, N failed".
+set -u
+cd "$(dirname "$0")"
+export MONO_IOMAP=all LANG=en_US.UTF-8
+dotnet build Suite.sln -v q -nologo || exit 1
+log=$(mktemp)
+xvfb-run -a dotnet test Suite.sln --no-build -m:1 2>&1 | tee "$log"
+rc=${PIPESTATUS[0]}
+passed=$(grep -oE 'Passed: +[0-9]+' "$log" | awk '{s+=$2} END {print s+0}')
+failed=$(grep -oE 'Failed: +[0-9]+' "$log" | awk '{s+=$2} END {print s+0}')
+rm -f "$log"
+echo "$passed passed, $failed failed"
+[ "$rc" -eq 0 ] && [ "$failed" -eq 0 ] && [ "$passed" -gt 0 ]
