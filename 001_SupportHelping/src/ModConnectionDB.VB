@@ -1,5 +1,5 @@
 Imports ADODB
-Module ModConnectionDb
+Public Module ModConnectionDb
     Public DataSourceName, DSServer, DSInstance As String
     Public DbConnectInstance As String
     Public Con As New classConnection("medishopdb")
@@ -50,6 +50,7 @@ Module ModConnectionDb
         Try
             If Conn Is Nothing Then Conn = Con
             Conn.ExecuteQryUHE(strQry, True)
+            ExecuteQry = True
         Catch ex As Exception
             MsgBox(ex.Message)
         End Try

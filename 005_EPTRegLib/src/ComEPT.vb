@@ -236,7 +236,7 @@ Public Class ComEPT
             End If
 
             If check Then
-                For j = 0 To Printers.Count
+                For j = 0 To Printers.Count - 1
                     ' This comparison is case-sensitive. If no name matches, vbPrinter stays as it
                     ' was; if it is still Nothing, the ScaleMode line throws and False is
                     ' returned.
@@ -988,8 +988,8 @@ Public Class ComEPT
 
                     fontAlg.Alignment = System.Drawing.StringAlignment.Near
                     fontSetting = New Font(bcodestr(1), fontSize, FontStyle.Regular)
-                    ' The Preview branch draws printContent in the font named by bcodestr(1).
-                    grp.DrawString(printContent, fontSetting, New SolidBrush(Color.Black), currentX, currentY, fontAlg)
+                    ' The Preview branch draws the encoded bcodestr(0) in the font named by bcodestr(1).
+                    grp.DrawString(bcodestr(0), fontSetting, New SolidBrush(Color.Black), currentX, currentY, fontAlg)
                 End If
 
             Else
