@@ -5,7 +5,7 @@ set -u
 cd "$(dirname "$0")"
 export MONO_IOMAP=all LANG=en_US.UTF-8
 dotnet build Suite.sln -v q -nologo || exit 1
-stubs/SqlServer/sqlserver.sh start medishopdb=002_BITool/db/medishopdb.sql eptregdb=005_EPTRegLib/db/rle_tables.sql || exit 1
+stubs/SqlServer/sqlserver.sh start medishopdb=002_BITool/db/medishopdb.sql eptregdb=005_EPTRegLib/db/rle_tables.sql antennadb=004_SupportAntenna/db/schema.sql || exit 1
 trap 'stubs/SqlServer/sqlserver.sh stop' EXIT
 log=$(mktemp)
 xvfb-run -a dotnet test Suite.sln --no-build -m:1 2>&1 | tee "$log"

@@ -179,7 +179,7 @@ Public Class FrmStartup
     End Function
     Private Sub Timer1_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Timer1.Tick
         Try
-            Timer1.Interval = ObjAntenna._RefreshInterval
+            Timer1.Interval = If(ObjAntenna._RefreshInterval = 0, 300000, ObjAntenna._RefreshInterval)
             If Timer1.Interval = 0 Then
                 Timer1.Interval = 300000
             End If
@@ -405,11 +405,11 @@ Public Class FrmStartup
 
             For Each dataRow As DataRow In dataTable.Rows
 
-                meta_data = dataRow.Item("ptc_meta_data")
+                meta_data = dataRow.Item("ptc_meta_data").ToString
                 If Not String.IsNullOrEmpty(meta_data) AndAlso meta_data = "MySOLBENIAEmp" Then
                     send_emp_details(dataRow.Item("ptc_id"))
                 Else
-                    purpose = dataRow.Item("ptc_purpose")
+                    purpose = dataRow.Item("ptc_purpose").ToString
                     If Not String.IsNullOrEmpty(purpose) AndAlso purpose = "UserMappingSync" Then
                         send_user_mapping(dataRow.Item("ptc_id"))
                     End If
@@ -417,7 +417,7 @@ Public Class FrmStartup
             Next
         Catch ex As Exception
         Finally
-            Connection.closeConnection()
+            Connection?.closeConnection()
             dataTable = Nothing
             If Connection IsNot Nothing Then Connection = Nothing
             Connection = Nothing
@@ -441,7 +441,7 @@ Public Class FrmStartup
 
         Catch ex As Exception
         Finally
-            Connection.closeConnection()
+            Connection?.closeConnection()
             Connection = Nothing
         End Try
 
@@ -475,14 +475,14 @@ Public Class FrmStartup
             End If
             connection.ExecuteQry(response, True)
             If sync_purpose = "UserAddonMapping" Then
-                Dim mapped_users As String = doc.SelectSingleNode("/POST_POS_RES/VALID_USERS").InnerText
+                Dim mapped_users As String = doc.SelectSingleNode("/POST_POS_RES/VALID_USERS")?.InnerText & ""
                 Dim mapped_users_list As String = toSqlInList(mapped_users)
                 If Not mapped_users_list = "" Then
                     connection.ExecuteQry("update med_addon_lic_user_dtl set IS_ADDONMAPPING_SYNCED = 1 where user_code in (" & mapped_users_list & ")", True)
                 End If
                 Dim result As String = connection.GetValueFromTbl("select PTC_META_DATA from POST_TO_CRM where PTC_ID= " & id, True).ToString
                 connection.ExecuteQry("update RSM_CONFIG set USER_LIC_MAP_DTL = '" & Replace(result, "'", "''") & "'", True)
-                Dim wr_url As String = doc.SelectSingleNode("/POST_POS_RES/STORE_URL").InnerText.ToString
+                Dim wr_url As String = doc.SelectSingleNode("/POST_POS_RES/STORE_URL")?.InnerText & ""
                 If wr_url <> "" Then
                     connection.ExecuteQry("update MED_SHOP_MAST set MSM_WR_URL = '" & Replace(wr_url, "'", "''") & "'", True)
                 End If
@@ -531,8 +531,8 @@ Public Class FrmStartup
                                                                        "\Physical_Name," & _
                                                                        "(size * 8) Sizekb" & _
                                                                        " FROM sys.master_files WHERE DB_NAME(database_id) ='" & Replace(dbname, "'", "''") & "'")
-                Dim dbsizeKB As Integer = dbsizetable.Rows(0).Item("sizekb")
-                Dim logfilesizeKB As Integer = dbsizetable.Rows(1).Item("sizekb")
+                Dim dbsizeKB As Long = dbsizetable.Rows(0).Item("sizekb")
+                Dim logfilesizeKB As Long = dbsizetable.Rows(1).Item("sizekb")
                 WriteErrorLog("Db size : " & dbsizeKB + logfilesizeKB)
                 Dim request_obj As New Newtonsoft.Json.Linq.JObject
                 request_obj.Add("identity", strIdentity)
