@@ -18,9 +18,10 @@ Module ModConnection
             sqlcmd.Parameters.Add("@GetDate", SqlDbType.DateTime)
             sqlcmd.Parameters("@GetDate").Direction = ParameterDirection.Output
             sqlcmd.ExecuteNonQuery()
-            ' Only the first eight characters of the date text, formatted by the current culture,
-            ' are kept before the result is converted back to Date.
-            GetSqlDate = Left(CStr(CDate(sqlcmd.Parameters("@GetDate").Value.ToString)), 8)
+            ' Only the date part of the store's date is kept, and the connection is closed
+            ' once the value has been read.
+            GetSqlDate = CDate(sqlcmd.Parameters("@GetDate").Value.ToString).Date
+            sqlconn.Close()
         Catch ex As Exception
             MsgBox(ex.Message.ToString)
         End Try

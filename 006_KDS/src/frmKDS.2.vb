@@ -265,6 +265,7 @@ Partial Public Class frmKDS
                 .Top = 0
                 .Width = tabDescription.Width - 10
                 .Height = tabDescription.Height
+                .AllowUserToAddRows = False
                 .ColumnCount = 2
                 .RowHeadersVisible = False
                 .BackgroundColor = Color.White
@@ -317,7 +318,7 @@ Partial Public Class frmKDS
                 .Columns.Add(My_DataGrid_first_1)
                 .Columns(2).Width = .Width * 0.25
                 .Columns.Add("ItemCode", "ItemCode")
-                .Columns(3).Width = .Width * 0
+                .Columns(3).Width = Math.Max(.Width * 0, 5)
             End With
 
             With DataGridProcess
@@ -327,6 +328,7 @@ Partial Public Class frmKDS
                 .Height = tabDescription.Height
                 ' Setting RowCount before any column exists makes the grid add a text column.
                 ' ColumnCount = 2 then brings it to two columns.
+                .AllowUserToAddRows = False
                 .RowCount = 1
                 .ColumnCount = 2
                 .RowHeadersVisible = False
@@ -367,13 +369,14 @@ Partial Public Class frmKDS
                 .Columns.Add(my_dataGrid_Second_1)
                 .Columns(2).Width = .Width * 0.25
                 .Columns.Add("ItemCode", "ItemCode")
-                .Columns(3).Width = .Width * 0
+                .Columns(3).Width = Math.Max(.Width * 0, 5)
             End With
             With DataGridReady
                 .Left = 0
                 .Top = 0
                 .Width = tabDescription.Width - 10
                 .Height = tabDescription.Height
+                .AllowUserToAddRows = False
                 .RowCount = 1
                 .ColumnCount = 2
                 .RowHeadersVisible = False
@@ -418,7 +421,7 @@ Partial Public Class frmKDS
                 .Columns(2).Width = .Width * 0.25
                 .Columns.Add("ItemCode", "ItemCode")
 
-                .Columns(3).Width = .Width * 0
+                .Columns(3).Width = Math.Max(.Width * 0, 5)
             End With
 
             ' This runs after all three grids have their four columns.

@@ -111,10 +111,10 @@ Partial Public Class frmKDS
                     ' width and the last column takes 30%.
                     If BillStatus = "C" Then
                         .Columns(0).Width = gridFooter(Count).Width * 0.7
-                        .Columns(1).Width = gridFooter(Count).Width * 0
+                        .Columns(1).Width = Math.Max(gridFooter(Count).Width * 0, 5)
                         .Columns(1).Visible = False
                         .Columns(2).Visible = False
-                        .Columns(2).Width = gridFooter(Count).Width * 0
+                        .Columns(2).Width = Math.Max(gridFooter(Count).Width * 0, 5)
                         .Columns(3).Width = gridFooter(Count).Width * 0.3
                     End If
                     Call StatusColorChange(row.Field(Of Integer)("Track_Status_Code"), Count, 0, True)

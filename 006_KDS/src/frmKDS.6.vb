@@ -244,7 +244,7 @@ Partial Public Class frmKDS
                 With grid
                     ' Val reads the period as the decimal point in any culture. 1000 * "0.7" gives
                     ' 700.
-                    .Columns(ColIndex).Width = .Width * Val(Columndata(ColIndex))
+                    .Columns(ColIndex).Width = Math.Max(.Width * Val(Columndata(ColIndex)), 5)
                 End With
             Next
         Catch ex As Exception

@@ -168,6 +168,8 @@ Partial Public Class frmKDS
                 AddHandler gridFooter(n).EditingControlShowing, AddressOf gridfooter_EditingControlShowing
                 grid(n).Columns.Add(cmb)
                 grid(n).Columns.Add("TSID", "TSID")
+                gridHeader(n).AllowUserToAddRows = False
+                gridFooter(n).AllowUserToAddRows = False
                 gridHeader(n).ColumnCount = 3
                 gridHeader(n).RowCount = 2
                 ' The template takes the full footer height, so the single row fills the footer.
@@ -225,16 +227,16 @@ Partial Public Class frmKDS
                     grid(n).Columns(1).Width = grid(n).Width * 0.6 'item header width
                     grid(n).Columns(2).Width = grid(n).Width * 0.3 'Status header width
                     gridFooter(n).Columns(0).Width = grid(n).Width * 1   'stewrd comment and table number 
-                    gridFooter(n).Columns(1).Width = grid(n).Width * 0   'table number footer when table number is blank
+                    gridFooter(n).Columns(1).Width = Math.Max(grid(n).Width * 0, 5)   'table number footer when table number is blank
                 Else ' for ordered wise kitchen display screen
                     grid(n).Columns(1).Width = grid(n).Width * 0.9 'item header width
-                    grid(n).Columns(2).Width = grid(n).Width * 0 'Status header width
+                    grid(n).Columns(2).Width = Math.Max(grid(n).Width * 0, 5) 'Status header width
                     gridFooter(n).Columns(0).Width = grid(n).Width * 0.7   'stewrd comment and table number 
                     gridFooter(n).Columns(1).Width = grid(n).Width * 0.3   'table number footer when table number is blank
                 End If
-                grid(n).Columns(3).Width = 0  'tsid
-                gridFooter(n).Columns(2).Width = grid(n).Width * 0 'Cmbobox
-                gridFooter(n).Columns(3).Width = grid(n).Width * 0  'pie chart data 
+                grid(n).Columns(3).Width = Math.Max(0, 5)  'tsid
+                gridFooter(n).Columns(2).Width = Math.Max(grid(n).Width * 0, 5) 'Cmbobox
+                gridFooter(n).Columns(3).Width = Math.Max(grid(n).Width * 0, 5)  'pie chart data 
                 grid(n).ScrollBars = ScrollBars.Vertical
 
                 grid(n).GridColor = System.Drawing.Color.FromArgb(240, 243, 254)
