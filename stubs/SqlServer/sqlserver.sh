@@ -82,6 +82,7 @@ case "$1" in
     ;;
   stop)
     if [ -f "$DIR/listener.pid" ]; then kill "$(cat "$DIR/listener.pid")" 2>/dev/null || true; rm -f "$DIR/listener.pid"; fi
+    pkill -f "SqlServer.dll --port $PORT\$" 2>/dev/null || true
     if [ -s "$DATA/PG_VERSION" ]; then as_pg "$PGBIN/pg_ctl" -D "$DATA" -w -m fast stop >/dev/null 2>&1 || true; fi
     ;;
   status)
