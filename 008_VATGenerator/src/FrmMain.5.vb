@@ -277,7 +277,7 @@ Partial Public Class frmMain
         ' Converts a 1-based column number to its letter name. For example, 26 gives iAlpha 0 and
         ' remainder 26, so the result is "Z". 28 gives iAlpha 1 and remainder 2, so the result is
         ' "AB".
-        iAlpha = Int(iCol / 27)
+        iAlpha = Int((iCol - 1) / 26)
 
         iRemainder = iCol - (iAlpha * 26)
 

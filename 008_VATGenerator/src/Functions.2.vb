@@ -117,8 +117,8 @@ Partial Public Class Functions
                         " left join med_tax_mast B on B.MTM_CST_RATE = VMrcDedDtlVatPerc.TAX  and MMh.mmh_loc_code = 2 and MMh.mmh_cform_enabled = 0 " & _
                         " left join med_tax_mast C on C.MTM_CST_W_CFORM = VMrcDedDtlVatPerc.TAX and MMh.mmh_loc_code = 2 and MMh.mmh_cform_enabled = 1  " & _
                         " left join MED_VAT_COMMODITY_MASTER as MVCM on MVCM.MVCM_COMMODITY_TAXRATE = A.MTM_TAX_CODE " & _
-                        " left join MED_VAT_COMMODITY_MASTER as MVCMB on MVCM.MVCM_COMMODITY_TAXRATE = B.MTM_TAX_CODE " & _
-                        " left join MED_VAT_COMMODITY_MASTER as MVCMC on MVCM.MVCM_COMMODITY_TAXRATE = C.MTM_TAX_CODE " & _
+                        " left join MED_VAT_COMMODITY_MASTER as MVCMB on MVCMB.MVCM_COMMODITY_TAXRATE = B.MTM_TAX_CODE " & _
+                        " left join MED_VAT_COMMODITY_MASTER as MVCMC on MVCMC.MVCM_COMMODITY_TAXRATE = C.MTM_TAX_CODE " & _
                         " where MMh.mmh_InvType = 1 " & _
                         " and mmd.mmd_pur_amount > 0   " & _
                         " group by mmh.mmh_mrc_dt,mmh.mmh_dist_bill_no,mmh.mmh_paid_flag, MDM.MDM_dist_name,mdm.MDM_DIST_ADDR1,mdm.mdm_vat_tin," & _
@@ -167,8 +167,8 @@ Partial Public Class Functions
                            "LEFT JOIN med_tax_mast A ON A.mtm_tngst_rate = VMrcDedDtlVatPerc.TAX  AND MMh.mmh_loc_code = 1 " & _
                            "LEFT JOIN med_tax_mast B ON B.MTM_CST_RATE = VMrcDedDtlVatPerc.TAX	AND MMh.mmh_loc_code = 2  AND MMh.mmh_cform_enabled = 0 " & _
                            "LEFT JOIN med_tax_mast C ON C.MTM_CST_W_CFORM = VMrcDedDtlVatPerc.TAX	AND MMh.mmh_loc_code = 2  AND MMh.mmh_cform_enabled = 1 " & _
-                           "LEFT JOIN MED_VAT_COMMODITY_MASTER as MVCM ON MVCM.MVCM_COMMODITY_TAXRATE = A.MTM_TAX_CODE   LEFT JOIN MED_VAT_COMMODITY_MASTER as MVCMB ON MVCM.MVCM_COMMODITY_TAXRATE = B.MTM_TAX_CODE " & _
-                           "LEFT JOIN MED_VAT_COMMODITY_MASTER as MVCMC ON MVCM.MVCM_COMMODITY_TAXRATE = C.MTM_TAX_CODE  " & _
+                           "LEFT JOIN MED_VAT_COMMODITY_MASTER as MVCM ON MVCM.MVCM_COMMODITY_TAXRATE = A.MTM_TAX_CODE   LEFT JOIN MED_VAT_COMMODITY_MASTER as MVCMB ON MVCMB.MVCM_COMMODITY_TAXRATE = B.MTM_TAX_CODE " & _
+                           "LEFT JOIN MED_VAT_COMMODITY_MASTER as MVCMC ON MVCMC.MVCM_COMMODITY_TAXRATE = C.MTM_TAX_CODE  " & _
                            " INNER JOIN VMRCDEDDTLVAT ON VMRCDEDDTLVAT.MMDD_MRC_NO = MMD.MMD_NO	AND VMRCDEDDTLVAT.MMDD_MRC_SL_NO = MMD.MMD_MRC_SL_NO  " & _
                            " WHERE MMH.MMH_PAID_FLAG='C'	AND MMH.MMH_INVTYPE=1	AND MMD.MMD_PUR_AMOUNT > 0 " & _
                            "GROUP BY MMH.MMH_MRC_DT,(case 	WHEN MMh.mmh_loc_code = 1  " & _

@@ -220,6 +220,7 @@ Partial Public Class Functions
                     ArCancelRate(iCountr, 11) = tTotMRPTaxAmt
                     iCountr = iCountr + 1
                 Next
+            End If
                 ' This is the only place the return value is set. If iHideCancel is not 0, the
                 ' function returns 0 and writes nothing to vat_values, even when return totals
                 ' were gathered above. For example, returns at 5% with tax 12 and surcharge 1
@@ -299,7 +300,6 @@ Partial Public Class Functions
                               dblSalesRT(Countr, 3) & ", " & dblSalesRT(Countr, 4) & ", " & dblSalesRT(Countr, 7) & ", " & dblSalesRT(Countr, 6) & ", " & _
                               dblSalesRT(Countr, 9) & ", " & dblSalesRT(Countr, 8) & "," & dblSalesRT(Countr, 5) & "," & dblSalesRT(Countr, 10) & "," & dblSalesRT(Countr, 11) & ")", CoMMonVariable.SQLCONN, True)
                 Next
-            End If
         Catch ex As Exception
             ' The error is logged and not rethrown. The caller gets whatever return value was set
             ' before the failure, which is 0 if the failure comes before the assignment.

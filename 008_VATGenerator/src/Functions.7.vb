@@ -121,7 +121,7 @@ Partial Public Class Functions
 
             If (PRODUCTCODE = 1) Then
                 Dim dtable As DataTable
-                dtable = GetDataTable("SELECT * From COMPANYMAST where cmpcode = '" & iglbCompCode & "'", SQLCONN)
+                dtable = GetDataTable("SELECT * From COMPANYMAST where cmpcode = 'C" & iglbCompCode & "'", SQLCONN)
 
                 ' Every row overwrites the same shared fields, so with several rows the last one
                 ' wins. With no row, the fields keep the values they already held. Each column
@@ -346,7 +346,7 @@ Partial Public Class Functions
                 sTxDesc = "D" & dValue & "SLSINCTAX"
                 objWriter.Write("<" & sTxDesc & ">" & Format(dbAmt, "#0.00") & "</" & sTxDesc & ">" & vbNewLine)
 
-                dTot = GETVAT_VALUES("VV_TAG = 'SRBC' AND VV_TAX_PERC = " & dValue, "VV_CSTAMT")
+                dTot = GETVAT_VALUES("VV_TAG = 'P' AND VV_TAX_PERC = " & dValue, "VV_CSTAMT")
 
                 dbAmt = Format(dTot, "#0.00")
                 sTxDesc = "CSTPUR" & dValue
@@ -676,7 +676,7 @@ Partial Public Class Functions
 
             dTot = GetValueFromTbl("SELECT isnull(sum(VV_WOTAXAMT),0) FROM VAT_VALUES WHERE VV_TAG = 'SRBC' AND VV_TAX_PERC not in (select taxperc from vat_register) AND VV_TAX_PERC <>0", SQLCONN, True)
             dbAmt = Format(dTot, "#0.00")
-            sTxDesc = "OTHERCSTSALPURRETTAX"
+            sTxDesc = "OTHERCSTPURSALRETTAX"
             objWriter.Write("<" & sTxDesc & ">" & Format(dbAmt, "#0.00") & "</" & sTxDesc & ">" & vbNewLine)
 
             objWriter.Write("<OtherTaxPercent>OTHER TAX%</OtherTaxPercent>" & vbNewLine)
@@ -1074,7 +1074,7 @@ Partial Public Class Functions
             objWriter.Write("<" & sTxDesc & ">" & Format(dbAmt1, "#0.00") & "</" & sTxDesc & ">" & vbNewLine)
 
             dbAmt1 = 0
-            dbAmt1 = GET_Sum_VAT_VALUES("VV_TAG = 'PRBC'", "VV_TRANSAMT")
+            dbAmt1 = GET_Sum_VAT_VALUES("VV_TAG = 'PRPC'", "VV_TRANSAMT")
             dbAmt1 = Format(dbAmt1, "#0.00")
             sTxDesc = "TOTPURRETAMT"
             objWriter.Write("<" & sTxDesc & ">" & Format(dbAmt1, "#0.00") & "</" & sTxDesc & ">" & vbNewLine)
@@ -1088,7 +1088,7 @@ Partial Public Class Functions
 
 
             dbAmt1 = 0
-            dbAmt1 = GET_Sum_VAT_VALUES("VV_TAG = 'PRBC'", "VV_CSTAMT")
+            dbAmt1 = GET_Sum_VAT_VALUES("VV_TAG = 'PRPC'", "VV_CSTAMT")
             dbAmt1 = Format(dbAmt1, "#0.00")
             sTxDesc = "TOTCSTPURRETAMT"
             objWriter.Write("<" & sTxDesc & ">" & Format(dbAmt1, "#0.00") & "</" & sTxDesc & ">" & vbNewLine)
@@ -1101,7 +1101,7 @@ Partial Public Class Functions
             objWriter.Write("<" & sTxDesc & ">" & Format(dbAmt1, "#0.00") & "</" & sTxDesc & ">" & vbNewLine)
 
             dbAmt1 = 0
-            dbAmt1 = GET_Sum_VAT_VALUES("VV_TAG = 'PRBC'", "VV_TAXAMT")
+            dbAmt1 = GET_Sum_VAT_VALUES("VV_TAG = 'PRPC'", "VV_TAXAMT")
             dbAmt1 = Format(dbAmt1, "#0.00")
             sTxDesc = "TOTPURRETTAXAMT"
             objWriter.Write("<" & sTxDesc & ">" & Format(dbAmt1, "#0.00") & "</" & sTxDesc & ">" & vbNewLine)
@@ -1114,7 +1114,7 @@ Partial Public Class Functions
 
 
             dbAmt1 = 0
-            dbAmt1 = GET_Sum_VAT_VALUES("VV_TAG = 'PRBC'", "VV_CSTTAXAMT")
+            dbAmt1 = GET_Sum_VAT_VALUES("VV_TAG = 'PRPC'", "VV_CSTTAXAMT")
             dbAmt1 = Format(dbAmt1, "#0.00")
             sTxDesc = "TOTCSTPURRETTAXAMT"
             objWriter.Write("<" & sTxDesc & ">" & Format(dbAmt1, "#0.00") & "</" & sTxDesc & ">" & vbNewLine)
@@ -1128,7 +1128,7 @@ Partial Public Class Functions
 
 
             dbAmt1 = 0
-            dbAmt1 = GET_Sum_VAT_VALUES("VV_TAG = 'PRBC'", "VV_DISCAMT")
+            dbAmt1 = GET_Sum_VAT_VALUES("VV_TAG = 'PRPC'", "VV_DISCAMT")
             dbAmt1 = Format(dbAmt1, "#0.00")
             sTxDesc = "TOTPURRETDISCAMT"
             objWriter.Write("<" & sTxDesc & ">" & Format(dbAmt1, "#0.00") & "</" & sTxDesc & ">" & vbNewLine)
@@ -1142,7 +1142,7 @@ Partial Public Class Functions
 
 
             dbAmt1 = 0
-            dbAmt1 = GET_Sum_VAT_VALUES("VV_TAG = 'PRBC'", "VV_Suramt")
+            dbAmt1 = GET_Sum_VAT_VALUES("VV_TAG = 'PRPC'", "VV_Suramt")
             dbAmt1 = Format(dbAmt1, "#0.00")
             sTxDesc = "TOTPURRETADDTAX"
             objWriter.Write("<" & sTxDesc & ">" & Format(dbAmt1, "#0.00") & "</" & sTxDesc & ">" & vbNewLine)

@@ -324,7 +324,7 @@ Partial Public Class frmMain
         End
     End Sub
     'Command button click procedure
-    Private Sub cmdVatsummary_Click_1(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub cmdVatsummary_Click_1(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdVatsummary.Click
         ' The chosen dates are copied into the shared values before the summary is built from
         ' them.
         dtFrom = dtpFrom.Value

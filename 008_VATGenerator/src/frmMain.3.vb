@@ -218,7 +218,7 @@ Partial Public Class frmMain
                             ' A use strFormName. EF also receives the export folder (onlyPath)
                             ' instead of the workbook path.
                             If Directory.Exists(My.Application.Info.DirectoryPath & "\C_VAT_FORM\" & strtrammedFileName) Then
-                                consolidatedEFilling(My.Application.Info.DirectoryPath & "\C_VAT_FORM\" & strtrammedFileName & "\", onlyPath & "\" & strtrammedFileName & ".XLS", apppath + "\Forms\" & StrState & "\" & strtrammedFileName & ".INI", strtrammedFileName, ExpType)
+                                consolidatedEFilling(My.Application.Info.DirectoryPath & "\C_VAT_FORM\" & strtrammedFileName & "\", onlyPath & "\" & strtrammedFileName, apppath + "\Forms\" & StrState & "\" & strtrammedFileName & ".INI", strtrammedFileName, ExpType)
                             End If
                             If File.Exists(apppath + "\Forms\" & StrState & "\" & strtrammedFileName & ".INI") Then
                                 File.Delete(apppath + "\Forms\" & StrState & "\" & strtrammedFileName & ".INI")
@@ -231,7 +231,7 @@ Partial Public Class frmMain
             ' in the state's Forms folder. The writer is opened in append mode, so the file only
             ' starts empty because it is deleted once its closing marker has been handled.
             If lookforfile = True And InStr(strNextText, "[[" & strtrammedFileName) = 0 And InStr(strNextText, "[[\" & strtrammedFileName) = 0 Then
-                oStream = New StreamWriter(apppath + "\Forms\" & StrState & "\" & strtrammedFileName & ".ini", True)
+                oStream = New StreamWriter(apppath + "\Forms\" & StrState & "\" & strtrammedFileName & ".INI", True)
                 oStream.WriteLine(strNextText)
                 oStream.Close()
             End If

@@ -78,9 +78,11 @@ Partial Public Class frmMain
             Dim iCount As Integer
             ' Only indexes 1 to UBound-1 are quit, matching the range GetConSolidateValue
             ' reads.
+            If Excelobj IsNot Nothing Then
             For iCount = 1 To UBound(Excelobj) - 1
                 Excelobj(iCount).Quit()
             Next
+            End If
             Excelobj = Nothing
             oWBcon = Nothing
         End Try

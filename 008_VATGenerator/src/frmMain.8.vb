@@ -93,13 +93,13 @@ Partial Public Class frmMain
             ' P rows hold purchases and PRBC rows hold purchase returns, split into local and CST
             ' columns the same way as sales.
             Tot_prch_tax = obj.GET_Sum_VAT_VALUES("VV_TAG = 'P'", "VV_TAXAMT")
-            Tot_Blclprch_amt = obj.GET_Sum_VAT_VALUES("VV_TAG = 'PRBC'", "VV_TRANSAMT")
-            Tot_Blclprch_tax = obj.GET_Sum_VAT_VALUES("VV_TAG = 'PRBC'", "VV_TAXAMT")
+            Tot_Blclprch_amt = obj.GET_Sum_VAT_VALUES("VV_TAG = 'PRPC'", "VV_TRANSAMT")
+            Tot_Blclprch_tax = obj.GET_Sum_VAT_VALUES("VV_TAG = 'PRPC'", "VV_TAXAMT")
 
             Tot_cst_prch_amt = obj.GET_Sum_VAT_VALUES("VV_TAG = 'P'", "VV_CSTAMT")
             Tot_cst_prch_tax = obj.GET_Sum_VAT_VALUES("VV_TAG = 'P'", "VV_CSTTAXAMT")
-            Tot_Blccst_prch_amt = obj.GET_Sum_VAT_VALUES("VV_TAG = 'PRBC'", "VV_CSTAMT")
-            Tot_Blccst_prch_tax = obj.GET_Sum_VAT_VALUES("VV_TAG = 'PRBC'", "VV_CSTTAXAMT")
+            Tot_Blccst_prch_amt = obj.GET_Sum_VAT_VALUES("VV_TAG = 'PRPC'", "VV_CSTAMT")
+            Tot_Blccst_prch_tax = obj.GET_Sum_VAT_VALUES("VV_TAG = 'PRPC'", "VV_CSTTAXAMT")
             strline = "<tr><td>Total Purchase (Local+CST) amount </td>  <td>" & _
            Tot_prch_amt + Tot_cst_prch_amt & " </td> <td>" & _
             Tot_prch_tax + Tot_cst_prch_tax & "</td> <td>" & Tot_Blclprch_amt + Tot_Blccst_prch_amt & " </td> <td>" & Tot_Blclprch_tax + Tot_Blccst_prch_tax & "</td> <td>" & Tot_prch_amt + Tot_cst_prch_amt - (Tot_Blclprch_amt + Tot_Blccst_prch_amt) & " </td> <td>" & Tot_prch_tax + Tot_cst_prch_tax - (Tot_Blclprch_tax + Tot_Blccst_prch_tax) & "</td> </tr>"
@@ -157,10 +157,10 @@ Partial Public Class frmMain
             Next
             ' Rows whose rate does not appear in vat_register never match the per-rate loop, so
             ' they are reported here as other tax.
-            Transamt = obj.GetValueFromTbl("select VV_TRANSAMT from vat_values where VV_TAG = 'S' and VV_TAX_PERC not in (select TAXPERC from vat_register)", SQLCONN, True)
-            Taxamt = obj.GetValueFromTbl("select VV_TAXAMT from vat_values where  VV_TAG = 'S' and VV_TAX_PERC not in (select TAXPERC from vat_register)", SQLCONN, True)
-            Tot_Blclsls_amt = obj.GetValueFromTbl("select VV_TRANSAMT from vat_values where VV_TAG = 'SRBC' and VV_TAX_PERC not in (select TAXPERC from vat_register)", SQLCONN, True)
-            Tot_Blclsls_tax = obj.GetValueFromTbl("select VV_TAXAMT from vat_values where  VV_TAG = 'SRBC' and VV_TAX_PERC not in (select TAXPERC from vat_register)", SQLCONN, True)
+            Transamt = obj.GetValueFromTbl("select isnull(sum(VV_TRANSAMT),0) from vat_values where VV_TAG = 'S' and VV_TAX_PERC not in (select TAXPERC from vat_register) AND VV_TAX_PERC <>0", SQLCONN, True)
+            Taxamt = obj.GetValueFromTbl("select isnull(sum(VV_TAXAMT),0) from vat_values where  VV_TAG = 'S' and VV_TAX_PERC not in (select TAXPERC from vat_register) AND VV_TAX_PERC <>0", SQLCONN, True)
+            Tot_Blclsls_amt = obj.GetValueFromTbl("select isnull(sum(VV_TRANSAMT),0) from vat_values where VV_TAG = 'SRBC' and VV_TAX_PERC not in (select TAXPERC from vat_register) AND VV_TAX_PERC <>0", SQLCONN, True)
+            Tot_Blclsls_tax = obj.GetValueFromTbl("select isnull(sum(VV_TAXAMT),0) from vat_values where  VV_TAG = 'SRBC' and VV_TAX_PERC not in (select TAXPERC from vat_register) AND VV_TAX_PERC <>0", SQLCONN, True)
             ' Only the sale amount is formatted to two decimals. The other cells print the Double
             ' as it is.
             strline = "<tr><td width=40%  >Other tax local sales </td> <td> " & Format(Transamt, "0.00") & "</td> <td>" & _
@@ -168,10 +168,10 @@ Partial Public Class frmMain
             objWriter.Write(strline)
             'for cst at other tax
 
-            Transamt = obj.GetValueFromTbl("select VV_CSTAMT from vat_values where VV_TAG = 'S' and VV_TAX_PERC not in (select TAXPERC from vat_register)", SQLCONN, True)
-            Taxamt = obj.GetValueFromTbl("select VV_CSTTAXAMT from vat_values where  VV_TAG = 'S' and VV_TAX_PERC not in (select TAXPERC from vat_register)", SQLCONN, True)
-            Tot_Blclsls_amt = obj.GetValueFromTbl("select VV_CSTAMT from vat_values where VV_TAG = 'SRBC' and VV_TAX_PERC not in (select TAXPERC from vat_register)", SQLCONN, True)
-            Tot_Blclsls_tax = obj.GetValueFromTbl("select VV_CSTTAXAMT from vat_values where  VV_TAG = 'SRBC' and VV_TAX_PERC not in (select TAXPERC from vat_register)", SQLCONN, True)
+            Transamt = obj.GetValueFromTbl("select isnull(sum(VV_CSTAMT),0) from vat_values where VV_TAG = 'S' and VV_TAX_PERC not in (select TAXPERC from vat_register) AND VV_TAX_PERC <>0", SQLCONN, True)
+            Taxamt = obj.GetValueFromTbl("select isnull(sum(VV_CSTTAXAMT),0) from vat_values where  VV_TAG = 'S' and VV_TAX_PERC not in (select TAXPERC from vat_register) AND VV_TAX_PERC <>0", SQLCONN, True)
+            Tot_Blclsls_amt = obj.GetValueFromTbl("select isnull(sum(VV_CSTAMT),0) from vat_values where VV_TAG = 'SRBC' and VV_TAX_PERC not in (select TAXPERC from vat_register) AND VV_TAX_PERC <>0", SQLCONN, True)
+            Tot_Blclsls_tax = obj.GetValueFromTbl("select isnull(sum(VV_CSTTAXAMT),0) from vat_values where  VV_TAG = 'SRBC' and VV_TAX_PERC not in (select TAXPERC from vat_register) AND VV_TAX_PERC <>0", SQLCONN, True)
             strline = "<tr><td width=40%  >Other tax CST sales </td> <td> " & Format(Transamt, "0.00") & "</td> <td>" & _
                     Taxamt & "</td> <td>" & Tot_Blclsls_amt & " </td> <td>" & Tot_Blclsls_tax & "</td> <td>" & Transamt - Tot_Blclsls_amt & " </td> <td>" & Taxamt - Tot_Blclsls_tax & "</td> </tr>"
             objWriter.Write(strline)
@@ -231,8 +231,8 @@ Partial Public Class frmMain
             For I = 0 To dt.Rows.Count - 1
                 Transamt = obj.GETVAT_VALUES("VV_TAG = 'P' and VV_TAX_PERC =" & dt.Rows(I)("TAXPERC") & "", "VV_TRANSAMT")
                 Taxamt = obj.GETVAT_VALUES("VV_TAG = 'P' and VV_TAX_PERC =" & dt.Rows(I)("TAXPERC") & "", "VV_TAXAMT")
-                Tot_Blclsls_amt = obj.GETVAT_VALUES("VV_TAG = 'PRBC' and VV_TAX_PERC =" & dt.Rows(I)("TAXPERC") & "", "VV_TRANSAMT")
-                Tot_Blclsls_tax = obj.GETVAT_VALUES("VV_TAG = 'PRBC'and VV_TAX_PERC =" & dt.Rows(I)("TAXPERC") & "", "VV_TAXAMT")
+                Tot_Blclsls_amt = obj.GETVAT_VALUES("VV_TAG = 'PRPC' and VV_TAX_PERC =" & dt.Rows(I)("TAXPERC") & "", "VV_TRANSAMT")
+                Tot_Blclsls_tax = obj.GETVAT_VALUES("VV_TAG = 'PRPC'and VV_TAX_PERC =" & dt.Rows(I)("TAXPERC") & "", "VV_TAXAMT")
                 strline = "<tr><td>Local " & dt.Rows(I)("TAXPERC") & "% <td>" & _
                Transamt & " </td> <td>" & _
                   Taxamt & "</td> <td>" & Tot_Blclsls_amt & " </td> <td>" & Tot_Blclsls_tax & "</td> <td>" & Transamt - Tot_Blclsls_amt & " </td> <td>" & Taxamt - Tot_Blclsls_tax & "</td> </tr>"
@@ -242,8 +242,8 @@ Partial Public Class frmMain
 
                 Transamt = obj.GETVAT_VALUES("VV_TAG = 'P' and VV_TAX_PERC =" & dt.Rows(I)("TAXPERC") & "", "VV_CSTAMT")
                 Taxamt = obj.GETVAT_VALUES("VV_TAG = 'P' and VV_TAX_PERC =" & dt.Rows(I)("TAXPERC") & "", "VV_CSTTAXAMT")
-                Tot_Blclsls_amt = obj.GETVAT_VALUES("VV_TAG = 'PRBC' and VV_TAX_PERC =" & dt.Rows(I)("TAXPERC") & "", "VV_CSTAMT")
-                Tot_Blclsls_tax = obj.GETVAT_VALUES("VV_TAG = 'PRBC' and VV_TAX_PERC =" & dt.Rows(I)("TAXPERC") & "", "VV_CSTTAXAMT")
+                Tot_Blclsls_amt = obj.GETVAT_VALUES("VV_TAG = 'PRPC' and VV_TAX_PERC =" & dt.Rows(I)("TAXPERC") & "", "VV_CSTAMT")
+                Tot_Blclsls_tax = obj.GETVAT_VALUES("VV_TAG = 'PRPC' and VV_TAX_PERC =" & dt.Rows(I)("TAXPERC") & "", "VV_CSTTAXAMT")
                 strline = "<tr><td>CST " & dt.Rows(I)("TAXPERC") & "% <td>" & _
                Transamt & " </td> <td>" & _
                   Taxamt & "</td> <td>" & Tot_Blclsls_amt & " </td> <td>" & Tot_Blclsls_tax & "</td> <td>" & Transamt - Tot_Blclsls_amt & " </td> <td>" & Taxamt - Tot_Blclsls_tax & "</td> </tr>"
@@ -252,17 +252,17 @@ Partial Public Class frmMain
 
             ' Purchase rows whose rate is not in vat_register are reported here as other tax,
             ' mirroring the sales section.
-            Transamt = obj.GetValueFromTbl("select VV_TRANSAMT from vat_values where VV_TAG = 'P' and VV_TAX_PERC not in (select TAXPERC from vat_register)", SQLCONN, True)
-            Taxamt = obj.GetValueFromTbl("select VV_TAXAMT from vat_values where  VV_TAG = 'P' and VV_TAX_PERC not in (select TAXPERC from vat_register)", SQLCONN, True)
-            Tot_Blclsls_amt = obj.GetValueFromTbl("select VV_TRANSAMT from vat_values where VV_TAG = 'PRBC' and VV_TAX_PERC not in (select TAXPERC from vat_register)", SQLCONN, True)
-            Tot_Blclsls_tax = obj.GetValueFromTbl("select VV_TAXAMT from vat_values where  VV_TAG = 'PRBC' and VV_TAX_PERC not in (select TAXPERC from vat_register)", SQLCONN, True)
+            Transamt = obj.GetValueFromTbl("select isnull(sum(VV_TRANSAMT),0) from vat_values where VV_TAG = 'P' and VV_TAX_PERC not in (select TAXPERC from vat_register) AND VV_TAX_PERC <>0", SQLCONN, True)
+            Taxamt = obj.GetValueFromTbl("select isnull(sum(VV_TAXAMT),0) from vat_values where  VV_TAG = 'P' and VV_TAX_PERC not in (select TAXPERC from vat_register) AND VV_TAX_PERC <>0", SQLCONN, True)
+            Tot_Blclsls_amt = obj.GetValueFromTbl("select isnull(sum(VV_TRANSAMT),0) from vat_values where VV_TAG = 'PRPC' and VV_TAX_PERC not in (select TAXPERC from vat_register) AND VV_TAX_PERC <>0", SQLCONN, True)
+            Tot_Blclsls_tax = obj.GetValueFromTbl("select isnull(sum(VV_TAXAMT),0) from vat_values where  VV_TAG = 'PRPC' and VV_TAX_PERC not in (select TAXPERC from vat_register) AND VV_TAX_PERC <>0", SQLCONN, True)
             strline = "<tr><td width=40%  >Other tax local purchase </td> <td> " & Transamt & "</td> <td>" & _
                     Taxamt & "</td> <td>" & Tot_Blclsls_amt & " </td> <td>" & Tot_Blclsls_tax & "</td> <td>" & Transamt - Tot_Blclsls_amt & " </td> <td>" & Taxamt - Tot_Blclsls_tax & "</td> </tr>"
             objWriter.Write(strline)
-            Transamt = obj.GetValueFromTbl("select VV_CSTAMT from vat_values where VV_TAG = 'P' and VV_TAX_PERC not in (select TAXPERC from vat_register)", SQLCONN, True)
-            Taxamt = obj.GetValueFromTbl("select VV_CSTTAXAMT from vat_values where  VV_TAG = 'P' and VV_TAX_PERC not in (select TAXPERC from vat_register)", SQLCONN, True)
-            Tot_Blclsls_amt = obj.GetValueFromTbl("select VV_CSTAMT from vat_values where VV_TAG = 'PRBC' and VV_TAX_PERC not in (select TAXPERC from vat_register)", SQLCONN, True)
-            Tot_Blclsls_tax = obj.GetValueFromTbl("select VV_CSTTAXAMT from vat_values where  VV_TAG = 'PRBC' and VV_TAX_PERC not in (select TAXPERC from vat_register)", SQLCONN, True)
+            Transamt = obj.GetValueFromTbl("select isnull(sum(VV_CSTAMT),0) from vat_values where VV_TAG = 'P' and VV_TAX_PERC not in (select TAXPERC from vat_register) AND VV_TAX_PERC <>0", SQLCONN, True)
+            Taxamt = obj.GetValueFromTbl("select isnull(sum(VV_CSTTAXAMT),0) from vat_values where  VV_TAG = 'P' and VV_TAX_PERC not in (select TAXPERC from vat_register) AND VV_TAX_PERC <>0", SQLCONN, True)
+            Tot_Blclsls_amt = obj.GetValueFromTbl("select isnull(sum(VV_CSTAMT),0) from vat_values where VV_TAG = 'PRPC' and VV_TAX_PERC not in (select TAXPERC from vat_register) AND VV_TAX_PERC <>0", SQLCONN, True)
+            Tot_Blclsls_tax = obj.GetValueFromTbl("select isnull(sum(VV_CSTTAXAMT),0) from vat_values where  VV_TAG = 'PRPC' and VV_TAX_PERC not in (select TAXPERC from vat_register) AND VV_TAX_PERC <>0", SQLCONN, True)
             strline = "<tr><td width=40%  >Other tax CST purchase </td> <td> " & Transamt & "</td> <td>" & _
                     Taxamt & "</td> <td>" & Tot_Blclsls_amt & " </td> <td>" & Tot_Blclsls_tax & "</td> <td>" & Transamt - Tot_Blclsls_amt & " </td> <td>" & Taxamt - Tot_Blclsls_tax & "</td>  </tr>"
             objWriter.Write(strline)
@@ -271,7 +271,7 @@ Partial Public Class frmMain
             'for excempted purchase
             Transamt = obj.GETVAT_VALUES("VV_TAG = 'P' and VV_TAX_PERC = 0", "VV_TRANSAMT")
 
-            Tot_Blclsls_amt = obj.GETVAT_VALUES("VV_TAG = 'PRBC' and VV_TAX_PERC =0", "VV_TRANSAMT")
+            Tot_Blclsls_amt = obj.GETVAT_VALUES("VV_TAG = 'PRPC' and VV_TAX_PERC =0", "VV_TRANSAMT")
 
             strline = "<tr><td  width=40% >Local excempted purchase </td> <td width=10%> " & Transamt & "</td> <td width=10%> NIL</td> <td>" & Tot_Blclsls_amt & " </td> <td width=10%>NIL</td> <td>" & Transamt - Tot_Blclsls_amt & " </td> <td>NIL</td> </tr>"
             objWriter.Write(strline)
@@ -279,7 +279,7 @@ Partial Public Class frmMain
             ' excempted cst purchase
             Transamt = obj.GETVAT_VALUES("VV_TAG = 'P' and VV_TAX_PERC = 0", "VV_CSTAMT")
 
-            Tot_Blclsls_amt = obj.GETVAT_VALUES("VV_TAG = 'PRBC' and VV_TAX_PERC =0", "VV_CSTAMT")
+            Tot_Blclsls_amt = obj.GETVAT_VALUES("VV_TAG = 'PRPC' and VV_TAX_PERC =0", "VV_CSTAMT")
 
             strline = "<tr><td  width=40% >CST excempted purchase </td> <td width=10%> " & Transamt & "</td> <td width=10%> NIL</td> <td>" & Tot_Blclsls_amt & " </td> <td width=10%>NIL</td> <td>" & Transamt - Tot_Blclsls_amt & " </td> <td>NIL</td> </tr>"
             objWriter.Write(strline)
@@ -290,13 +290,13 @@ Partial Public Class frmMain
             ' Totals are read fresh for the purchase Total row, for the same reason as on the
             ' sales side. The loop variables only ever held per-rate values.
             Tot_prch_tax = obj.GET_Sum_VAT_VALUES("VV_TAG = 'P'", "VV_TAXAMT")
-            Tot_Blclprch_amt = obj.GET_Sum_VAT_VALUES("VV_TAG = 'PRBC'", "VV_TRANSAMT")
-            Tot_Blclprch_tax = obj.GET_Sum_VAT_VALUES("VV_TAG = 'PRBC'", "VV_TAXAMT")
+            Tot_Blclprch_amt = obj.GET_Sum_VAT_VALUES("VV_TAG = 'PRPC'", "VV_TRANSAMT")
+            Tot_Blclprch_tax = obj.GET_Sum_VAT_VALUES("VV_TAG = 'PRPC'", "VV_TAXAMT")
 
             Tot_cst_prch_amt = obj.GET_Sum_VAT_VALUES("VV_TAG = 'P'", "VV_CSTAMT")
             Tot_cst_prch_tax = obj.GET_Sum_VAT_VALUES("VV_TAG = 'P'", "VV_CSTTAXAMT")
-            Tot_Blccst_prch_amt = obj.GET_Sum_VAT_VALUES("VV_TAG = 'PRBC'", "VV_CSTAMT")
-            Tot_Blccst_prch_tax = obj.GET_Sum_VAT_VALUES("VV_TAG = 'PRBC'", "VV_CSTTAXAMT")
+            Tot_Blccst_prch_amt = obj.GET_Sum_VAT_VALUES("VV_TAG = 'PRPC'", "VV_CSTAMT")
+            Tot_Blccst_prch_tax = obj.GET_Sum_VAT_VALUES("VV_TAG = 'PRPC'", "VV_CSTTAXAMT")
             strline = "<tr><th>Total  </th>  <th>" & _
            Tot_prch_amt + Tot_cst_prch_amt & " </th> <th>" & _
             Tot_prch_tax + Tot_cst_prch_tax & "</th> <th>" & Tot_Blclprch_amt + Tot_Blccst_prch_amt & " </th> <th>" & Tot_Blclprch_tax + Tot_Blccst_prch_tax & "</th> <th>" & Tot_prch_amt + Tot_cst_prch_amt - (Tot_Blclprch_amt + Tot_Blccst_prch_amt) & " </th> <th>" & Tot_prch_tax + Tot_cst_prch_tax - (Tot_Blclprch_tax + Tot_Blccst_prch_tax) & "</th> </tr>"

@@ -48,6 +48,7 @@ Partial Class frmMain
         Me.Label3 = New System.Windows.Forms.Label
         Me.Label6 = New System.Windows.Forms.Label
         Me.cmdClose = New Infragistics.Win.Misc.UltraButton
+        Me.cmdVatsummary = New Infragistics.Win.Misc.UltraButton
         Me.dtpTo = New System.Windows.Forms.DateTimePicker
         Me.dtpFrom = New System.Windows.Forms.DateTimePicker
         Me.cmdExport = New Infragistics.Win.Misc.UltraButton
@@ -78,6 +79,7 @@ Partial Class frmMain
         Me.PANEL.Controls.Add(Me.Label3)
         Me.PANEL.Controls.Add(Me.Label6)
         Me.PANEL.Controls.Add(Me.cmdClose)
+        Me.PANEL.Controls.Add(Me.cmdVatsummary)
         Me.PANEL.Controls.Add(Me.dtpTo)
         Me.PANEL.Controls.Add(Me.dtpFrom)
         Me.PANEL.Controls.Add(Me.cmdExport)
@@ -261,6 +263,16 @@ Partial Class frmMain
         Me.Label6.Size = New System.Drawing.Size(43, 21)
         Me.Label6.TabIndex = 38
         Me.Label6.Text = "Period"
+        '
+        'cmdVatsummary
+        '
+        Me.cmdVatsummary.Anchor = System.Windows.Forms.AnchorStyles.None
+        Me.cmdVatsummary.Font = New System.Drawing.Font("Verdana", 9.75!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
+        Me.cmdVatsummary.Location = New System.Drawing.Point(226, 357)
+        Me.cmdVatsummary.Name = "cmdVatsummary"
+        Me.cmdVatsummary.Size = New System.Drawing.Size(117, 31)
+        Me.cmdVatsummary.TabIndex = 49
+        Me.cmdVatsummary.Text = "VAT &Summary"
         '
         'cmdClose
         '

@@ -49,6 +49,7 @@ Partial Public Class frmMain
     Friend WithEvents Label1 As System.Windows.Forms.Label
     Friend WithEvents toolTip As System.Windows.Forms.ToolTip
     Friend WithEvents CmdConsolidate As Infragistics.Win.Misc.UltraButton
+    Friend WithEvents cmdVatsummary As Infragistics.Win.Misc.UltraButton
 
     Dim oWBcon() As Microsoft.Office.Interop.Excel.Workbook
     Dim EXSheetcon() As Microsoft.Office.Interop.Excel.Worksheet
