@@ -68,7 +68,7 @@ Partial Public Class frmMain
                 For Each XmlStNd In xmlnodelst.Item(0).ChildNodes
                     If sState = XmlStNd.ChildNodes.Item(1).InnerText Then
                         strHtmlPath = XmlStNd.ChildNodes.Item(2).InnerText
-                        Process.Start(strHtmlPath)
+                        Process.Start("explorer.exe", strHtmlPath)
                         Exit For
                     End If
                 Next
@@ -186,7 +186,7 @@ Partial Public Class frmMain
                         ' The output folder is named after the range. For example, 01 Apr 2024 to
                         ' 30 Apr 2024 gives "01Apr2024_30Apr2024".
                         sFolder = strFrom & "_" & strto
-                        sdeFPath = sDefPath & "\" & sFolder
+                        sdeFPath = CommonVariable.sDefPath & "\" & sFolder
                         System.IO.Directory.CreateDirectory(sdeFPath)
                         Strpath = sdeFPath & "\" & DtGrid.Rows(i).Cells("FormName").Value
                         ' The copy overwrites any earlier output. If that file is open in Excel,

@@ -125,19 +125,25 @@ Public Class VatGeneratorTests
         Assert.Equal("25.00", FormValue("TOTPURRETTAXAMT"))
     End Sub
 
-    <Fact(Skip:="F9 comes back as the text 50 instead of the sum 100: under investigation (see the 008 helper report)")>
-    Public Sub Consolidated_report_sums_the_VC_cells_of_the_branch_workbooks()
-        Dim xls = Path.Combine(Generate(), "VAT100.xls")
-        Dim branches = Path.Combine(apppath, "C_VAT_FORM", "VAT100")
-        Directory.CreateDirectory(branches)
-        File.Copy(xls, Path.Combine(branches, "branch1.xls"), True)
-        File.Copy(xls, Path.Combine(branches, "branch2.xls"), True)
+    <Fact>
+    Public Sub Consolidated_report_sums_the_VC_cells_and_joins_the_efiling_sheets_of_the_branches()
+        Dim folder = Generate()
+        Dim xls = Path.Combine(folder, "VAT100.xls"), ef = Path.Combine(folder, "EF_SALES.xls")
+        Dim branches = Path.Combine(apppath, "C_VAT_FORM", "VAT100"), efBranches = Path.Combine(apppath, "C_VAT_FORM", "EF_SALES")
+        Directory.CreateDirectory(branches) : Directory.CreateDirectory(efBranches)
+        For Each n In {"branch1.xls", "branch2.xls"}
+            File.Copy(xls, Path.Combine(branches, n), True) : File.Copy(ef, Path.Combine(efBranches, n), True)
+        Next
         Assert.True(fx.Main.CmdConsolidate.Visible)
         GetType(frmMain).GetMethod("UltraButton1_Click", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(fx.Main, {Nothing, EventArgs.Empty})
         Assert.Equal(100.0, VatFixture.Cell(xls, "FORM100", "F9"))
         Assert.Equal(390.0, VatFixture.Cell(xls, "FORM100", "F12"))
         Assert.Equal("29123456789", CStr(VatFixture.Cell(xls, "FORM100", "B3")).Replace(".0", ""))
-        Directory.Delete(branches, True)
+        ' Two branch sheets of two sales rows each, joined and numbered 1 to 4.
+        Assert.Equal("serial_no", VatFixture.Cell(ef, "Sales", "A1"))
+        Assert.Equal("4", CStr(VatFixture.Cell(ef, "Sales", "A5")))
+        Assert.Equal("145", CStr(VatFixture.Cell(ef, "Sales", "E5")))
+        Directory.Delete(Path.Combine(apppath, "C_VAT_FORM"), True)
     End Sub
 
     <Fact>
@@ -162,9 +168,11 @@ Public Class VatGeneratorTests
     End Sub
 
     <Fact>
-    Public Sub Output_folder_opens_through_the_shell()
+    Public Sub Output_folder_and_state_web_site_open_through_the_shell()
         GetType(frmMain).GetMethod("PictureBox1_Click", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(fx.Main, {Nothing, EventArgs.Empty})
+        GetType(frmMain).GetMethod("PictureBox2_Click", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(fx.Main, {Nothing, EventArgs.Empty})
         Threading.Thread.Sleep(500)
         Assert.Contains("Monthly_vat", File.ReadAllText(VatFixture.ShellLog))
+        Assert.Contains("explorer.exe http://vat.kar.nic.in/", File.ReadAllText(VatFixture.ShellLog))
     End Sub
 End Class

@@ -10,6 +10,14 @@ Imports NPOI.SS.UserModel
 
 Module Program
     Function Main(ByVal args() As String) As Integer
+        ' Run as "<folder>\AP_Pur_imp.exe" (Shell with a Windows path), Mono takes the folder above
+        ' for the application base: NPOI is then looked up beside this file.
+        Dim here As String = Path.GetDirectoryName(Reflection.Assembly.GetEntryAssembly().Location.Replace("\"c, "/"c))
+        AddHandler AppDomain.CurrentDomain.AssemblyResolve, Function(s, e) If(File.Exists(Path.Combine(here, New Reflection.AssemblyName(e.Name).Name & ".dll")), Reflection.Assembly.LoadFrom(Path.Combine(here, New Reflection.AssemblyName(e.Name).Name & ".dll")), Nothing)
+        Return Import(args)
+    End Function
+
+    Function Import(ByVal args() As String) As Integer
         Try
             If args.Length <> 5 Then Throw New ArgumentException("usage: AP_Pur_imp <server> <database> <file> <sheet> <table>")
             Dim book As IWorkbook
