@@ -95,8 +95,8 @@ Public Class clsCommonparser
                     "a.mqty MinQty," & _
                     "A.MaxQty MaxQty " & _
                  "from " & fetchDBName & "..Product Product  with (nolock)," & fetchDBName & "..Promas  a with (nolock)" & _
-                 " where product.pcode =(Select pcode from " & fetchDBName & "..sales where itype='S' and Seqno=" & seqno & "" & _
-                  " group by pcode) and a.pcode=(Select pcode from " & fetchDBName & "..sales where itype='S' and Seqno=" & seqno & "" & _
+                 " where product.pcode in(Select pcode from " & fetchDBName & "..sales where itype='S' and Seqno=" & seqno & "" & _
+                  " group by pcode) and a.pcode in(Select pcode from " & fetchDBName & "..sales where itype='S' and Seqno=" & seqno & "" & _
                   " group by pcode) group by a.pcode,a.mqty ,A.MaxQty"
             End If
 
@@ -208,8 +208,8 @@ Public Class clsCommonparser
                         If InStr(1, a, "GFTENCRIPT") > 0 Then
                             a = Trim(dt1.Rows(0)(a) & "")
                             a = fndecript(a, "ENCRYPTION_KEY_PLACEHOLDER")
-                            msgcont &= "<key><" & dt.Rows(i)("AMI_HQ_TAG") & "></key>"
-                            msgcont &= "<value><" & HttpUtility.HtmlEncode(a) & "></value>"
+                            msgcont &= "<key>" & dt.Rows(i)("AMI_HQ_TAG") & "</key>"
+                            msgcont &= "<value>" & HttpUtility.HtmlEncode(a) & "</value>"
                         Else
                             If checkCol(dt1, a) Then
                                 msgcont &= "<key>" & dt.Rows(i)("AMI_HQ_TAG") & "</key>"

@@ -211,6 +211,7 @@ Partial Friend Class clsProcess
     Function sendmygst(ByVal apn_message As String, ByVal aid As Integer, ByVal apn_tran_year As String, ByVal con As classConnection) As Boolean
         Dim strGstInfo As String, Results As String, companyName As String = "", companyAddress As String = "", tinno As String = ""
         Try
+            PalertId = 0
             ' COMPANYCODE, GSTNO and STATECODE are read from this document. They have to be read
             ' before the reply is loaded below, because that replaces it.
             cmn_xd.LoadXml(apn_message)

@@ -10,6 +10,7 @@ Partial Friend Class clsProcess
     Public Function receivecustomergst(ByVal apn_message As String, ByVal aid As Integer, ByVal apn_tran_year As String, ByVal con As classConnection) As Boolean
         Dim response As String
         Try
+            PalertId = 0
             response = WRequest(TAserverPath & "/rest/trans/download/gst/info?sid=" & CustId & "&passcode=" & PassCode & "&orderno=" & OrdNo, "GET", "", "application/json")
 
             Dim Count As Integer = 0
@@ -104,7 +105,7 @@ Partial Friend Class clsProcess
             D = (CInt(Format(Now, "HH")) * 60) + CInt(Format(Now, "mm"))
             ' Selects schedules whose time has already passed today, compared as minutes since
             ' midnight, and that have no log row for today.
-            query = "select * from TA_REP_SCHEDULER inner join TA_REP_SCH_TIME on TRS_ID=TRST_SCH_id where cast(left(TRST_Time,charindex(':',TRST_Time)-1) as int) * 60 + cast(right(TRST_Time,charindex(':',TRST_Time)-1) as int) <= " & D & " and  TRS_ID NOT IN(select TRS_AS_ID from TA_REP_SCHEDULER_LOG WHERE TRS_DATE= '" & Format(Now.Date, "yyyy-MM-dd") & "' AND cast(left(TRST_Time,charindex(':',TRST_Time)-1) as int) * 60 + cast(right(TRST_Time,charindex(':',TRST_Time)-1) as int) <=" & D & ")"
+            query = "select * from TA_REP_SCHEDULER inner join TA_REP_SCH_TIME on TRS_ID=TRST_SCH_id where cast(left(TRST_Time,charindex(':',TRST_Time)-1) as int) * 60 + cast(right(TRST_Time,len(TRST_Time)-charindex(':',TRST_Time)) as int) <= " & D & " and  TRS_ID NOT IN(select TRS_AS_ID from TA_REP_SCHEDULER_LOG WHERE TRS_DATE= '" & Format(Now.Date, "yyyy-MM-dd") & "' AND cast(left(TRST_Time,charindex(':',TRST_Time)-1) as int) * 60 + cast(right(TRST_Time,len(TRST_Time)-charindex(':',TRST_Time)) as int) <=" & D & ")"
             dt = SQLCONN.GetDataTable(query, Nothing)
             For i As Integer = 0 To dt.Rows.Count - 1
 

@@ -1,7 +1,6 @@
 Imports System.IO.Directory
 Imports System.IO.StreamReader
 Imports System.IO.StreamWriter
-Imports System.IO.File
 Imports System.Xml.XPath
 Imports System
 Imports Microsoft.VisualBasic
@@ -28,7 +27,7 @@ Partial Class clsProcess
             ' Picks enabled jobs whose time is at or before now and that have no log row today. A
             ' job whose time has passed still runs later that day, and the log row keeps it from
             ' running twice.
-            dr = CommonVariable.SQLCONN.GetDataTable("select * from TA_scheduler where as_enabled <> 0 and cast(left(as_time,charindex(':',as_time)-1) as int) * 60 + cast(right(as_time,charindex(':',as_time)-1) as int) <= " & Dcount & " and  AS_ID NOT IN(select ASL_AS_ID from ta_scheduler_log WHERE ASL_DATE= '" & Format(Now.Date, "yyyy-MM-dd") & "' AND cast(left(as_time,charindex(':',as_time)-1) as int) * 60 + cast(right(as_time,charindex(':',as_time)-1) as int)<=" & Dcount & ") ", Nothing)
+            dr = CommonVariable.SQLCONN.GetDataTable("select * from TA_scheduler where as_enabled <> 0 and cast(left(as_time,charindex(':',as_time)-1) as int) * 60 + cast(right(as_time,len(as_time)-charindex(':',as_time)) as int) <= " & Dcount & " and  AS_ID NOT IN(select ASL_AS_ID from ta_scheduler_log WHERE ASL_DATE= '" & Format(Now.Date, "yyyy-MM-dd") & "' AND cast(left(as_time,charindex(':',as_time)-1) as int) * 60 + cast(right(as_time,len(as_time)-charindex(':',as_time)) as int)<=" & Dcount & ") ", Nothing)
 
             For i = 0 To dr.Rows.Count - 1
                 If CommonVariable.PRODUCTCODE = 1 Then
@@ -48,15 +47,18 @@ Partial Class clsProcess
                     ' Errors are checked first. They leave the status at 'P' and store up to 500
                     ' characters, with quotes doubled for the SQL literal.
                     If InStr(UCase(strTenderwiseSummaryResult), "ERROR_INFO") <> 0 Then
-                        CommonVariable.SQLCONN.ExecuteQry("UPDATE TA_scheduler_lOG SET ASL_DETAIL = '" & Replace(Trim(Mid(strTenderwiseSummaryResult, 1, 500)), "'", "''") & "' WHERE ASL_AS_ID = " & dr.Rows(i)("AS_ACH_ID"), True, Nothing, 30)
+                        CommonVariable.SQLCONN.ExecuteQry("UPDATE TA_scheduler_lOG SET ASL_DETAIL = '" & Replace(Trim(Mid(strTenderwiseSummaryResult, 1, 500)), "'", "''") & "' WHERE ASL_ID = " & lngAsl_ID, True, Nothing, 30)
 
                     ElseIf InStr(UCase(strTenderwiseSummaryResult), "<STATUS>C</STATUS>") <> 0 Then
                         CommonVariable.SQLCONN.ExecuteQry("UPDATE TA_scheduler_lOG SET ASL_STATUS = 'C' WHERE ASL_ID = " & lngAsl_ID, True, Nothing, 30)
 
                     End If
                 ElseIf dr.Rows(i)("AS_ACD_ID") = "101" Then ' IF AUTO OUTLET LISTING
+                    CommonVariable.SQLCONN.ExecuteQry("INSERT INTO TA_scheduler_lOG(ASL_AS_ID,ASL_TIME,ASL_DATE,ASL_STATUS,ASL_DETAIL) VALUES(" & dr.Rows(i)("AS_ID") & ",'" & dr.Rows(i)("as_time") & "', '" & Format(Now.Date, "yyyy-MM-dd") & "' ,'P','' )", True, Nothing, 30)
+                    lngAsl_ID = CommonVariable.SQLCONN.GetValueFromTbl("SELECT IDENT_CURRENT('TA_scheduler_lOG')", True, Nothing, 30)
+                    strTenderwiseSummaryResult = ProductWiseSales(dr.Rows(i)("AS_DATE"), dr.Rows(i)("AS_PERFORM") & "")
                     If InStr(UCase(strTenderwiseSummaryResult), "ERROR_INFO") <> 0 Then
-                        CommonVariable.SQLCONN.ExecuteQry("UPDATE TA_scheduler_lOG SET ASL_DETAIL = '" & Replace(Trim(Mid(strTenderwiseSummaryResult, 1, 500)), "'", "''") & "' WHERE ASL_AS_ID = " & dr.Rows(i)("AS_ACH_ID"), True, Nothing, 30)
+                        CommonVariable.SQLCONN.ExecuteQry("UPDATE TA_scheduler_lOG SET ASL_DETAIL = '" & Replace(Trim(Mid(strTenderwiseSummaryResult, 1, 500)), "'", "''") & "' WHERE ASL_ID = " & lngAsl_ID, True, Nothing, 30)
 
                     ElseIf InStr(UCase(strTenderwiseSummaryResult), "<STATUS>C</STATUS>") <> 0 Then
                         CommonVariable.SQLCONN.ExecuteQry("UPDATE TA_scheduler_lOG SET ASL_STATUS = 'C' WHERE ASL_ID = " & lngAsl_ID, True, Nothing, 30)

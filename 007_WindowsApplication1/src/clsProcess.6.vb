@@ -190,6 +190,7 @@ Partial Friend Class clsProcess
             ' The buffer is cleared first so text left from an earlier alert cannot be sent with
             ' this one.
             CommonVariable.alertsxmlstr = ""
+            CommonVariable.PalertId = 0
             If InStr(apnmessage, "</ALERTS>") <> 0 Then generatealert(apnmessage, 0, "")
             ' A message without a closing ALERTS tag, or one that parses to nothing, is marked
             ' failed ('F') and nothing is sent.

@@ -53,8 +53,8 @@ Partial Friend Class clsProcess
 
             Node = Xdod.selectSingleNode("configlist/configDateTime")
 
-            If Trim(chilNode.baseName) = "configDateTime" Then
-                CommonVariable.SQLCONN.ExecuteQry("UPDATE TA_SETTINGSLIST SET TAS_CONFIG_DATE ='" & Replace(chilNode.text, "'", "''") & "'", True, Nothing, 30)
+            If Trim(Node.baseName) = "configDateTime" Then
+                CommonVariable.SQLCONN.ExecuteQry("UPDATE TA_SETTINGSLIST SET TAS_CONFIG_DATE ='" & Replace(Node.text, "'", "''") & "'", True, Nothing, 30)
             End If
 
         Catch ex As Exception
@@ -112,7 +112,6 @@ Partial Friend Class clsProcess
                         End If
                         iCnt += 1
                     Next CurrentSetID
-                End If
                 Dim arrayAs_ID() As Object, arrayTime() As Object, i As Integer, j As Integer
                 arrayAs_ID = Split(ASL_AS_ID, ",")
                 For i = 0 To arrayAs_ID.Length - 1
@@ -125,6 +124,7 @@ Partial Friend Class clsProcess
                         End If
                     Next j
                 Next i
+                End If
             Next chilNode
         Catch ex As Exception
             WriteErrorLog(ex.Message, True, "clsProcess", "StoreTriggerSettings", False)
@@ -240,7 +240,7 @@ Partial Friend Class clsProcess
                 sVar &= "<key>DATE</key><value>" & DT.Rows(i).Item("EXP_DATE") & "</value>"
 
                 ALERTMSG = "<sms><type>51</type>" & _
-                   "<attributeValue><entry>" & sVar & "</value></entry></attributeValue></sms>"
+                   "<attributeValue><entry>" & sVar & "</entry></attributeValue></sms>"
 
                 URI = CommonVariable.TAserverPath & "/rest/trans/send/smsrequest?service_user_id=" & CommonVariable.CustId & "&passcode=" & CommonVariable.PassCode & "&orderno=" & CommonVariable.OrdNo
 

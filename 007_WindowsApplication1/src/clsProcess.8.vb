@@ -57,6 +57,7 @@ Partial Class clsProcess
             Dim jsondata As String = "<sms><type>62</type><attributeValue><entry>" & Vstring & "</entry></attributeValue></sms>"
             url = TAserverPath & "/rest/trans/send/smsrequest?service_user_id=" & CustId & "&passcode=" & PassCode & "&orderno=" & OrdNo
             ServProcress = WRequest(url, "POST", jsondata, "*/*")
+            TenderwiseSummary = ServProcress
             ' A reply starting with "error" is not XML, so it is logged and the function stops
             ' before parsing.
             If ServProcress.ToString().StartsWith("error") Then
@@ -136,10 +137,10 @@ Partial Class clsProcess
 
             JsonDetValue = JsonDetValue & "<key>VALUE</key><value>" & prodno & "</value>"
 
-            Dim jsondata As String = "<sms><type>101</type><attributeValue><entry>" & JsonDetValue & "</value></entry></attributeValue></sms>"
+            Dim jsondata As String = "<sms><type>101</type><attributeValue><entry>" & JsonDetValue & "</entry></attributeValue></sms>"
             url = TAserverPath & "/rest/trans/send/smsrequest?service_user_id=" & CustId & "&passcode=" & PassCode & "&orderno=" & OrdNo
             ServProcress = WRequest(url, "POST", jsondata, "*/*")
-
+            ProductWiseSales = ServProcress
             cmn_xd.LoadXml(ServProcress)
             If getXMLValue("status") = "success" Then
 
@@ -235,14 +236,14 @@ Partial Class clsProcess
 
                         If fabno = 0 Then
                             JsonDetValue = ""
-                            JsonDetValue = JsonDetValue & "<key>CONTACT_NAME</key><value>" & personname & "</value>"
+                            JsonDetValue = JsonDetValue & "<key>CONTACT_NAME</key><value>" & CustName & "</value>"
                             JsonDetValue = JsonDetValue & "<key>CONTACT_TEL</key><value>" & CustNumber & "</value>"
                             JsonDetValue = JsonDetValue & "<key>STARTTIME</key><value>" & pDate.ToString("HH:mm") & "</value>"
                             JsonDetValue = JsonDetValue & "<key>DURATION</key><value>" & Duration & "</value>"
                             JsonDetValue = JsonDetValue & "<key>AMOUNT</key><value>" & Amt & "</value>"
                             JsonDetValue = JsonDetValue & "<key>DATE</key><value>" & reason.ToString("yyyy-MM-dd") & "</value>"
 
-                            Dim jsondata As String = "<sms><type>" & get_SMSTYPEID("CUSTAPPREM") & "</type><attributeValue><entry>" & JsonDetValue & "</value></entry></attributeValue></sms>"
+                            Dim jsondata As String = "<sms><type>" & get_SMSTYPEID("CUSTAPPREM") & "</type><attributeValue><entry>" & JsonDetValue & "</entry></attributeValue></sms>"
                             url = TAserverPath & "/rest/trans/send/smsrequest?service_user_id=" & CustId & "&passcode=" & PassCode & "&orderno=" & OrdNo
                             ServProcress = WRequest(url, "POST", jsondata, "*/*")
 
