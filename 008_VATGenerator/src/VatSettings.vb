@@ -110,7 +110,7 @@ Public Class VatSettings
                 Me.Cmbstate.Enabled = False
             End If
             frmMain.LoadState()
-            Me.Dispose()
+            Me.Close()
         Catch ex As Exception
             WriteErrorLog("frmMain", "lblstate click", ex.Message, True)
         End Try

@@ -129,7 +129,7 @@ Partial Public Class frmMain
             pbMain.Value = 0
             If Printenable = True Then
                 MsgBox("Successfully Exported to Excel! Please find the Excel from Application Path", MsgBoxStyle.Information)
-                Process.Start("explorer.exe", ToPath)
+                Process.Start("explorer.exe", """" & ToPath & """")
             End If
             cmdExport.Enabled = True
             cmdClose.Enabled = True

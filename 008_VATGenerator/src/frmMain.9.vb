@@ -50,7 +50,7 @@ Partial Public Class frmMain
         ' The folder is created if missing so that explorer has something to open.
         If Not System.IO.Directory.Exists(sDefPath) Then System.IO.Directory.CreateDirectory(sDefPath)
         strPath = sDefPath
-        Process.Start("explorer.exe", strPath)
+        Process.Start("explorer.exe", """" & strPath & """")
 
     End Sub
 
@@ -201,7 +201,7 @@ Partial Public Class frmMain
             pbMain.Value = 0
             If du = True Then
                 MsgBox("Successfully Exported to Excel! Please find the Excel from Application Path", MsgBoxStyle.Information)
-                Process.Start("explorer.exe", sdeFPath)
+                Process.Start("explorer.exe", """" & sdeFPath & """")
             End If
             cmdExport.Enabled = True
             cmdClose.Enabled = True

@@ -20,6 +20,7 @@ Public Class VatFixture
     Public Sub New()
         Environment.SetEnvironmentVariable("PATH", Path.Combine(Repo, "stubs", "vbnc") & ":" & Path.Combine(Repo, "stubs", "Shell") & ":" & Environment.GetEnvironmentVariable("PATH"))
         Environment.SetEnvironmentVariable("SHELL_STANDIN_LOG", ShellLog)
+        File.Delete(ShellLog)
         Environment.SetEnvironmentVariable("SQLSERVER_PASSWORD", Pwd)
         Dim db As String = Path.Combine(Repo, "008_VATGenerator", "db")
         Dim p = Process.Start(New ProcessStartInfo("bash", """" & Path.Combine(Repo, "stubs", "SqlServer", "sqlserver.sh") & """ start VATDB=""" & Path.Combine(db, "vatgenerator.sql") & """ VATDB=""" & Path.Combine(db, "crosstab_view.pg.sql") & """") With {.UseShellExecute = False})

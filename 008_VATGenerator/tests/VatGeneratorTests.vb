@@ -52,16 +52,25 @@ Public Class VatGeneratorTests
     End Sub
 
     <Fact>
-    Public Sub Settings_dialog_saves_the_state_and_reloads_the_form_list()
-        Dim dlg As New VatSettings()
-        dlg.Show()
-        Assert.Contains("INDIA", dlg.cmbcountry.Items.Cast(Of String)())
-        Assert.Contains("KARNATAKA", dlg.Cmbstate.Items.Cast(Of String)())
-        dlg.Cmbstate.Text = "KARNATAKA"
-        dlg.cmdset.PerformClick()
+    Public Sub Settings_dialog_saves_the_state_reloads_the_form_list_and_gives_the_main_window_back()
+        Dim lists As String = ""
+        Dim t As New Timer With {.Interval = 200}
+        AddHandler t.Tick, Sub()
+                               Dim dlg = Application.OpenForms.OfType(Of VatSettings)().FirstOrDefault(Function(d) d.Visible)
+                               If dlg Is Nothing Then Return
+                               t.Stop()
+                               GetType(Form).GetMethod("OnActivated", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(dlg, {EventArgs.Empty}) ' the window comes to the front
+                               lists = String.Join(",", dlg.cmbcountry.Items.Cast(Of String)()) & "|" & String.Join(",", dlg.Cmbstate.Items.Cast(Of String)())
+                               dlg.Cmbstate.Text = "KARNATAKA"
+                               dlg.cmdset.PerformClick()
+                           End Sub
+        t.Start()
+        fx.Main.cmdVatSettings.PerformClick()
+        Assert.Equal("INDIA|KARNATAKA", lists)
         Assert.Equal("KARNATAKA", CStr(Cnobj.GetValueFromTbl("SELECT VF_FORM_NAME FROM vat_forms")))
         Assert.Equal("INDIA", CStr(Cnobj.GetValueFromTbl("SELECT VF_COUNTRY FROM vat_forms")))
         Assert.True(fx.Main.DtGrid.Rows.Count > 0)
+        Assert.True(fx.Main.Enabled AndAlso fx.Main.cmbMonth.Enabled)
     End Sub
 
     <Fact>
@@ -106,7 +115,8 @@ Public Class VatGeneratorTests
         Assert.Equal(145.0, VatFixture.Cell(xls, "ANNEX1", "D6"))
         Assert.Equal("End of annexure", VatFixture.Cell(xls, "ANNEX1", "A8"))
         Assert.True(File.Exists(Path.Combine(folder, "EF_SALES.xls")))
-        Assert.Contains("explorer.exe", File.ReadAllText(VatFixture.ShellLog))
+        Threading.Thread.Sleep(500)
+        Assert.Contains("explorer.exe " & folder & vbLf, File.ReadAllText(VatFixture.ShellLog))
     End Sub
 
     <Fact>
@@ -156,6 +166,9 @@ Public Class VatGeneratorTests
         Dim html = File.ReadAllText(Path.Combine(apppath, "VatSummary.html"))
         Assert.Contains("sample.css", html)
         Assert.Contains("Other tax local sales", html)
+        ' Sales 2000 (tax 195) less returns 200 (tax 10); purchases 2000 (tax 100) less returns 500 (tax 25).
+        Assert.Contains("Total sales (Local+CST) amount </td>  <td align='right'>2000 </td> <td>195</td> <td>200 </td> <td>10</td> <td>1800 </td> <td>185</td>", html)
+        Assert.Contains("Total Purchase (Local+CST) amount </td>  <td>2000 </td> <td>100</td> <td>500 </td> <td>25</td> <td>1500 </td> <td>75</td>", html)
     End Sub
 
     <Fact>
@@ -172,7 +185,9 @@ Public Class VatGeneratorTests
         GetType(frmMain).GetMethod("PictureBox1_Click", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(fx.Main, {Nothing, EventArgs.Empty})
         GetType(frmMain).GetMethod("PictureBox2_Click", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(fx.Main, {Nothing, EventArgs.Empty})
         Threading.Thread.Sleep(500)
-        Assert.Contains("Monthly_vat", File.ReadAllText(VatFixture.ShellLog))
+        Dim folder = sDefPath.Replace("\", "/")
+        Assert.Contains("explorer.exe " & folder & vbLf, File.ReadAllText(VatFixture.ShellLog))
+        Assert.True(Directory.Exists(folder))
         Assert.Contains("explorer.exe http://vat.kar.nic.in/", File.ReadAllText(VatFixture.ShellLog))
     End Sub
 End Class
