@@ -37,7 +37,9 @@ Public Class FrmStartup
         End Try
     End Sub
     Public Sub CheckForExistingInstance()
-        If System.Diagnostics.Process.GetProcessesByName(System.Diagnostics.Process.GetCurrentProcess.ProcessName).Length > 1 Then
+        Dim name As String = System.Diagnostics.Process.GetCurrentProcess.ProcessName
+        ' Under Mono every other Mono program is named mono-sgen: its command line names the program.
+        If System.Diagnostics.Process.GetProcessesByName(name).Length > 1 OrElse System.Diagnostics.Process.GetProcessesByName("mono-sgen").Any(Function(p) File.ReadAllText("/proc/" & p.Id & "/cmdline").Split(ChrW(0)).Any(Function(a) Path.GetFileNameWithoutExtension(a) = name)) Then
             End
         End If
 
