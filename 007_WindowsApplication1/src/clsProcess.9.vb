@@ -141,8 +141,10 @@ Partial Friend Class clsProcess
                 prcArr = Process.GetProcesses()
                 For Each prc In prcArr
                     ' The first process named TAMailService* clears the message and ends the
-                    ' search. With an empty process list the message stays empty.
-                    If Not prc.ProcessName.StartsWith("TAMailService") Then
+                    ' search. With an empty process list the message stays empty. A process that
+                    ' ends while the list is read has no name left (Mono reads it late).
+                    Dim prcName As String = "" : Try : prcName = prc.ProcessName : Catch ex As InvalidOperationException : End Try
+                    If Not prcName.StartsWith("TAMailService") Then
                         errdesc = "Mail service is not running"
                     Else
                         errdesc = ""

@@ -18,9 +18,9 @@ Public Class AlertEnv
             ' The catalogs are shared by the parts: load 007's tables and functions anew, once.
             Dim repo = Path.GetFullPath(Path.Combine(AppContext.BaseDirectory, "..", "..", "..", "..", ".."))
             Dim db = Path.Combine(repo, "007_WindowsApplication1", "db")
-            Using p = Process.Start(New ProcessStartInfo("bash", String.Format("""{0}"" start ""Medishopdb={1}"" ""Medishopdb={2}"" ""RPOSTracDB={3}"" ""RPOSTracDB={4}""",
+            Using p = Process.Start(New ProcessStartInfo("bash", String.Format("""{0}"" start ""Medishopdb={1}"" ""Medishopdb={2}"" ""RPOSTracDB={3}"" ""RPOSTracDB={4}"" ""RPOSTracDB={5}""",
                     Path.Combine(repo, "stubs", "SqlServer", "sqlserver.sh"), Path.Combine(db, "Medishopdb.sql"), Path.Combine(db, "Medishopdb.pg.sql"),
-                    Path.Combine(db, "RPOSTracDB.sql"), Path.Combine(repo, "stubs", "Accounts", "Accounts.sql"))) With {.UseShellExecute = False})
+                    Path.Combine(db, "RPOSTracDB.sql"), Path.Combine(db, "RPOSTracDB.pg.sql"), Path.Combine(repo, "stubs", "Accounts", "Accounts.sql"))) With {.UseShellExecute = False})
                 p.WaitForExit()
             End Using
             loaded = True

@@ -79,4 +79,19 @@ Public Class QueueTests
         Assert.Equal("29AAAAA0000A1Z5", AlertEnv.Value("select MCM_GSTIN from med_customer_mast where MCM_CUST_CODE=1"))
         Assert.Equal(2, CInt(AlertEnv.Value("select count(*) from alert_product_notify where apn_status='C' and APN_ALERT_ID=0 and aid in (" & sendAid & "," & recvAid & ")")))
     End Sub
+
+    <Fact>
+    Public Sub TheTracQueuesGstMessageStoresTheGstinsInTheMainMasters()
+        Outlet()
+        Dim trac = CommonVariable.TRAN_SQLCONN
+        AlertEnv.Exec("delete from med_supplier_mast")
+        AlertEnv.Exec("insert into med_supplier_mast (MSUP_CODE, MSUP_NAME) values (5, 'Pharma Dist')")
+        AlertEnv.Give("gst.json", "[{""code"":1,""type"":""C"",""gstin"":""29AAAAA0000A1Z5"",""gststatecode"":""29"",""ccode"":""1""},{""code"":5,""type"":""S"",""gstin"":""29BBBBB1111B1Z5"",""gststatecode"":""29"",""ccode"":""1""}]")
+        trac.ExecuteQry("delete from alert_product_notify", True, Nothing, 30)
+        trac.ExecuteQry("insert into alert_product_notify (apn_message, apn_submit_time, apn_status) values ('<GST><RECEIVECUSTOMERGST/></GST>', getdate(), 'P')", True, Nothing, 30)
+        CommonVariable.clsprs.notify(trac)
+        Assert.Equal("C", trac.GetValueFromTbl("select apn_status from alert_product_notify", True, Nothing, 30))
+        Assert.Equal("29AAAAA0000A1Z5", AlertEnv.Value("select MCM_GSTIN from med_customer_mast where MCM_CUST_CODE=1"))
+        Assert.Equal("29BBBBB1111B1Z5", AlertEnv.Value("select MSUP_GSTIN from med_supplier_mast where MSUP_CODE=5"))
+    End Sub
 End Class
