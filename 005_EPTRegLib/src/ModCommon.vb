@@ -35,10 +35,10 @@ Public Module ModCommon
     Public pixelSize As Single = 4
     Public vbPrinter As Printer
     Public Printers As New PrinterCollection
-    Public grp As Graphics
+    Public grp As PreviewGraphics
     Public bmap As Bitmap
     Public fontAlg As New StringFormat
-    Private previewFont As Font
+    Public fontSetting As Font
     Public fontStyle As FontStyle
     Public timerPrintList As New Timer
     Public printerlist As Object
@@ -56,17 +56,6 @@ Public Module ModCommon
     Public glb_RLE_FilterMenuFontName As String = ""
 
     Private ReadOnly timeLog As New StringBuilder
-
-    ' The font of the preview's text. It is kept sized in the page's units (millimetres), so that text
-    ' comes out at its point size whatever resolution the drawing library assumes for points.
-    Public Property fontSetting As Font
-        Get
-            Return previewFont
-        End Get
-        Set(value As Font)
-            previewFont = If(value Is Nothing OrElse value.Unit = GraphicsUnit.World, value, New Font(value.FontFamily, value.SizeInPoints * 25.4F / 72, value.Style, GraphicsUnit.World))
-        End Set
-    End Property
 
     ' Logs go to the design folder given to connectCn (the temp folder before that).
     Private Function logFile(name As String) As String
@@ -118,15 +107,10 @@ Public Module ModCommon
     End Sub
 
     ' A blank PageWidth x PageHeight pixel page for the preview's current page, with grp drawing
-    ' on it in millimetres (pixelSize pixels each; at 25.4 dpi a font's points come out in millimetres).
+    ' on it in millimetres (pixelSize pixels each).
     Public Function CreateBitMapImage() As Boolean
         bmap = New Bitmap(CInt(PageWidth), CInt(PageHeight))
-        bmap.SetResolution(25.4F, 25.4F)
-        grp = Graphics.FromImage(bmap)
-        grp.Clear(Color.White)
-        grp.PageUnit = GraphicsUnit.Pixel
-        grp.ScaleTransform(pixelSize, pixelSize)
-        grp.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
+        grp = New PreviewGraphics(bmap)
         If pic IsNot Nothing Then pic.SetCurrentPage(bmap)
         Return True
     End Function
@@ -183,3 +167,61 @@ Public Module ModCommon
     End Sub
 
 End Module
+
+' The preview page's drawing surface (grp): the Graphics members ComEPT calls, in millimetres of
+' pixelSize pixels. Under that scale libgdiplus takes a font's points and a picture's pixels for
+' millimetres, and loses underline and strikeout of a font sized in millimetres; so text is drawn
+' unscaled, at its point size in the page's pixels, and a picture drawn without a size keeps its
+' own size, as on the printer.
+Public Class PreviewGraphics
+    Implements IDisposable
+    Private ReadOnly g As Graphics
+
+    Public Sub New(page As Bitmap)
+        g = Graphics.FromImage(page)
+        g.Clear(Color.White)
+        g.PageUnit = GraphicsUnit.Pixel
+        g.ScaleTransform(pixelSize, pixelSize)
+        g.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
+    End Sub
+
+    Private Shared Function PixelFont(font As Font) As Font
+        Return New Font(font.FontFamily, font.SizeInPoints / 72 * 25.4F * pixelSize, font.Style, GraphicsUnit.Pixel)
+    End Function
+
+    Public Function MeasureString(text As String, font As Font) As SizeF
+        Using f = PixelFont(font)
+            Dim size = g.MeasureString(text, f)
+            Return New SizeF(size.Width / pixelSize, size.Height / pixelSize)
+        End Using
+    End Function
+
+    Public Sub DrawString(text As String, font As Font, brush As Brush, x As Single, y As Single, format As StringFormat)
+        Dim state = g.Save()
+        g.ResetTransform()
+        Using f = PixelFont(font)
+            g.DrawString(text, f, brush, x * pixelSize, y * pixelSize, format)
+        End Using
+        g.Restore(state)
+    End Sub
+
+    Public Sub DrawLine(pen As Pen, x1 As Single, y1 As Single, x2 As Single, y2 As Single)
+        g.DrawLine(pen, x1, y1, x2, y2)
+    End Sub
+
+    Public Sub DrawRectangle(pen As Pen, x As Single, y As Single, width As Single, height As Single)
+        g.DrawRectangle(pen, x, y, width, height)
+    End Sub
+
+    Public Sub DrawImage(picture As Image, rect As Rectangle)
+        g.DrawImage(picture, rect)
+    End Sub
+
+    Public Sub DrawImage(picture As Image, x As Single, y As Single)
+        g.DrawImage(picture, x, y, picture.Width / picture.HorizontalResolution * 25.4F, picture.Height / picture.VerticalResolution * 25.4F)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        g.Dispose()
+    End Sub
+End Class

@@ -93,6 +93,48 @@ Public Class PrintTests
         Assert.Equal(2, System.Text.RegularExpressions.Regex.Matches(content, "/Type\s*/Page[^s]").Count)
     End Sub
 
+    ' Preview (and the PDF made of its pages) draws a watermark at its point size and a barcode picture
+    ' at its own size, as Print does: (watermark height, barcode width) in millimetres.
+    <Fact>
+    Public Sub PreviewAndPdfDrawTheWatermarkAndABarcodePictureAtThePrintedSize()
+        Dim bars = Path.Combine(Root, "bars.png")
+        Using bmp As New Bitmap(300, 80), g = Graphics.FromImage(bmp)
+            g.Clear(Color.Black)
+            bmp.Save(bars, Imaging.ImageFormat.Png)
+        End Using
+        Dim sizes As New List(Of SizeF)
+        For Each pdf In {0, 1}
+            Dim ept = NewEPT()
+            Dim before = PrinterFiles("EPT Printer").Length
+            Assert.True(ept.setPrintName("EPT Printer"))
+            Assert.True(ept.setPaperSize("1", 7, "INV", "Invoice", Print, 210, 297, pdf, 1, 0, 0))
+            ept.WriteWaterMark(1, 1, True, "HHH", "DejaVu Sans", 20, "0", 0, 0, 0, 0)
+            ept.writeBarcode(10, 200, False, "X", "", 0, False, 0, bars)
+            ept.endDoc()
+            Dim page = If(pdf = 1, ModCommon.bmap, New Bitmap(PrinterFiles("EPT Printer").OrderBy(Function(f) f).Skip(before).First()))
+            Dim pxPerMm = page.Width / If(pdf = 1, 212, 210)
+            Dim wm = Ink(page, 0, CInt(190 * pxPerMm)), bc = Ink(page, CInt(195 * pxPerMm), page.Height)
+            sizes.Add(New SizeF(wm.Height / pxPerMm, bc.Width / pxPerMm))
+            ept.closeComEPT()
+        Next
+        Assert.InRange(sizes(1).Width, sizes(0).Width * 0.9, sizes(0).Width * 1.1)
+        Assert.InRange(sizes(0).Height, 79.4 - 1, 79.4 + 1)
+        Assert.InRange(sizes(1).Height, 79.4 - 1, 79.4 + 1)
+    End Sub
+
+    ' The bounds of the dark pixels between rows top and bottom.
+    Private Shared Function Ink(page As Bitmap, top As Integer, bottom As Integer) As Rectangle
+        Dim x0 = page.Width, y0 = bottom, x1 = -1, y1 = -1
+        For y = top To bottom - 1 Step 1
+            For x = 0 To page.Width - 1 Step 1
+                If page.GetPixel(x, y).GetBrightness() < 0.5 Then
+                    x0 = Math.Min(x0, x) : x1 = Math.Max(x1, x) : y0 = Math.Min(y0, y) : y1 = Math.Max(y1, y)
+                End If
+            Next
+        Next
+        Return Rectangle.FromLTRB(x0, y0, x1 + 1, y1 + 1)
+    End Function
+
     <Fact>
     Public Sub PreviewPageIsTheSizeGivenPlusTwoInPixelSizeUnits()
         Dim ept = NewEPT()
