@@ -224,7 +224,7 @@ Public Class frmDashboard
                 ' A null or negative mrf_width counts as 10, 0 stays 0, and the result is
                 ' multiplied by 10. A stored 12 gives 120 pixels and a null gives 100. If no field
                 ' row matches the column title, the width is 0.
-                col.Width = Convert.ToInt32(GetValueFromTbl_Int("select (case when isnull(mrf_width,10)=0 then 0 when isnull(mrf_width,10) < 0 then 10 else mrf_width end) * 10 mrf_width from med_report_field where mrf_report_id = " & m_RptId & " and mrf_title = '" & Replace(col.Key, "'", "''") & "'"))
+                col.Width = Convert.ToInt32(GetValueFromTbl_Int("select (case when isnull(mrf_width,10)=0 then 0 when isnull(mrf_width,10) < 0 then 10 else isnull(mrf_width,10) end) * 10 mrf_width from med_report_field where mrf_report_id = " & m_RptId & " and mrf_title = '" & Replace(col.Key, "'", "''") & "'"))
                 If GetValueFromTblValue("select isnull(mrf_total,0) mrf_total from med_report_field where mrf_report_id = " & m_RptId & " and mrf_title = '" & Replace(col.Key, "'", "''") & "'") = True Then
                     ' Any summary already under this key is removed first, so rebinding the grid
                     ' leaves each totalled column with exactly one sum.
@@ -415,10 +415,10 @@ Public Class frmDashboard
         Try
             fs = New FileStream("" & AppPath & "\Resources\Dashboard\Data\myGraph.xml", FileMode.Create, FileAccess.Write)
             Dim sw As New StreamWriter(fs)
-            sw.WriteLine("<graph Caption = '" + GraphCaption + "' PYAxisName='" + pyAxis + "'")
+            sw.WriteLine("<graph Caption = '" + System.Security.SecurityElement.Escape(GraphCaption) + "' PYAxisName='" + System.Security.SecurityElement.Escape(pyAxis) + "'")
             ' The secondary axis name is written only when a z column was found.
             If ThirdPos <> 0 Then
-                sw.Write(" SYAxisName='" + pZAxis + "' ")
+                sw.Write(" SYAxisName='" + System.Security.SecurityElement.Escape(pZAxis) + "' ")
             End If
             ' Line charts show point values with 4 decimals. The other types hide values and use 2
             ' decimals.
@@ -440,20 +440,20 @@ Public Class frmDashboard
                     If ChartType = 2 Then
                         For i = 0 To (dsRep.Tables(0).Rows.Count - 1)
                             RandomColor = RandomQBColor()
-                            sw.WriteLine("<set name = '" + dsRep.Tables(0).Rows(i).Item(FirstPos).ToString + "' value='" & dsRep.Tables(0).Rows(i).Item(SecondPos - 1) & "' Color = '" & RandomColor.ToString & "'/>")
+                            sw.WriteLine("<set name = '" + System.Security.SecurityElement.Escape(dsRep.Tables(0).Rows(i).Item(FirstPos).ToString) + "' value='" & dsRep.Tables(0).Rows(i).Item(SecondPos - 1) & "' Color = '" & RandomColor.ToString & "'/>")
                         Next
 
 
                     Else
                         sw.WriteLine("   <categories>")
                         For i = 0 To (dsRep.Tables(0).Rows.Count - 1)
-                            sw.WriteLine("      <category name='" + dsRep.Tables(0).Rows(i).Item(FirstPos).ToString + "' HoverText = '" + dsRep.Tables(0).Rows(i).Item(FirstPos).ToString + "' />")
+                            sw.WriteLine("      <category name='" + System.Security.SecurityElement.Escape(dsRep.Tables(0).Rows(i).Item(FirstPos).ToString) + "' HoverText = '" + System.Security.SecurityElement.Escape(dsRep.Tables(0).Rows(i).Item(FirstPos).ToString) + "' />")
                         Next
                         sw.WriteLine("   </categories>")
 
                         SecondPos -= 1
 
-                        sw.WriteLine("    <dataset seriesname='" + pyAxis + "' showValues='0' color='3AC677' parentYAxis='P' numberPrefix=''>")
+                        sw.WriteLine("    <dataset seriesname='" + System.Security.SecurityElement.Escape(pyAxis) + "' showValues='0' color='3AC677' parentYAxis='P' numberPrefix=''>")
 
                         For i = 0 To (dsRep.Tables(0).Rows.Count - 1)
                             sw.WriteLine("<set value='" + dsRep.Tables(0).Rows(i).Item(SecondPos).ToString + "' />")
@@ -465,7 +465,7 @@ Public Class frmDashboard
                         If ThirdPos <> 0 Then
                             ThirdPos -= 1
 
-                            sw.WriteLine("   <dataset seriesname='" + pZAxis + "' showValues='0' color='CC6600' anchorBorderColor='024769' parentYAxis='S' lineThickness='4'>")
+                            sw.WriteLine("   <dataset seriesname='" + System.Security.SecurityElement.Escape(pZAxis) + "' showValues='0' color='CC6600' anchorBorderColor='024769' parentYAxis='S' lineThickness='4'>")
 
                             For i = 0 To (dsRep.Tables(0).Rows.Count - 1)
                                 sw.WriteLine("<set value='" + dsRep.Tables(0).Rows(i).Item(ThirdPos).ToString + "' />")
@@ -580,6 +580,7 @@ Public Class frmDashboard
         'Get The Details Of Particular Report
         Try
             rDr = Con.GetDataTable("Select top 1 mrb_id from med_report_base where mrb_show_dash = " & m_DashId & "", Nothing)
+            m_RptId = 0
             For Each rRow In rDr.Rows
                 m_RptId = rRow(0)
             Next

@@ -68,6 +68,24 @@ Public Class DashboardTests
         Assert.True(f.IsDisposed)
     End Sub
 
+    ' A field stored without a width gets 100 pixels; an apostrophe or an ampersand in the title or
+    ' an item stays text in the chart data.
+    <Fact>
+    Public Sub NullWidthAndApostropheOrAmpersandInTheChartTexts()
+        Assert.True(SupportHelping.Con.ExecuteQry("update med_report_field set mrf_width = null where mrf_report_id = 1 and mrf_title = 'Qty' update med_dash_query set mdq_title = 'Tom''s & Top' where mdq_no = 1 update med_sales set ms_item = 'Baby''s Syrup' where ms_item = 'Cough Syrup'"))
+        Try
+            Click(f, "1")
+            Assert.Equal(100, Grid(f).DisplayLayout.Bands(0).Columns("Qty").Width)
+            Dim x As New XmlDocument()
+            x.LoadXml(ChartFile(Path.Combine("Data", "myGraph.xml")))
+            Assert.Equal("Tom's & Top", x.DocumentElement.GetAttribute("Caption"))
+            Assert.Equal({"Amoxicillin", "Paracetamol", "Baby's Syrup"}, x.SelectNodes("/graph/categories/category").Cast(Of XmlElement).Select(Function(c) c.GetAttribute("HoverText")))
+            Assert.Empty(Boxes)
+        Finally
+            SupportHelping.Con.ExecuteQry("update med_report_field set mrf_width = 8 where mrf_report_id = 1 and mrf_title = 'Qty' update med_dash_query set mdq_title = 'Top Sellers' where mdq_no = 1 update med_sales set ms_item = 'Cough Syrup' where ms_item = 'Baby''s Syrup'")
+        End Try
+    End Sub
+
     ' Top n (dashboard 1) or no limit (2); a where with the date filter (1, 2) or the filter alone,
     ' which is then left out (4: the June 2025 sale counts); Desc (mrb_asc_desc 0) or Asc (1).
     <Theory>
