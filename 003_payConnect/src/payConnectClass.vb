@@ -19,9 +19,10 @@ Public Class payConnectClass
         Dim jsonObject As JObject = JObject.Parse(jsonIp)
         Dim ProductName As String = CStr(jsonObject.SelectToken("ProductName"))
         Dim IntegrationType As String = CStr(jsonObject.SelectToken("IntegrationType"))
-        Dim regkey As RegistryKey = Registry.CurrentUser.OpenSubKey("Software\Evvevo", True)
+        Dim regkey As RegistryKey = Registry.CurrentUser.OpenSubKey("Software\Evvevo")
+        If regkey Is Nothing Then Return ("{""status"":""failed"",""message"":""Invalid Operation""}")
 
-        Dim productPath As String
+        Dim productPath As String = Nothing
 
         ' The product name picks which registry value holds the install folder; RPOS6 and RPOS6.5
         ' share one.
@@ -32,6 +33,9 @@ Public Class payConnectClass
         ElseIf ProductName = "DE" Or ProductName = "DE6" Then
             productPath = CStr(regkey.GetValue("DEPATH"))
         End If
+        regkey.Close()
+        ' An unlisted product, or one whose folder value is missing, gets the failure reply.
+        If productPath Is Nothing Then Return ("{""status"":""failed"",""message"":""Invalid Operation""}")
 
         ' IntegrationType names the INI section whose DllClass value is the ProgID to create.
         classPath = readIniValue(productPath & "\Binn\PayConnect\dllConfig.ini", IntegrationType, "DllClass")
