@@ -10,18 +10,19 @@ Module ModConnection
     ''' </summary>
     Function GetSqlDate() As Date
         Try
-            Dim sqlconn As Object, sqlcmd As SqlClient.SqlCommand
-            sqlconn = New SqlClient.SqlConnection(common_connection.getConnectionString("medishopdb", "VB.NET"))
-            sqlconn.Open()
-            sqlcmd = New SqlClient.SqlCommand("usp_GetStoreDate", sqlconn)
-            sqlcmd.CommandType = CommandType.StoredProcedure
-            sqlcmd.Parameters.Add("@GetDate", SqlDbType.DateTime)
-            sqlcmd.Parameters("@GetDate").Direction = ParameterDirection.Output
-            sqlcmd.ExecuteNonQuery()
-            ' Only the date part of the store's date is kept, and the connection is closed
-            ' once the value has been read.
-            GetSqlDate = CDate(sqlcmd.Parameters("@GetDate").Value.ToString).Date
-            sqlconn.Close()
+            Dim sqlcmd As SqlClient.SqlCommand
+            Using sqlconn As New SqlClient.SqlConnection(common_connection.getConnectionString("medishopdb", "VB.NET"))
+                sqlconn.Open()
+                sqlcmd = New SqlClient.SqlCommand("usp_GetStoreDate", sqlconn)
+                sqlcmd.CommandType = CommandType.StoredProcedure
+                sqlcmd.Parameters.Add("@GetDate", SqlDbType.DateTime)
+                sqlcmd.Parameters("@GetDate").Direction = ParameterDirection.Output
+                sqlcmd.ExecuteNonQuery()
+                ' Only the date part of the store's date is kept, and the connection is closed
+                ' once the value has been read, or when a step fails.
+                GetSqlDate = CDate(sqlcmd.Parameters("@GetDate").Value.ToString).Date
+                sqlconn.Close()
+            End Using
         Catch ex As Exception
             MsgBox(ex.Message.ToString)
         End Try

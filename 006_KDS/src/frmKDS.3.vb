@@ -28,7 +28,7 @@ Partial Public Class frmKDS
                 ' gives "1:2:5". Hours above 99 do not fit varchar(2).
                 SQL = "select distinct mkh_kot_no Ref_No,Mtm_Table_Name Table_Name,mkh_kitchen_note Kitchen_Note,isnull(mkh_Track_status,1) Track_Status_Code,convert(varchar(2),datediff(hh,med_kot_hdr.ts,GETDATE()))+':'+convert(varchar(2),(((datediff(s,med_kot_hdr.ts,GETDATE())%(86400))%3600)/60))+':'+convert(varchar(2),(((datediff(s,med_kot_hdr.ts,GETDATE())%(86400))%3600)%60))  KOTAGE ,med_kot_hdr.ts Bill_Time,Stew.REM_EMP_USERID Steward,isnull(wait.REM_EMP_USERID,'') Waiter_Name,med_kot_hdr.tsid hdrTSID,mkh_orderRef_no OrderNO,case when mkg_kot_count = 1 then 'NEW ORDER' else 'RUNNING ORDER' end RunningOrder,isnull(mkh_status,'') Status " & _
                    " from med_kot_hdr inner join med_kot_dtl  on mkd_date = mkh_date and mkd_stew_id=mkh_stew_id and mkd_kot_no=mkh_kot_no inner join med_Kot_Group on mkg_OrderRef_No =mkh_orderRef_no and mkh_date =mkg_date inner join Med_Table_Mast  on mkh_table_no =Mtm_Table_id" & _
-                   " inner join RSM_EMPLOYEE_MASTER Stew on Stew.REM_EMP_ID = mkh_stew_id left outer join RSM_EMPLOYEE_MASTER wait on wait.REM_EMP_ID = mkh_waiter_no and mkd_kot_no=mkh_kot_no where  mkh_date = '" & BusinessDate & "'" & _
+                   " inner join RSM_EMPLOYEE_MASTER Stew on Stew.REM_EMP_ID = mkh_stew_id left outer join RSM_EMPLOYEE_MASTER wait on wait.REM_EMP_ID = mkh_waiter_no and mkd_kot_no=mkh_kot_no where  mkh_date = '" & Format(BusinessDate, "yyyyMMdd") & "'" & _
                    " and mkh_bill_no=0  and mkh_kot_no in (" & Total_KOTNUM & ") order by med_kot_hdr.ts"
             Else 'Bill data
                 ' Order type 1 is left out here, so bills of that type never show in bill mode.
@@ -42,7 +42,7 @@ Partial Public Class frmKDS
             If lblOrderTypeCode.Text = 1 Then
 
                 SQL = "select mkd_qty qty,mkd_modifier Modifier,mkd_modifier_desc ModifierDesc,isnull(mkh_Kot_modified,'') Modified,mkd_status ItemStatus,mkd_kot_no Ref_No, mih_item_name Item_Name,mkd_item_remarks Remarks,med_kot_Dtl.tsid TSID,isnull(mkd_track_status,1) Detail_Track_Status,case when mkd_order_serve = 1 then 'First Serve' else case when  mkd_order_serve = 2 then 'Second Serve' else '' end end OrderOfServe,mkd_order_serve from med_kot_dtl " & _
-                " inner join med_kot_hdr on mkd_date=mkh_date and mkd_stew_id=mkh_stew_id and mkd_kot_no=mkh_kot_no inner join med_item_hdr on mkd_item_code = MIH_ITEM_CODE where  mkh_date = '" & BusinessDate & "' " & CatFilter & _
+                " inner join med_kot_hdr on mkd_date=mkh_date and mkd_stew_id=mkh_stew_id and mkd_kot_no=mkh_kot_no inner join med_item_hdr on mkd_item_code = MIH_ITEM_CODE where  mkh_date = '" & Format(BusinessDate, "yyyyMMdd") & "' " & CatFilter & _
                 " order by mkd_order_serve,med_kot_dtl.tsid"
             Else
                 SQL = "select mbd_bill_no Ref_no,mbd_item_qty qty,mbd_modifier Modifier,Mbd_Modifier_Desc ModifierDesc,mih_item_name Item_Name,mbd_item_remarks Remarks,tsid TSID,'' OrderOfServe,0 Detail_Track_Status " & _
@@ -61,7 +61,7 @@ Partial Public Class frmKDS
                         If MobileUser = True Then
                             ' ComboBox_SelectionChangeCommitted reads the KOT number back out of
                             ' this text. It takes the part after "/" for mobile users and the part
-                            ' after the first space otherwise. Changing this format breaks the
+                            ' after the last space otherwise. Changing this format breaks the
                             ' status update.
                             .Rows(0).Cells(0).Value = row.Field(Of String)("Table_Name") & "  " & CStr(row.Field(Of Integer)("OrderNO")) & "/" & CStr(row.Field(Of Integer)("Ref_No"))
                         Else
@@ -254,7 +254,7 @@ Partial Public Class frmKDS
             If MobileUser = True Then
                 KOTNO = Mid(KOTNO, InStr(1, KOTNO, "/") + 1, Len(KOTNO))
             Else
-                KOTNO = Val(Trim(Mid(KOTNO, InStr(1, KOTNO, " ") + 1, Len(KOTNO))))
+                KOTNO = Val(Trim(Mid(KOTNO, InStrRev(KOTNO, " ") + 1, Len(KOTNO))))
             End If
             ' Setting an item to PROCESS sets the whole order to 2 and skips the recount.
             If grid(GridVal).Rows(ItemRowNo).Cells(2).Value = "PROCESS" Then
@@ -263,19 +263,19 @@ Partial Public Class frmKDS
             Else
 
                 'Checking Status Process
-                If Val(Con.GetValueFromTbl("select count(*) from med_kot_dtl where mkd_date= '" & BusinessDate & "' and mkd_kot_no = " & KOTNO & " and isnull(mkd_track_status,1) <> 1 and mkd_status <> 'C' and mkd_qty <> 0 and mkd_modifier = 0", True, Nothing, 30)) = 0 Then
+                If Val(Con.GetValueFromTbl("select count(*) from med_kot_dtl where mkd_date= '" & Format(BusinessDate, "yyyyMMdd") & "' and mkd_kot_no = " & KOTNO & " and isnull(mkd_track_status,1) <> 1 and mkd_status <> 'C' and mkd_qty <> 0 and mkd_modifier = 0", True, Nothing, 30)) = 0 Then
                     ProcFlag = True
                     Delivered = False
                     ReadyFlag = False
                 Else
-                    If Val(Con.GetValueFromTbl("select count(*) from med_kot_dtl where mkd_date= '" & BusinessDate & "' and mkd_kot_no = " & KOTNO & " and isnull(mkd_track_status,1) = 1 and mkd_status <> 'C' and mkd_qty <> 0 and mkd_modifier = 0", True, Nothing, 30)) > 0 Then
+                    If Val(Con.GetValueFromTbl("select count(*) from med_kot_dtl where mkd_date= '" & Format(BusinessDate, "yyyyMMdd") & "' and mkd_kot_no = " & KOTNO & " and isnull(mkd_track_status,1) = 1 and mkd_status <> 'C' and mkd_qty <> 0 and mkd_modifier = 0", True, Nothing, 30)) > 0 Then
                         NewOrderFlag = True
                         ProcFlag = False
                     End If
                 End If
                 'Checking Status Delivered
                 If ProcFlag = False And NewOrderFlag = False Then
-                    If Val(Con.GetValueFromTbl("select count(*) from med_kot_dtl where mkd_date= '" & BusinessDate & "' and mkd_kot_no = " & KOTNO & " and isnull(mkd_track_status,1) <> 3 and mkd_status <> 'C' and mkd_qty <> 0 and mkd_modifier = 0", True, Nothing, 30)) = 0 Then
+                    If Val(Con.GetValueFromTbl("select count(*) from med_kot_dtl where mkd_date= '" & Format(BusinessDate, "yyyyMMdd") & "' and mkd_kot_no = " & KOTNO & " and isnull(mkd_track_status,1) <> 3 and mkd_status <> 'C' and mkd_qty <> 0 and mkd_modifier = 0", True, Nothing, 30)) = 0 Then
                         Delivered = True
                         ReadyFlag = False
                     Else
@@ -283,7 +283,7 @@ Partial Public Class frmKDS
                     End If
                     'Checking Status Ready
                     If Delivered = False Then
-                        If Val(Con.GetValueFromTbl("select count(*) from med_kot_dtl where mkd_date= '" & BusinessDate & "' and mkd_kot_no = " & KOTNO & " and isnull(mkd_track_status,1) <> 4 and mkd_status <> 'C' and mkd_qty <> 0 and mkd_modifier = 0", True, Nothing, 30)) = 0 Then
+                        If Val(Con.GetValueFromTbl("select count(*) from med_kot_dtl where mkd_date= '" & Format(BusinessDate, "yyyyMMdd") & "' and mkd_kot_no = " & KOTNO & " and isnull(mkd_track_status,1) <> 4 and mkd_status <> 'C' and mkd_qty <> 0 and mkd_modifier = 0", True, Nothing, 30)) = 0 Then
                             ReadyFlag = True
                         Else
                             ReadyFlag = False
@@ -297,7 +297,8 @@ Partial Public Class frmKDS
                 If NewOrderFlag = True And ProcFlag = False Then
                     Call UpdateData(gridFooter(GridVal).Rows(0).Cells(2).Value, 2, True, False)
                 ElseIf ProcFlag = False And Delivered = False And ReadyFlag = False And BillClose = False Then
-                    Call UpdateData(gridFooter(GridVal).Rows(0).Cells(2).Value, 3, True, False)
+                    ' Mixed statuses: the order stays in process (2) while a line is short of ready, else it is ready (3).
+                    Call UpdateData(gridFooter(GridVal).Rows(0).Cells(2).Value, IIf(Val(Con.GetValueFromTbl("select count(*) from med_kot_dtl where mkd_date= '" & Format(BusinessDate, "yyyyMMdd") & "' and mkd_kot_no = " & KOTNO & " and isnull(mkd_track_status,1) not in (3,4) and mkd_status <> 'C' and mkd_qty <> 0 and mkd_modifier = 0", True, Nothing, 30)) = 0, 3, 2), True, False)
 
                 End If
                 ' The view is refreshed only when the order is ready or every row shows DELIVERED.

@@ -25,6 +25,7 @@ Partial Public Class frmKDS
                     'Remove an existing event-handler. Good Coding!
                     RemoveHandler combo.SelectionChangeCommitted, AddressOf ComboBox_SelectionChangeCommitted
                     AddHandler combo.SelectionChangeCommitted, AddressOf ComboBox_SelectionChangeCommitted
+                    RemoveHandler combo.Enter, AddressOf ComboBox_OnEnter
                     AddHandler combo.Enter, AddressOf ComboBox_OnEnter 'Adding Enter event handler, when ever dropdown gets get into focus
                     ' The grid's Tag travels with the combo, so the handler can tell which grid
                     ' raised the change.
@@ -49,6 +50,7 @@ Partial Public Class frmKDS
                     'Remove an existing event-handler. Good Coding!
                     RemoveHandler combo.SelectionChangeCommitted, AddressOf ComboBoxFooter_SelectionChangeCommitted
                     AddHandler combo.SelectionChangeCommitted, AddressOf ComboBoxFooter_SelectionChangeCommitted
+                    RemoveHandler combo.Enter, AddressOf ComboBoxFooter_OnEnter
                     AddHandler combo.Enter, AddressOf ComboBoxFooter_OnEnter 'Adding Enter event handler, when ever dropdown gets get into focus
                     combo.Tag = Selectedgrid.Tag
                 End If
@@ -177,7 +179,7 @@ Partial Public Class frmKDS
                 ' header mode drops 4 and above. Total_KOTNUM must be a non-empty comma list,
                 ' because an empty "in ()" makes the query fail, and that failure is only logged.
                 ' CatFilter is pasted in as is, so it must be empty or start with "and".
-                SQL = "select sum(mkd_qty) qty, mih_item_name Item_Name," & IIf(ItemwiseKDS = True, "isnull(mkd_track_status, 1) ", "isnull(mkh_Track_status, 1) ") & " Detail_Track_Status,mkd_item_code ItemCode from med_kot_dtl  inner join med_kot_hdr on mkd_date=mkh_date and mkd_stew_id=mkh_stew_id and mkd_kot_no=mkh_kot_no inner join med_item_hdr on mkd_item_code = MIH_ITEM_CODE where  mkh_date = '" & BusinessDate & "'and mkh_bill_no=0 " & CatFilter & "  and " & IIf(ItemwiseKDS = True, "isnull(mkd_track_status, 1) <> 4", "isnull(mkh_Track_status, 1) < 4") & " and isnull(mkh_status,'') <> 'C' and mkd_status<> 'C' and mkd_qty <> 0 and mkd_modifier = 0 and mkh_kot_no in (" & Total_KOTNUM & ") group by " & IIf(ItemwiseKDS = True, "isnull(mkd_track_status, 1) ", "isnull(mkh_Track_status, 1) ") & ",mih_item_name,mkd_item_code"
+                SQL = "select sum(mkd_qty) qty, mih_item_name Item_Name," & IIf(ItemwiseKDS = True, "isnull(mkd_track_status, 1) ", "isnull(mkh_Track_status, 1) ") & " Detail_Track_Status,mkd_item_code ItemCode from med_kot_dtl  inner join med_kot_hdr on mkd_date=mkh_date and mkd_stew_id=mkh_stew_id and mkd_kot_no=mkh_kot_no inner join med_item_hdr on mkd_item_code = MIH_ITEM_CODE where  mkh_date = '" & Format(BusinessDate, "yyyyMMdd") & "'and mkh_bill_no=0 " & CatFilter & "  and " & IIf(ItemwiseKDS = True, "isnull(mkd_track_status, 1) <> 4", "isnull(mkh_Track_status, 1) < 4") & " and isnull(mkh_status,'') <> 'C' and mkd_status<> 'C' and mkd_qty <> 0 and mkd_modifier = 0 and mkh_kot_no in (" & Total_KOTNUM & ") group by " & IIf(ItemwiseKDS = True, "isnull(mkd_track_status, 1) ", "isnull(mkh_Track_status, 1) ") & ",mih_item_name,mkd_item_code"
             Else 'FOR TAKE AWAY
                 ' Here Total_KOTNUM holds bill numbers. Only bills whose track row is still open
                 ' (mts_closed = 0) are listed.
@@ -295,8 +297,8 @@ Partial Public Class frmKDS
                     ' The header update must run before the detail update below. Its join picks
                     ' only lines still at track status 1, so once the details move to 2 it would
                     ' match nothing and the ticket header would stay at its old status.
-                    ModConnection.Con.ExecuteQry("update med_kot_hdr set mkh_track_status = 2 from med_kot_dtl inner join med_kot_hdr on mkd_date=mkh_date and mkd_stew_id=mkh_stew_id and mkd_kot_no=mkh_kot_no" & " where mkd_date = '" & BusinessDate & "' and mkd_item_code = " & DataGridNew.Rows.Item(e.RowIndex).Cells(3).Value & " and isnull(mkd_track_status,1) = 1 and mkh_bill_no = 0 and mkd_kot_no in (" & Total_KOTNUM & ") ", True, Nothing, 30)
-                    ModConnection.Con.ExecuteQry("update med_kot_dtl set mkd_track_status = 2 from med_kot_dtl" & " where mkd_date = '" & BusinessDate & "' and mkd_item_code = " & DataGridNew.Rows.Item(e.RowIndex).Cells(3).Value & " and isnull(mkd_track_status,1) = 1 and mkd_kot_no in (" & Total_KOTNUM & ") ", True, Nothing, 30)
+                    ModConnection.Con.ExecuteQry("update med_kot_hdr set mkh_track_status = 2 from med_kot_dtl inner join med_kot_hdr on mkd_date=mkh_date and mkd_stew_id=mkh_stew_id and mkd_kot_no=mkh_kot_no" & " where mkd_date = '" & Format(BusinessDate, "yyyyMMdd") & "' and mkd_item_code = " & DataGridNew.Rows.Item(e.RowIndex).Cells(3).Value & " and isnull(mkd_track_status,1) = 1 and mkh_bill_no = 0 and mkd_kot_no in (" & Total_KOTNUM & ") ", True, Nothing, 30)
+                    ModConnection.Con.ExecuteQry("update med_kot_dtl set mkd_track_status = 2 from med_kot_dtl" & " where mkd_date = '" & Format(BusinessDate, "yyyyMMdd") & "' and mkd_item_code = " & DataGridNew.Rows.Item(e.RowIndex).Cells(3).Value & " and isnull(mkd_track_status,1) = 1 and mkd_kot_no in (" & Total_KOTNUM & ") ", True, Nothing, 30)
                     ' The grids are rebuilt from the database so all three lists show the new
                     ' stage.
                     LoadData()
@@ -315,22 +317,22 @@ Partial Public Class frmKDS
                     ' The ticket numbers are read before the details move on, because this filter
                     ' looks for track status 2. After the next update those lines are 3 and the
                     ' list would come back empty.
-                    Dim KOTNOTable As DataTable = ModConnection.Con.GetDataTable("select mkh_kot_no KOTNO from med_kot_dtl inner join med_kot_hdr on mkd_date=mkh_date and mkd_stew_id=mkh_stew_id and mkd_kot_no=mkh_kot_no" & " where mkd_date = '" & BusinessDate & "' and mkd_item_code = " & DataGridProcess.Rows.Item(e.RowIndex).Cells(3).Value & " and isnull(mkd_track_status,1) = 2 and mkh_bill_no = 0 and mkh_kot_no in (" & Total_KOTNUM & ") ", Nothing)
+                    Dim KOTNOTable As DataTable = ModConnection.Con.GetDataTable("select mkh_kot_no KOTNO from med_kot_dtl inner join med_kot_hdr on mkd_date=mkh_date and mkd_stew_id=mkh_stew_id and mkd_kot_no=mkh_kot_no" & " where mkd_date = '" & Format(BusinessDate, "yyyyMMdd") & "' and mkd_item_code = " & DataGridProcess.Rows.Item(e.RowIndex).Cells(3).Value & " and isnull(mkd_track_status,1) = 2 and mkh_bill_no = 0 and mkh_kot_no in (" & Total_KOTNUM & ") ", Nothing)
                     ' Only lines still at 2 move to ready, so lines another screen has already
                     ' advanced are left alone.
-                    ModConnection.Con.ExecuteQry("update med_kot_dtl set mkd_track_status = 3 from med_kot_dtl " & " where mkd_date = '" & BusinessDate & "' and mkd_item_code = " & DataGridProcess.Rows.Item(e.RowIndex).Cells(3).Value & " and isnull(mkd_track_status,1) = 2 and mkd_kot_no in (" & Total_KOTNUM & ") ", True, Nothing, 30)
+                    ModConnection.Con.ExecuteQry("update med_kot_dtl set mkd_track_status = 3 from med_kot_dtl " & " where mkd_date = '" & Format(BusinessDate, "yyyyMMdd") & "' and mkd_item_code = " & DataGridProcess.Rows.Item(e.RowIndex).Cells(3).Value & " and isnull(mkd_track_status,1) = 2 and mkd_kot_no in (" & Total_KOTNUM & ") ", True, Nothing, 30)
 
                     For Each dr As DataRow In KOTNOTable.Rows
                         ' A ticket header goes to ready (3) only when none of its live lines
                         ' remain below that stage. Cancelled lines, zero quantities and modifiers
                         ' are not counted.
-                        If Val(ModConnection.Con.GetValueFromTbl("select count(*) from med_kot_dtl where mkd_date= '" & BusinessDate & "' and mkd_kot_no = " & dr.Field(Of Integer)("KOTNO") & " and isnull(mkd_track_status,1) <> 3 and mkd_status <> 'C' and mkd_qty <> 0 and mkd_modifier = 0", True, Nothing, 30)) = 0 Then
-                            ModConnection.Con.ExecuteQry("update med_kot_hdr set mkh_track_status = 3 where mkh_date= '" & BusinessDate & "' and mkh_kot_no = " & dr.Field(Of Integer)("KOTNO") & " ", True, Nothing, 30)
+                        If Val(ModConnection.Con.GetValueFromTbl("select count(*) from med_kot_dtl where mkd_date= '" & Format(BusinessDate, "yyyyMMdd") & "' and mkd_kot_no = " & dr.Field(Of Integer)("KOTNO") & " and isnull(mkd_track_status,1) <> 3 and mkd_status <> 'C' and mkd_qty <> 0 and mkd_modifier = 0", True, Nothing, 30)) = 0 Then
+                            ModConnection.Con.ExecuteQry("update med_kot_hdr set mkh_track_status = 3 where mkh_date= '" & Format(BusinessDate, "yyyyMMdd") & "' and mkh_kot_no = " & dr.Field(Of Integer)("KOTNO") & " ", True, Nothing, 30)
                         Else
                             ' If some lines are already delivered (4), the ticket still counts as
                             ' ready as long as every other live line is at 3.
-                            If Val(ModConnection.Con.GetValueFromTbl("select count(*) from med_kot_dtl where mkd_date= '" & BusinessDate & "' and mkd_kot_no = " & dr.Field(Of Integer)("KOTNO") & " and isnull(mkd_track_status,1) not in (3,4) and mkd_status <> 'C' and mkd_qty <> 0 and mkd_modifier = 0", True, Nothing, 30)) = 0 Then
-                                ModConnection.Con.ExecuteQry("update med_kot_hdr set mkh_track_status = 3 where mkh_date= '" & BusinessDate & "' and mkh_kot_no = " & dr.Field(Of Integer)("KOTNO") & " ", True, Nothing, 30)
+                            If Val(ModConnection.Con.GetValueFromTbl("select count(*) from med_kot_dtl where mkd_date= '" & Format(BusinessDate, "yyyyMMdd") & "' and mkd_kot_no = " & dr.Field(Of Integer)("KOTNO") & " and isnull(mkd_track_status,1) not in (3,4) and mkd_status <> 'C' and mkd_qty <> 0 and mkd_modifier = 0", True, Nothing, 30)) = 0 Then
+                                ModConnection.Con.ExecuteQry("update med_kot_hdr set mkh_track_status = 3 where mkh_date= '" & Format(BusinessDate, "yyyyMMdd") & "' and mkh_kot_no = " & dr.Field(Of Integer)("KOTNO") & " ", True, Nothing, 30)
                             End If
                         End If
                     Next

@@ -30,13 +30,13 @@ Partial Public Class frmKDS
                 If DataGridReady.Rows(e.RowIndex).Cells(3).Value <> 0 Then
                     ' The KOT numbers are read before the update below, because once the lines
                     ' move from status 3 to 4 this query would no longer find them.
-                    dtStatus = Con.GetDataTable("select mkh_kot_no KOTNO from med_kot_dtl inner join med_kot_hdr on mkd_date=mkh_date and mkd_stew_id=mkh_stew_id and mkd_kot_no=mkh_kot_no where mkd_date = '" & BusinessDate & "' and mkd_item_code = " & DataGridReady.Rows(e.RowIndex).Cells(3).Value & " and isnull(mkd_track_status,1) = 3 and mkh_bill_no = 0 and mkh_kot_no in (" & Total_KOTNUM & ")", Nothing)
-                    Con.ExecuteQry("update med_kot_dtl set mkd_track_status = 4 from med_kot_dtl where mkd_date = '" & BusinessDate & "' and mkd_item_code = " & DataGridReady.Rows(e.RowIndex).Cells(3).Value & " and isnull(mkd_track_status,1) = 3 and mkd_kot_no in (" & Total_KOTNUM & ") ", True, Nothing, 30)
+                    dtStatus = Con.GetDataTable("select mkh_kot_no KOTNO from med_kot_dtl inner join med_kot_hdr on mkd_date=mkh_date and mkd_stew_id=mkh_stew_id and mkd_kot_no=mkh_kot_no where mkd_date = '" & Format(BusinessDate, "yyyyMMdd") & "' and mkd_item_code = " & DataGridReady.Rows(e.RowIndex).Cells(3).Value & " and isnull(mkd_track_status,1) = 3 and mkh_bill_no = 0 and mkh_kot_no in (" & Total_KOTNUM & ")", Nothing)
+                    Con.ExecuteQry("update med_kot_dtl set mkd_track_status = 4 from med_kot_dtl where mkd_date = '" & Format(BusinessDate, "yyyyMMdd") & "' and mkd_item_code = " & DataGridReady.Rows(e.RowIndex).Cells(3).Value & " and isnull(mkd_track_status,1) = 3 and mkd_kot_no in (" & Total_KOTNUM & ") ", True, Nothing, 30)
                     For Each drStatus In dtStatus.Rows()
                         ' A KOT header is closed (status 4) only when it has no line left below
                         ' status 4. Cancelled, zero-quantity and modifier lines are not counted.
-                        If Val(Con.GetValueFromTbl("select count(*) from med_kot_dtl where mkd_date= '" & BusinessDate & "' and mkd_kot_no = " & drStatus.Field(Of Integer)("KOTNO") & " and isnull(mkd_track_status,1) <> 4 and mkd_status <> 'C' and mkd_qty <> 0 and mkd_modifier = 0", True, Nothing, 30)) = 0 Then
-                            Con.ExecuteQry("update med_kot_hdr set mkh_track_status = 4 where mkh_date= '" & BusinessDate & "' and mkh_kot_no = " & drStatus.Field(Of Integer)("KOTNO") & " ", True, Nothing, 30)
+                        If Val(Con.GetValueFromTbl("select count(*) from med_kot_dtl where mkd_date= '" & Format(BusinessDate, "yyyyMMdd") & "' and mkd_kot_no = " & drStatus.Field(Of Integer)("KOTNO") & " and isnull(mkd_track_status,1) <> 4 and mkd_status <> 'C' and mkd_qty <> 0 and mkd_modifier = 0", True, Nothing, 30)) = 0 Then
+                            Con.ExecuteQry("update med_kot_hdr set mkh_track_status = 4 where mkh_date= '" & Format(BusinessDate, "yyyyMMdd") & "' and mkh_kot_no = " & drStatus.Field(Of Integer)("KOTNO") & " ", True, Nothing, 30)
                         End If
                     Next
                     ' The grids are reloaded first so that the DELIVERED check below sees the new
@@ -195,8 +195,9 @@ Partial Public Class frmKDS
             If SettlementMust Then
                 BusinessDate = GetSqlDate()
             Else
-                ' Style 101 returns the server date as mm/dd/yyyy, with no time part.
-                BusinessDate = CDate(Con.GetValueFromTbl("Select convert(varchar(10),getdate(),101)", True, Nothing, 30))
+                ' Style 101 returns the server date as mm/dd/yyyy, with no time part; it is read in that order
+                ' whatever the workstation's date locale.
+                BusinessDate = Date.ParseExact(Con.GetValueFromTbl("Select convert(varchar(10),getdate(),101)", True, Nothing, 30), "MM/dd/yyyy", Globalization.CultureInfo.InvariantCulture)
             End If
             ShowPendingOrders()
             If ItemwiseKDS Then LoadCategoryFilterData()
@@ -215,11 +216,11 @@ Partial Public Class frmKDS
                       "from med_kot_dtl  inner join med_kot_hdr on mkd_date=mkh_date and mkd_stew_id=mkh_stew_id and mkd_kot_no=mkh_kot_no " &
                       "inner join med_table_mast on Mtm_Table_id = mkh_table_no " &
                       "inner join med_item_hdr on mih_item_code = mkd_item_code " &
-                      "where  mkh_date = '" & BusinessDate & "' and isnull(mtm_reserve,'') <> 'Y' and mkh_bill_no=0 " & vbTab &
+                      "where  mkh_date = '" & Format(BusinessDate, "yyyyMMdd") & "' and isnull(mtm_reserve,'') <> 'Y' and mkh_bill_no=0 " & vbTab &
                       "and " & IIf(ItemwiseKDS, "isnull(mkd_track_status, 1) <> 4 and isnull(mkh_Track_status, 0) <> 5 and mkd_status <> 'C' and mkd_qty <> 0 and mkd_modifier = 0 ", "isnull(mkh_Track_status, 0) < 4") & IIf(KOTCancel = False, "and isnull(mkh_status,'') <> 'C'", "") & CatFilter & SearchCondition
             Else
                 ' When ShowBillCancel is set, bills with mts_closed = 2 are shown as well.
-                SQL = "select mts_bill_no Ref_No from med_bill_hdr inner join med_track_status on mbh_bill_no = mts_bill_no inner join med_order_type on mbh_order_type = mot_order_id and mot_order_id <> 1 where mbh_bill_date = '" & BusinessDate & "'" & SearchCondition & IIf(lblOrderTypeCode.Text > 1, "and mbh_order_type = " & lblOrderTypeCode.Text, "") & IIf(ShowBillCancel, "and (mts_closed = 0 or mts_closed = 2)", "and mts_closed = 0")
+                SQL = "select mts_bill_no Ref_No from med_bill_hdr inner join med_track_status on mbh_bill_no = mts_bill_no inner join med_order_type on mbh_order_type = mot_order_id and mot_order_id <> 1 where mbh_bill_date = '" & Format(BusinessDate, "yyyyMMdd") & "'" & SearchCondition & IIf(lblOrderTypeCode.Text > 1, "and mbh_order_type = " & lblOrderTypeCode.Text, "") & IIf(ShowBillCancel, "and (mts_closed = 0 or mts_closed = 2)", "and mts_closed = 0")
             End If
             dtOrderStatus = Con.GetDataTable(SQL, Nothing)
             iCount = dtOrderStatus.Rows.Count

@@ -17,11 +17,11 @@ Partial Public Class frmKDS
             If lblOrderTypeCode.Text = 1 Then
                 ' In dine-in mode the reference numbers are KOT numbers, so Table No and Steward
                 ' look them up in med_kot_hdr.
-                SQL = "select distinct mkh_kot_no Ref_No from med_kot_dtl  inner join med_kot_hdr on mkd_date=mkh_date and mkd_stew_id=mkh_stew_id and mkd_kot_no=mkh_kot_no inner join med_table_mast on Mtm_Table_id = mkh_table_no inner join med_item_hdr on mih_item_code = mkd_item_code where  mkh_date = '" & BusinessDate & "' and isnull(mtm_reserve,'') <> 'Y' and mkh_bill_no=0 	and " & CStr(IIf(ItemwiseKDS, "isnull(mkd_track_status, 1) <> 4 and isnull(mkh_Track_status, 0) <> 5 and mkd_status <> 'C' and mkd_qty <> 0  and mkd_modifier = 0 ", "isnull(mkh_Track_status, 0) < 4")) & CStr(IIf(Not KOTCancel, "and isnull(mkh_status,'') <> 'C'", "")) & CatFilter
+                SQL = "select distinct mkh_kot_no Ref_No from med_kot_dtl  inner join med_kot_hdr on mkd_date=mkh_date and mkd_stew_id=mkh_stew_id and mkd_kot_no=mkh_kot_no inner join med_table_mast on Mtm_Table_id = mkh_table_no inner join med_item_hdr on mih_item_code = mkd_item_code where  mkh_date = '" & Format(BusinessDate, "yyyyMMdd") & "' and isnull(mtm_reserve,'') <> 'Y' and mkh_bill_no=0 	and " & CStr(IIf(ItemwiseKDS, "isnull(mkd_track_status, 1) <> 4 and isnull(mkh_Track_status, 0) <> 5 and mkd_status <> 'C' and mkd_qty <> 0  and mkd_modifier = 0 ", "isnull(mkh_Track_status, 0) < 4")) & CStr(IIf(Not KOTCancel, "and isnull(mkh_status,'') <> 'C'", "")) & CatFilter
             Else
                 ' In other modes they are bill numbers. Code 0 keeps every type except dine-in.
                 ' ShowBillCancel also admits mts_closed = 2.
-                SQL = "select mts_bill_no Ref_No from med_bill_hdr inner join med_track_status on mbh_bill_no = mts_bill_no inner join med_order_type on mbh_order_type = mot_order_id and mot_order_id <> 1 where mbh_bill_date = '" & BusinessDate & "'" & CStr(IIf(lblOrderTypeCode.Text > 1, "and mbh_order_type = " & lblOrderTypeCode.Text, "")) & CStr(IIf(ShowBillCancel, "and (mts_closed = 0 or mts_closed = 2) ", "and mts_closed = 0"))
+                SQL = "select mts_bill_no Ref_No from med_bill_hdr inner join med_track_status on mbh_bill_no = mts_bill_no inner join med_order_type on mbh_order_type = mot_order_id and mot_order_id <> 1 where mbh_bill_date = '" & Format(BusinessDate, "yyyyMMdd") & "'" & CStr(IIf(lblOrderTypeCode.Text > 1, "and mbh_order_type = " & lblOrderTypeCode.Text, "")) & CStr(IIf(ShowBillCancel, "and (mts_closed = 0 or mts_closed = 2) ", "and mts_closed = 0"))
 
             End If
 
@@ -42,13 +42,13 @@ Partial Public Class frmKDS
                 ' These texts must match the items loaded by LoadSearchFilterField exactly.
                 ' "Reset" loads nothing.
                 If cboSearch.Text = "Table No" Then
-                    Dim dt As DataTable = Con.GetDataTable("select distinct Mtm_Table_Name TableName from med_kot_hdr inner join med_table_mast on mtm_table_id = mkh_table_no where mkh_kot_no in(" & SearchField & ") and mkh_date = '" & BusinessDate & "'", Nothing)
+                    Dim dt As DataTable = Con.GetDataTable("select distinct Mtm_Table_Name TableName from med_kot_hdr inner join med_table_mast on mtm_table_id = mkh_table_no where mkh_kot_no in(" & SearchField & ") and mkh_date = '" & Format(BusinessDate, "yyyyMMdd") & "'", Nothing)
                     Dim rw As DataRow
                     For Each rw In dt.Rows
                         cboSearchData.Items.Add(rw.Field(Of String)("TableName"))
                     Next
                 ElseIf cboSearch.Text = "Steward" Then
-                    Dim dt As DataTable = Con.GetDataTable("select distinct rem_emp_userid Steward from med_kot_hdr inner join rsm_employee_master on mkh_stew_id = rem_emp_id where mkh_kot_no in(" & SearchField & ") and mkh_date = '" & BusinessDate & "'", Nothing)
+                    Dim dt As DataTable = Con.GetDataTable("select distinct rem_emp_userid Steward from med_kot_hdr inner join rsm_employee_master on mkh_stew_id = rem_emp_id where mkh_kot_no in(" & SearchField & ") and mkh_date = '" & Format(BusinessDate, "yyyyMMdd") & "'", Nothing)
                     Dim rw As DataRow
                     For Each rw In dt.Rows
                         cboSearchData.Items.Add(rw.Field(Of String)("Steward"))
@@ -257,7 +257,7 @@ Partial Public Class frmKDS
             If lblOrderTypeCode.Text = 1 Then
                 ' Counts open bills (mts_closed = 0) from all non-dine-in types, ignoring
                 ' SearchCondition.
-                SQL = "select count(mts_bill_no) RefNo from med_bill_hdr inner join med_track_status on mbh_bill_no = mts_bill_no inner join med_order_type on mbh_order_type = mot_order_id and mot_order_id <> 1 where mts_closed = 0  and mbh_bill_date = '" & BusinessDate & "'"
+                SQL = "select count(mts_bill_no) RefNo from med_bill_hdr inner join med_track_status on mbh_bill_no = mts_bill_no inner join med_order_type on mbh_order_type = mot_order_id and mot_order_id <> 1 where mts_closed = 0  and mbh_bill_date = '" & Format(BusinessDate, "yyyyMMdd") & "'"
                 lblPendingOrder.Text = ("Pending Token in other order types :  ") & Con.GetValueFromTbl(SQL, True, Nothing, 30)
             End If
         Catch ex As Exception
@@ -269,13 +269,13 @@ Partial Public Class frmKDS
         Try
             If lblOrderTypeCode.Text = 1 Then
                 'Shows Unchanged KOT
-                SQL = "select count(*) from( select sum(isnull(" & CStr(IIf(ItemwiseKDS, "mkd_track_status", "mkh_track_status")) & ",0)) TrackStatus ,mkd_kot_no from med_kot_dtl  inner join med_kot_hdr on mkd_date=mkh_date and mkd_stew_id=mkh_stew_id and mkd_kot_no=mkh_kot_no inner join med_table_mast on Mtm_Table_id = mkh_table_no inner join med_item_hdr on mih_item_code = mkd_item_code where  mkh_date = '" & BusinessDate & "' and isnull(mtm_reserve,'') <> 'Y' and mkh_bill_no=0 	and " & CStr(IIf(ItemwiseKDS, "isnull(mkh_Track_status, 0) <> 5 and mkd_status <> 'C' and mkd_qty <> 0 and mkd_modifier = 0  ", "isnull(mkh_Track_status, 0) < 4")) & CStr(IIf(Not KOTCancel, "and isnull(mkh_status,'') <> 'C'", "")) & CatFilter & "group by mkd_kot_no having sum(isnull(" & CStr(IIf(ItemwiseKDS, "mkd_track_status", "mkh_track_status")) & ",0)) = 0) UnchangedKOT"
+                SQL = "select count(*) from( select sum(isnull(" & CStr(IIf(ItemwiseKDS, "mkd_track_status", "mkh_track_status")) & ",0)) TrackStatus ,mkd_kot_no from med_kot_dtl  inner join med_kot_hdr on mkd_date=mkh_date and mkd_stew_id=mkh_stew_id and mkd_kot_no=mkh_kot_no inner join med_table_mast on Mtm_Table_id = mkh_table_no inner join med_item_hdr on mih_item_code = mkd_item_code where  mkh_date = '" & Format(BusinessDate, "yyyyMMdd") & "' and isnull(mtm_reserve,'') <> 'Y' and mkh_bill_no=0 	and " & CStr(IIf(ItemwiseKDS, "isnull(mkh_Track_status, 0) <> 5 and mkd_status <> 'C' and mkd_qty <> 0 and mkd_modifier = 0  ", "isnull(mkh_Track_status, 0) < 4")) & CStr(IIf(Not KOTCancel, "and isnull(mkh_status,'') <> 'C'", "")) & CatFilter & "group by mkd_kot_no having sum(isnull(" & CStr(IIf(ItemwiseKDS, "mkd_track_status", "mkh_track_status")) & ",0)) = 0) UnchangedKOT"
                 ' Placed just right of the search button, below Panel1.
                 lblUnchangedKOT.Location = New Point(btnSearch.Left + btnSearch.Width, Panel1.Top + Panel1.Height + 10)
                 lblUnchangedKOT.Text = ("Unchanged KOT :  ") & Con.GetValueFromTbl(SQL, True, Nothing, 30)
             Else
                 'Shows Unchanged Bill 
-                SQL = "select count(*) from (select sum(case when mts_status = 1 then 0 else 1 end) UnchangedOrder from med_bill_hdr inner join med_track_status on mbh_bill_no = mts_bill_no inner join med_order_type on mbh_order_type = mot_order_id and mot_order_id <> 1 where mbh_bill_date = '" & BusinessDate & "'" & SearchCondition & CStr(IIf(lblOrderTypeCode.Text > 1, "and mbh_order_type = " & lblOrderTypeCode.Text, "")) & CStr(IIf(ShowBillCancel, "and (mts_closed = 0 or mts_closed = 2)", "and mts_closed = 0")) & "group by mbh_bill_no having sum(case when mts_status = 1 then 0 else 1 end)= 0) UnchangedOrder"
+                SQL = "select count(*) from (select sum(case when mts_status = 1 then 0 else 1 end) UnchangedOrder from med_bill_hdr inner join med_track_status on mbh_bill_no = mts_bill_no inner join med_order_type on mbh_order_type = mot_order_id and mot_order_id <> 1 where mbh_bill_date = '" & Format(BusinessDate, "yyyyMMdd") & "'" & SearchCondition & CStr(IIf(lblOrderTypeCode.Text > 1, "and mbh_order_type = " & lblOrderTypeCode.Text, "")) & CStr(IIf(ShowBillCancel, "and (mts_closed = 0 or mts_closed = 2)", "and mts_closed = 0")) & "group by mbh_bill_no having sum(case when mts_status = 1 then 0 else 1 end)= 0) UnchangedOrder"
                 lblUnchangedKOT.Location = New Point(lblBlue.Left, Panel1.Top + Panel1.Height + 10)
                 lblUnchangedKOT.Text = ("Unchanged Order :  ") & Con.GetValueFromTbl(SQL, True, Nothing, 30)
             End If

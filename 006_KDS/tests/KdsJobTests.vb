@@ -52,6 +52,7 @@ Public Class KdsJobTests
 
     <Fact>
     Public Sub ItemStatusWritesLineAndOrder()
+        Exec("update Med_Table_Mast set Mtm_Table_Name = 'T 1' where Mtm_Table_id = 1") ' a table name with a space
         Kot(101, 1, 1, {{10, 1D, "N", DBNull.Value}, {11, 1D, "N", DBNull.Value}})
         f = Start()
         Pick(Card(f, "grid", 1), 2, 0, "PROCESS")

@@ -29,6 +29,8 @@ Public Class KdsRuleTests
     <Theory>
     <InlineData(1, "NEW", 1)>
     <InlineData(1, "READY", 2)>
+    <InlineData(2, "READY", 2)>
+    <InlineData(2, "DELIVERED", 2)>
     <InlineData(3, "READY", 3)>
     <InlineData(4, "READY", 3)>
     <InlineData(4, "DELIVERED", 4)>
@@ -62,6 +64,20 @@ Public Class KdsRuleTests
         f = Start()
         Assert.Equal(Today, GetType(frmKDS).Assembly.GetType("KDS.ModConnection").GetField("BusinessDate").GetValue(Nothing))
         Assert.Equal(1, CardCount(f))
+    End Sub
+
+    <Fact>
+    Public Sub BusinessDateIsTodayOnADayFirstWorkstation()
+        Kot(101, 1, 1, {{10, 1D, "N", DBNull.Value}})
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-GB")
+        Try
+            f = Start()
+            Assert.Equal(Today, GetType(frmKDS).Assembly.GetType("KDS.ModConnection").GetField("BusinessDate").GetValue(Nothing))
+            Assert.Equal(1, CardCount(f))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
     End Sub
 
     <Fact>
