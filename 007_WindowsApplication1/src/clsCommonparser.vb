@@ -87,20 +87,20 @@ Public Class clsCommonparser
         Dim dt As DataTable
         Try
             If PRODUCTCODE = 5 Then
-                stockcomment = "SELECT MIH_ITEM_CODE ,MIH_ITEM_TOT_STOCK,ISNULL(MIH_ITEM_MIN_QTY,0),ISNULL(MIH_ITEM_MAX_QTY,0) FROM MED_ITEM_HDR WHERE MIH_ITEM_CODE IN(select mbd_item_code from med_bill_dtl where mbd_bill_no in(" & seqno & ") group by mbd_item_code) "
+                stockcomment = "SELECT MIH_ITEM_CODE ,MIH_ITEM_TOT_STOCK,ISNULL(MIH_ITEM_MIN_QTY,0),ISNULL(MIH_ITEM_MAX_QTY,0) FROM MED_ITEM_HDR WHERE MIH_ITEM_CODE IN(select mbd_item_code from med_bill_dtl where mbd_bill_no in(@PARM1) group by mbd_item_code) "
             ElseIf PRODUCTCODE = 3 Then
-                stockcomment = "SELECT MIH_ITEM_CODE ,MIH_ITEM_TOT_STOCK,ISNULL(MIH_ITEM_MIN_QTY,0),ISNULL(MIH_ITEM_MAX_QTY,0) FROM MED_ITEM_HDR WHERE MIH_ITEM_CODE IN(select mbd_item_code from med_bill_dtl where mbd_bill_no in(" & seqno & ") group by mbd_item_code) "
+                stockcomment = "SELECT MIH_ITEM_CODE ,MIH_ITEM_TOT_STOCK,ISNULL(MIH_ITEM_MIN_QTY,0),ISNULL(MIH_ITEM_MAX_QTY,0) FROM MED_ITEM_HDR WHERE MIH_ITEM_CODE IN(select mbd_item_code from med_bill_dtl where mbd_bill_no in(@PARM1) group by mbd_item_code) "
             ElseIf PRODUCTCODE = 1 Then
                 stockcomment = "select a.pcode,Sum(Qty+Fqty) as Stock," & _
                     "a.mqty MinQty," & _
                     "A.MaxQty MaxQty " & _
                  "from " & fetchDBName & "..Product Product  with (nolock)," & fetchDBName & "..Promas  a with (nolock)" & _
-                 " where product.pcode in(Select pcode from " & fetchDBName & "..sales where itype='S' and Seqno=" & seqno & "" & _
-                  " group by pcode) and a.pcode in(Select pcode from " & fetchDBName & "..sales where itype='S' and Seqno=" & seqno & "" & _
+                 " where product.pcode=a.pcode and product.pcode in(Select pcode from " & fetchDBName & "..sales where itype='S' and Seqno=@PARM1" & _
+                  " group by pcode) and a.pcode in(Select pcode from " & fetchDBName & "..sales where itype='S' and Seqno=@PARM1" & _
                   " group by pcode) group by a.pcode,a.mqty ,A.MaxQty"
             End If
 
-            dt = SQLCONN.GetDataTable(stockcomment, Nothing)
+            dt = GetParmTable(stockcomment, seqno)
             For i As Integer = 0 To dt.Rows.Count - 1
                 'the default value is zero for min and maxlimit
                 stockvalue = dt.Rows(i).Item(1)
@@ -120,7 +120,7 @@ Public Class clsCommonparser
                     chkmsg = "<ALERTS><STOCK><MINSTOCK>" & dt.Rows(i).Item(0) & "</MINSTOCK></STOCK></ALERTS>"
                     SQLCONN.ExecuteQry("insert into alert_product_notify(apn_message,apn_submit_time,apn_status" & fields & ") values('" & chkmsg & "',getdate(),'P'" & fieldvalues & ")", True, Nothing, 30)
                 End If
-                If stockvalue > intmaxlimit And (Not (get_SMSTYPEID("MAXSTOCK") = 0)) Then
+                If intmaxlimit <> 0 And stockvalue > intmaxlimit And (Not (get_SMSTYPEID("MAXSTOCK") = 0)) Then
                     chkmsg = "<ALERTS><STOCK><MAXSTOCK>" & dt.Rows(i).Item(0) & "</MAXSTOCK></STOCK></ALERTS>"
                     SQLCONN.ExecuteQry("insert into alert_product_notify(apn_message,apn_submit_time,apn_status" & fields & ") values('" & chkmsg & "',getdate(),'P'" & fieldvalues & ")", True, Nothing, 30)
                 End If
@@ -138,13 +138,13 @@ Public Class clsCommonparser
         Dim dt As DataTable
         Try
             If PRODUCTCODE = 5 Then
-                LoyaltyNo = "select mcm_cust_code from med_bill_hdr inner join med_customer_mast on mbh_Bill_cust_code=mcm_cust_code where mbh_bill_no in(" & seqno & ") and MCM_ALLOW_LOYALTY=1"
+                LoyaltyNo = "select mcm_cust_code from med_bill_hdr inner join med_customer_mast on mbh_Bill_cust_code=mcm_cust_code where mbh_bill_no in(@PARM1) and MCM_ALLOW_LOYALTY=1"
             ElseIf PRODUCTCODE = 3 Then
-                LoyaltyNo = "select mcm_cust_code from med_bill_hdr inner join med_customer_mast on mbh_Bill_cust_code=mcm_cust_code where mbh_bill_no in(" & seqno & ") and mcm_loyalty_allowed=1"
+                LoyaltyNo = "select mcm_cust_code from med_bill_hdr inner join med_customer_mast on mbh_Bill_cust_code=mcm_cust_code where mbh_bill_no in(@PARM1) and mcm_loyalty_allowed=1"
             ElseIf PRODUCTCODE = 1 Then
-                LoyaltyNo = "select ccode from outstand  inner join acmas on code=ccode  where seqno=" & seqno & ""
+                LoyaltyNo = "select ccode from outstand  inner join acmas on code=ccode  where seqno=@PARM1"
             End If
-            dt = SQLCONN.GetDataTable(LoyaltyNo, Nothing)
+            dt = GetParmTable(LoyaltyNo, seqno)
             For i As Integer = 0 To dt.Rows.Count - 1
                 If (dt.Rows(i).Item(0) <> 0) And (Not (get_SMSTYPEID("LOYALTY") = 0)) Then
                     Alertmsg = "<ALERTS><SALESALERTS><LOYALTY>" & dt.Rows(i).Item(0) & "</LOYALTY></SALESALERTS></ALERTS>"
@@ -192,7 +192,7 @@ Public Class clsCommonparser
             msgqry = Replace(msgqry, "STRCONDB", fetchDBName & ".")
         End If
         Try
-            dt1 = SQLCONN.GetDataTable(msgqry, Nothing)
+            dt1 = GetParmTable(msgqry, parm1, parm2, parm3, parm4, parm5, parm6)
             If dt1.Rows.Count > 0 Then
                 'For total no of tags in messageconf table
                 If (Not (get_SMSTYPEID(Stype) = 0)) Then
@@ -248,13 +248,26 @@ Public Class clsCommonparser
             ErrorHandler.WriteErrorLog(ex.Message, True, "clsCommonParrser", "get_SMSTYPEID", True)
         End Try
     End Function
+    ' The placeholders PARM1..PARM6 (bare or quoted) become the parameters @PARM1..@PARM6, whose
+    ' values generatermsg passes with the query.
     Public Sub Getparm(ByVal parmvalue As String)
-        parmvalue = Replace(UCase(parmvalue), "PARM1", parm1)
-        parmvalue = Replace(UCase(parmvalue), "PARM2", parm2)
-        parmvalue = Replace(UCase(parmvalue), "PARM3", parm3)
-        parmvalue = Replace(UCase(parmvalue), "PARM4", parm4)
-        parmvalue = Replace(UCase(parmvalue), "PARM5", parm5)
-        parmvalue = Replace(UCase(parmvalue), "PARM6", parm6)
+        parmvalue = Replace(Replace(UCase(parmvalue), "'PARM1'", "PARM1"), "PARM1", "@PARM1")
+        parmvalue = Replace(Replace(UCase(parmvalue), "'PARM2'", "PARM2"), "PARM2", "@PARM2")
+        parmvalue = Replace(Replace(UCase(parmvalue), "'PARM3'", "PARM3"), "PARM3", "@PARM3")
+        parmvalue = Replace(Replace(UCase(parmvalue), "'PARM4'", "PARM4"), "PARM4", "@PARM4")
+        parmvalue = Replace(Replace(UCase(parmvalue), "'PARM5'", "PARM5"), "PARM5", "@PARM5")
+        parmvalue = Replace(Replace(UCase(parmvalue), "'PARM6'", "PARM6"), "PARM6", "@PARM6")
         parmqvalue = parmvalue
     End Sub
+    ' The rows of sql with the values as the parameters @PARM1, @PARM2, ... (in that order).
+    Private Function GetParmTable(ByVal sql As String, ByVal ParamArray values() As String) As DataTable
+        Using cn As New SqlClient.SqlConnection(SQLCONN.ConnectionString), cmd As New SqlClient.SqlCommand(sql, cn)
+            For k As Integer = 0 To values.Length - 1
+                cmd.Parameters.AddWithValue("@PARM" & (k + 1), If(values(k), ""))
+            Next
+            cn.Open()
+            GetParmTable = New DataTable
+            GetParmTable.Load(cmd.ExecuteReader())
+        End Using
+    End Function
 End Class

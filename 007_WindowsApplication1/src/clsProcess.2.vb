@@ -44,7 +44,7 @@ Partial Friend Class clsProcess
             ' A TAO_IS_AUTO='Y' row marks a pending auto-provisioning request.
             If CommonVariable.SQLCONN.GetValueFromTbl("SELECT COUNT(TAO_IS_AUTO) FROM TA_ORDERNO WHERE TAO_IS_AUTO='Y' ", True, Nothing, 30) <> 0 Then
                 CommonVariable.mailid = CommonVariable.SQLCONN.GetValueFromTbl("SELECT TAO_EMAIL_ID FROM TA_ORDERNO WHERE TAO_IS_AUTO='Y' ", True, Nothing, 30)
-                Dim res As String = CommonVariable.clsprs.PingTrueserver(CommonVariable.TAserverPath & "/rest/registration/outlet/status?orderno=" & CommonVariable.OrdNo & "&autoprovisioning=true&shopname=" & CommonVariable.shopname & "&userid=" & CommonVariable.mailid & "&outlettypename=" & CommonVariable.PRODUCT_NAME, "GET")
+                Dim res As String = CommonVariable.clsprs.PingTrueserver(CommonVariable.TAserverPath & "/rest/registration/outlet/status?orderno=" & CommonVariable.OrdNo & "&autoprovisioning=true&shopname=" & System.Web.HttpUtility.UrlEncode(CommonVariable.shopname) & "&userid=" & System.Web.HttpUtility.UrlEncode(CommonVariable.mailid) & "&outlettypename=" & CommonVariable.PRODUCT_NAME, "GET")
                 Dim stErr As String
                 Dim stError As String
                 ' An "error" reply leaves DefaultLoad entirely, skipping the instance check and
@@ -214,8 +214,8 @@ Partial Friend Class clsProcess
             Dim strError As String = PingTrueserver(CommonVariable.TAserverPath & "/rest/trans/download/trigger?service_user_id=" & cust_id & "&passcode=" & CommonVariable.PassCode & "&orderno=" & CommonVariable.OrdNo, "GET")
             Dim dr As MsgBoxResult
             If Dtype = "B" Or Dtype = "C" Then
-                ' Configuration is rejected on "ERROR_INFO" anywhere or an "ERROR OCCURRED"
-                ' prefix. The scheduler check below tests only "ERROR_INFO".
+                ' Each download is rejected on "ERROR_INFO" anywhere or an "ERROR OCCURRED"
+                ' prefix.
                 If InStr(UCase(str), "ERROR_INFO") = 0 AndAlso Not str.ToUpper.StartsWith("ERROR OCCURRED") Then
                     Me.StoreSettings(str)
 
@@ -226,7 +226,7 @@ Partial Friend Class clsProcess
             End If
 
             If Dtype = "B" Or Dtype = "S" Then
-                If InStr(UCase(strError), "ERROR_INFO") = 0 Then
+                If InStr(UCase(strError), "ERROR_INFO") = 0 AndAlso Not strError.ToUpper.StartsWith("ERROR OCCURRED") Then
                     Me.StoreTriggerSettings(strError)
 
                     ShowAlert("Scheduler configurations downloaded successfully.", "RayMediTACC service", Infragistics.Win.DefaultableBoolean.Default, False)
@@ -295,11 +295,11 @@ Partial Friend Class clsProcess
 
                 ' Any checkmode other than NEW or EXISTING leaves the URL empty.
                 If CommonVariable.checkmode = "NEW" Then
-                    stUrl = CommonVariable.TAserverPath & "/rest/registration/newsignup?orderno=" & CommonVariable.OrdNo & "&shopname=" & CommonVariable.shopname & "&outlettypename=" & CommonVariable.PRODUCT_NAME
+                    stUrl = CommonVariable.TAserverPath & "/rest/registration/newsignup?orderno=" & CommonVariable.OrdNo & "&shopname=" & System.Web.HttpUtility.UrlEncode(CommonVariable.shopname) & "&outlettypename=" & CommonVariable.PRODUCT_NAME
 
                 ElseIf CommonVariable.checkmode = "EXISTING" Then
 
-                    stUrl = CommonVariable.TAserverPath & "/rest/registration/outlet/status?orderno=" & CommonVariable.OrdNo & "&shopname=" & CommonVariable.shopname & "&userid=" & CommonVariable.mailid & "&outlettypename=" & CommonVariable.PRODUCT_NAME
+                    stUrl = CommonVariable.TAserverPath & "/rest/registration/outlet/status?orderno=" & CommonVariable.OrdNo & "&shopname=" & System.Web.HttpUtility.UrlEncode(CommonVariable.shopname) & "&userid=" & System.Web.HttpUtility.UrlEncode(CommonVariable.mailid) & "&outlettypename=" & CommonVariable.PRODUCT_NAME
 
                 End If
 

@@ -13,10 +13,11 @@ Partial Friend Class clsProcess
         Try
             If up_type = "FULL" Then
                 ' FULL restarts change tracking. The current @@dbts is the upper bound for this
-                ' run, and it is stored as both the last and the new mark.
+                ' run and is stored as the new mark. The last mark starts at 0 and takes the new
+                ' mark only at the end of the run, so a failed run leaves every row to PERIODIC.
                 SQLCONN.ExecuteQry("truncate table TA_TIMPSTAMP_HDR", True, Nothing, 30)
                 New_timestamp = SQLCONN.GetValueFromTbl("select @@dbts+0", True, Nothing, 30)
-                SQLCONN.ExecuteQry("insert into TA_TIMPSTAMP_HDR(TTH_LAST_TIMESTAMP,TTH_NEW_TIMESTAMP) values(@@dbts+0,@@dbts+0)", True, Nothing, 30)
+                SQLCONN.ExecuteQry("insert into TA_TIMPSTAMP_HDR(TTH_LAST_TIMESTAMP,TTH_NEW_TIMESTAMP) values(0,@@dbts+0)", True, Nothing, 30)
             ElseIf up_type = "PERIODIC" Then
                 ' PERIODIC sends rows changed after the stored last mark. The current @@dbts is
                 ' stored as the new mark and becomes the last mark only at the end of the run.
@@ -238,6 +239,7 @@ Partial Friend Class clsProcess
                 ' Marked complete ('C') on success and failed ('F') with the server message. Any
                 ' other status is only logged, and the row stays pending.
                 con.ExecuteQry("update alert_product_notify set apn_status='C',apn_complete_time=getdate(),APN_ALERT_ID=" & PalertId & ",APN_DELIVERY_DESC='Success' where aid=" & aid & "", True, Nothing, 30)
+                sendmygst = True
             ElseIf getXMLValue("status") = "failed" Or getXMLValue("status") = "error" Then
                 con.ExecuteQry("update alert_product_notify set apn_status='F',apn_complete_time=getdate(),APN_ALERT_ID=" & PalertId & ",APN_DELIVERY_DESC='" & Replace(getXMLValue("message") & "", "'", "''") & "' where aid=" & aid & "", True, Nothing, 30)
             Else

@@ -56,6 +56,7 @@ Partial Friend Class clsProcess
                 ' were rejected by the procedure.
                 con.ExecuteQry("update alert_product_notify set apn_status='C',apn_complete_time=getdate(),APN_ALERT_ID=" & PalertId & ",APN_DELIVERY_DESC='Success' where aid=" & aid & "", True, Nothing, 30)
                 ShowAlert("Registered suppliers and customers GSTIN information updated in respective masters.", "DradeRa service", DefaultableBoolean.True, False)
+                receivecustomergst = True
             Else
                 con.ExecuteQry("update alert_product_notify set apn_status='F',apn_complete_time=getdate(),APN_ALERT_ID=" & PalertId & ",APN_DELIVERY_DESC='" & "Response String is empty" & "' where aid=" & aid & "", True, Nothing, 30)
                 ShowAlert("Suppliers and customers GSTIN information process failed. Due to server response is Empty.", "DradeRa service", DefaultableBoolean.True, False)

@@ -123,7 +123,7 @@ Partial Friend Class clsProcess
                     ShowAlert("Balance SMS count : " & getXMLValue("smsavailable") & vbNewLine & "Valid upto : " & getXMLValue("validity"), "DradeRa service", CType(-1, Infragistics.Win.DefaultableBoolean), False)
                 End If
             Else
-                WriteErrorLog(getXMLValue("error").ToString(), False, "clsProcess", "getSMSExpiry", False)
+                WriteErrorLog(If(getXMLValue("error"), xn), False, "clsProcess", "getSMSExpiry", False)
             End If
         Catch exp As Exception
             WriteErrorLog(exp.Message, False, "clsProcess", "getSMSExpiry", True)
@@ -250,6 +250,7 @@ Partial Friend Class clsProcess
                 While sr.Peek <> -1
                     strRead = strRead & sr.ReadLine()
                 End While
+                sr.Close()
                 ' This replaces any server path read from TACC_Config.XML.
                 TAserverPath = strRead
             Else

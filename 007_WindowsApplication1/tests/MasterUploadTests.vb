@@ -47,4 +47,19 @@ Public Class MasterUploadTests
         CommonVariable.clsprs.UploadMasters("FULL")
         Assert.Equal({301, 300, 1}, Uploads())
     End Sub
+
+    <Fact>
+    Public Sub AFullUploadThatFailsLeavesItsRowsToThePeriodicUpload()
+        Prepare()
+        Customers(1, 2)
+        Dim server As String = CommonVariable.TAserverPath
+        CommonVariable.TAserverPath = "http://127.0.0.1:1"
+        Try
+            CommonVariable.clsprs.UploadMasters("FULL")
+        Finally
+            CommonVariable.TAserverPath = server
+        End Try
+        CommonVariable.clsprs.UploadMasters("PERIODIC")
+        Assert.Equal({2}, Uploads())
+    End Sub
 End Class

@@ -66,6 +66,54 @@ Public Class QueueTests
     End Sub
 
     <Fact>
+    Public Sub AFieldWithAnApostropheReachesTheAlertQueryAsItsValue()
+        Outlet()
+        AlertEnv.Exec("update alert_message_config set AMC_MSG_QRY='select mcm_cust_name as CUSTNAME, mcm_phone2 as PHONE from STRCONDBmed_customer_mast where mcm_cust_code=PARM1 and mcm_cust_name=''PARM2'''")
+        AlertEnv.Exec("update med_customer_mast set MCM_CUST_NAME='D''Souza'")
+        Dim aid As Integer = Queue("<ALERTS><SALESALERTS><BILLSAVE>1~~D''Souza</BILLSAVE></SALESALERTS></ALERTS>")
+        CommonVariable.clsprs.notify(CommonVariable.SQLCONN)
+        Assert.Equal("C", AlertEnv.Value("select apn_status from alert_product_notify where aid=" & aid))
+        Assert.Contains(AlertEnv.Posted(), Function(l) l.Contains("<key>CONTACT_NAME</key><value>D&#39;Souza</value>"))
+    End Sub
+
+    ''' <summary>A bill of three items: I1 out of stock, I2 without limits, I3 above its maximum.</summary>
+    <Fact>
+    Public Sub StockAlertsComeOnlyFromTheLimitsThatAreSet()
+        Outlet()
+        AlertEnv.Exec("insert into TA_SETTINGSLIST (TAS_ID, TAS_NAME, TAS_STATUS) values (22, 'MINSTOCK', 'A'), (23, 'MAXSTOCK', 'A')")
+        AlertEnv.Exec("insert into med_bill_dtl values (101, 'I2', 10, 1, 1), (101, 'I3', 10, 1, 1)")
+        AlertEnv.Exec("insert into MED_ITEM_HDR (MIH_ITEM_CODE, MIH_ITEM_NAME, MIH_ITEM_TOT_STOCK, MIH_ITEM_MIN_QTY, MIH_ITEM_MAX_QTY) values ('I2', 'Dolo', 40, null, null), ('I3', 'Vicks', 150, 5, 100)")
+        CommonVariable.DT_GetValues = CommonVariable.SQLCONN.GetDataTable("select * from Ta_settingslist ", Nothing)
+        Call New clsCommonparser().StockAlert("101")
+        Assert.Equal({"<ALERTS><STOCK><MAXSTOCK>I3</MAXSTOCK></STOCK></ALERTS>", "<ALERTS><STOCK><ZEROSTOCK>I1</ZEROSTOCK></STOCK></ALERTS>"}, Pending())
+    End Sub
+
+    ''' <summary>Product 1 (DE), a bill of P1 (out of stock) and P2 (in stock): each product's own stock counts.</summary>
+    <Fact>
+    Public Sub ProductOneStockAlertsWeighEachProductByItsOwnStock()
+        Outlet()
+        For Each t In {"Product (pcode varchar(20), Qty numeric(18,3), Fqty numeric(18,3))", "Promas (pcode varchar(20), mqty numeric(18,3), MaxQty numeric(18,3))", "sales (pcode varchar(20), itype char(1), Seqno numeric(18,0))"}
+            AlertEnv.Exec("if object_id('" & t.Split(" "c)(0) & "') is null create table " & t)
+            AlertEnv.Exec("delete from " & t.Split(" "c)(0))
+        Next
+        AlertEnv.Exec("insert into Product values ('P1', 0, 0), ('P2', 50, 0)")
+        AlertEnv.Exec("insert into Promas values ('P1', 5, 100), ('P2', 5, 100)")
+        AlertEnv.Exec("insert into sales values ('P1', 'S', 7), ('P2', 'S', 7)")
+        Dim code As String = CommonVariable.PRODUCTCODE
+        CommonVariable.PRODUCTCODE = "1" : CommonVariable.fetchDBName = "Medishopdb"
+        Try
+            Call New clsCommonparser().StockAlert("7")
+        Finally
+            CommonVariable.PRODUCTCODE = code
+        End Try
+        Assert.Equal({"<ALERTS><STOCK><ZEROSTOCK>P1</ZEROSTOCK></STOCK></ALERTS>"}, Pending())
+    End Sub
+
+    Private Shared Function Pending() As String()
+        Return AlertEnv.Rows("select apn_message from alert_product_notify where apn_status='P' order by apn_message").Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString()).ToArray()
+    End Function
+
+    <Fact>
     Public Sub GstMessagesPostTheCompanyAndStoreTheCustomersGstin()
         Outlet()
         Dim sendAid As Integer = Queue("<GST><SENDMYGST/><COMPANYCODE>1</COMPANYCODE><GSTNO>29ABCDE1234F1Z5</GSTNO><STATECODE>29</STATECODE></GST>")
