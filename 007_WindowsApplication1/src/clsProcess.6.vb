@@ -111,9 +111,9 @@ Partial Friend Class clsProcess
                             ' well.
                             qry = Replace(UCase(qry), "STRCONDB", CommonVariable.fetchDBName & ".", 1)
                         End If
-                        ' The leading "0" makes an empty or null result read as 0, e.g. "" becomes
-                        ' "0" and "250" becomes "0250", which Val reads as 250.
-                        msstatus = Val(0 & CommonVariable.SQLCONN.GetValueFromTbl(qry, True, Nothing, 30))
+                        ' An empty or null result reads as 0; a negative one keeps its sign, e.g.
+                        ' "-250" reads as -250.
+                        msstatus = Val(CommonVariable.SQLCONN.GetValueFromTbl(qry, True, Nothing, 30) & "")
                     End If
 
                 End If
@@ -221,7 +221,6 @@ Partial Friend Class clsProcess
                         CommonVariable.cmn_xd.LoadXml(response)
                         errormessage = CommonVariable.clsprs.getXMLValue("message")
                         Call ErrorHandler.WriteErrorLog(errormessage, False, "clsProcess", "SendBillAck", False)
-                        End
                     Else
                         CommonVariable.IsserverActive = True
                     End If

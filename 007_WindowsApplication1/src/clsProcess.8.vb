@@ -70,10 +70,9 @@ Partial Class clsProcess
                     cmn_xd.LoadXml(ServProcress)
                     Dim msg As String = clsprs.getXMLValue("message")
 
-                    ' The bare End that follows terminates the whole application, so nothing else
-                    ' in this run or in the program executes after a "not active" reply.
+                    ' The reply is logged and its status is still read below, so the scheduler
+                    ' goes on with its other jobs.
                     ErrorHandler.WriteErrorLog(msg, True, "clsProcess", "TenderWiseSummary", False)
-                    End
                 Else
                     IsserverActive = True
                 End If
@@ -217,8 +216,8 @@ Partial Class clsProcess
                     DtApp = SQLCONN.GetDataTable(Sqlstring, Nothing)
                     For i As Integer = 0 To DtApp.Rows.Count - 1
 
-                        ' CONTACT_NAME is filled from the ticket key. Val gives 0 for an empty or
-                        ' non-numeric value.
+                        ' personname holds the ticket key; CONTACT_NAME is filled from CustName
+                        ' below. Val gives 0 for an empty or non-numeric value.
                         personname = Val(DtApp.Rows(i)("tath_ticket_pk") & "")
 
                         appno = Val(DtApp.Rows(i)("tatd_id") & "")
@@ -257,8 +256,8 @@ Partial Class clsProcess
                                     cmn_xd.LoadXml(ServProcress)
                                     Dim msg As String = clsprs.getXMLValue("message")
 
-                                    ' Unlike TenderwiseSummary, the process keeps running here and
-                                    ' the loop goes on to the next appointment.
+                                    ' The process keeps running here and the loop goes on to the
+                                    ' next appointment.
                                     ErrorHandler.WriteErrorLog(msg, True, "clsProcess", "AppRem", True)
                                 Else
                                     IsserverActive = True

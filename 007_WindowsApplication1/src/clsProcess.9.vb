@@ -96,6 +96,7 @@ Partial Friend Class clsProcess
                             ' and is never used as a placeholder.
                             If Getidfrval.Item(i).ChildNodes.Item(0).InnerText.ToLower = "emailid" Then
                                 EmailId = Getidfrval.Item(i).ChildNodes.Item(1).InnerText.ToString
+                                Continue For
                             Else
                                 replacestrs = "AMF_ALERT_ID =" & alertid & " and AMI_HQ_TAG ='" & UCase(Getidfrval.Item(i).ChildNodes.Item(0).InnerText.ToString) & "'"
                             End If
@@ -118,6 +119,7 @@ Partial Friend Class clsProcess
                     mailHistory("Email Alert", subjectTemp, EmailId, "TACC Event Alert", 0)
                 End If
             End If
+            Send_Mail = True
         Catch ex As Exception
             WriteErrorLog(ex.Message, True, "clsProcess", "LoadFromXML", True)
         Finally
@@ -319,14 +321,12 @@ Partial Friend Class clsProcess
                         WriteErrorLog(message.ToString.ToLower, True, "clsProcess", "sendallpartyoutstandoverview", False)
                         Exit Function
                     Else
-                        ' The End statement below terminates the whole application, not just this
-                        ' method.
+                        ' A "not active" reply is logged and its status is still read below.
                         If message.ToString.Contains("not active") Then
                             IsserverActive = False
                             cmn_xd.LoadXml(message)
                             Dim msgtext As String = clsprs.getXMLValue("message")
                             WriteErrorLog(msgtext, True, "clsProcess", "sendallpartyoutstandoverview", False)
-                            End
                         Else
                             IsserverActive = True
                         End If
