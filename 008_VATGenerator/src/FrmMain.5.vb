@@ -35,11 +35,10 @@ Partial Public Class frmMain
             If CommonVariable.defExportType = "E" And Excel Is Nothing Then
 
                 k = New Microsoft.Office.Interop.Excel.Worksheet
-                Excel = New Microsoft.Office.Interop.Excel.Application
                 Excel = CreateObject("Excel.Application")
                 g = Excel.Workbooks.Open(xlsPath)
                 Excel.Visible = False
-            ElseIf CommonVariable.defExportType = "O" And oSM <> Nothing Then
+            ElseIf CommonVariable.defExportType = "O" And oDoc Is Nothing Then
 
                 '' if defExportType is o then it is for open office calc
 
@@ -215,7 +214,7 @@ Partial Public Class frmMain
 
                     ElseIf CommonVariable.defExportType = "O" Then
 
-                        oSheet.Rows.insertByIndex(StartRow, 1) '' insert the copy of row
+                        oSheet.Rows.insertByIndex(StartRow - 1, 1) '' insert the copy of row
 
                     End If
 

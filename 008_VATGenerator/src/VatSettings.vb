@@ -262,10 +262,11 @@ Public Class VatSettings
                 Dim xmlElem As XmlNodeList = xmlDoc.SelectNodes("CONFIG/VAT")
                 Dim xmlElem1 As XmlNode
                 Me.Cmbstate.Items.Clear()
-                ' Unlike the country-change handler, this lists every region in the file without
-                ' filtering by country.
+                ' As in the country-change handler, only the regions of the chosen country are listed.
                 For Each xmlElem1 In xmlElem.Item(0).ChildNodes
-                    Me.Cmbstate.Items.Add((xmlElem1.ChildNodes.Item(1).InnerText))
+                    If Trim(UCase(Me.cmbcountry.Text)) = Trim(UCase(xmlElem1.ChildNodes.Item(0).InnerText)) Then
+                        Me.Cmbstate.Items.Add((xmlElem1.ChildNodes.Item(1).InnerText))
+                    End If
                 Next
 
                 If Me.Cmbstate.Items.Count <> 0 Then
@@ -276,9 +277,9 @@ Public Class VatSettings
 
             ' Restores the saved values after both lists are filled. Setting the country can raise
             ' its SelectedIndexChanged if the index changes, which rebuilds the region list and
-            ' picks its first entry.
-            Me.Cmbstate.Text = State
+            ' picks its first entry, so the saved region is set after it.
             Me.cmbcountry.Text = Country
+            Me.Cmbstate.Text = State
 
         Catch ex As Exception
             WriteErrorLog("frmMain", "Load country", ex.Message, True)

@@ -210,6 +210,7 @@ Partial Public Class frmMain
             Return False
         Else
             'Excel is installed properly
+            tmpKey.Close()
             Return True
         End If
     End Function

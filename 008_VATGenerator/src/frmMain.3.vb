@@ -102,10 +102,9 @@ Partial Public Class frmMain
                 If InStr(UCase(DtGrid.Rows(i).Cells("FormName").Value), ".XLS") Then
                     Formaname = DtGrid.Rows(i).Cells("FormName").Value
                     If DtGrid.Rows(i).Cells("Select").Value = True Then
-                        ' This is set for any ticked .XLS row, before the template's existence is
-                        ' checked.
-                        Printenable = True
                         If System.IO.File.Exists(apppath + "\Forms\" & sState & "\" & DtGrid.Rows(i).Cells("FormName").Value) Then
+                            ' This is set only for a ticked .XLS row whose template exists.
+                            Printenable = True
 
                             ' The export folder is named as the From date and the To date, each
                             ' formatted ddMMMyyyy and joined by "_". Each date range therefore
@@ -236,6 +235,7 @@ Partial Public Class frmMain
                 oStream.Close()
             End If
         Loop Until strNextText Is Nothing
+        iStream.Close()
         ' Excel and oDoc are late-bound fields. They are saved and released here only if a called
         ' routine left them set.
         If defExportType = "E" And Not Excel Is Nothing Then

@@ -41,7 +41,6 @@ Partial Public Class frmMain
             ' workbook is not reopened.
             If CoMMonVariable.defExportType = "E" And Excel Is Nothing Then
                 xlSheet = New Microsoft.Office.Interop.Excel.WorksheetClass
-                Excel = New Microsoft.Office.Interop.Excel.ApplicationClass
                 Excel = CreateObject("Excel.Application")
                 xlWorkBook = Excel.Workbooks.Open(xlsPath)
                 Excel.Visible = False
@@ -163,7 +162,7 @@ Partial Public Class frmMain
                         Excel.Range(cell).EntireRow.Insert()
                     End If
                 ElseIf CoMMonVariable.defExportType = "O" Then
-                    rst2.Rows.insertByIndex(xrow, 1)
+                    rst2.Rows.insertByIndex(xrow - 1, 1)
                 End If
             Next i
 

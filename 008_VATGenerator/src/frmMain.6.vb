@@ -19,7 +19,7 @@ Partial Public Class frmMain
             Dim streamreader As System.IO.StreamReader
             Dim st As String
             l = New Microsoft.Office.Interop.Excel.Worksheet
-            Excel = New Microsoft.Office.Interop.Excel.Application
+            If Excel IsNot Nothing Then Excel.Quit()
             Excel = CreateObject("Excel.Application")
             h = Excel.Workbooks.Open(xlsPath)
             Excel.Visible = False
@@ -99,9 +99,9 @@ Partial Public Class frmMain
                         Excelobj(varIndex).Sheets(shname).Activate()
                         Excelobj(varIndex).Visible = False
                     End If
-                    ' The sum starts from the empty return value. After an error, the partial
-                    ' sum or Nothing is returned and the error is logged.
-                    GetConSolidateValue += Excelobj(varIndex).Range(range).Value
+                    ' The sum starts from the empty return value. Each cell is taken as a number
+                    ' (an empty one as 0); a cell that is not a number raises an error, which is logged.
+                    GetConSolidateValue += CDbl(Excelobj(varIndex).Range(range).Value)
                 Next varIndex
                 Exit Function
             Else
@@ -138,7 +138,6 @@ Partial Public Class frmMain
         ' opened when absent.
         If defExportType = "E" And Excel Is Nothing Then
             oWorkSheet = New Microsoft.Office.Interop.Excel.Worksheet
-            Excel = New Microsoft.Office.Interop.Excel.Application
             Excel = CreateObject("Excel.Application")
             oBook = Excel.Workbooks.Open(xlsPath)
             Excel.Visible = False

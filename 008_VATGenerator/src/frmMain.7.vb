@@ -14,10 +14,13 @@ Partial Public Class frmMain
 
 
     ''' <summary>
-    ''' Compiles the typed text as the body of a Return statement and runs it, so any expression VB
-    ''' can compile is accepted, such as "2 * (3 + 4)" giving 14.
+    ''' Compiles the typed text as the body of a Return statement and runs it. Only plain arithmetic
+    ''' (numbers, + - * / \ ^ and brackets) is accepted, such as "2 * (3 + 4)" giving 14.
     ''' </summary>
     Private Function ProcessCommand(ByVal command As String) As Double
+        If Not System.Text.RegularExpressions.Regex.IsMatch(command, "^[0-9.E\s+\-*/\\^()]*$") Then
+            Throw New ArgumentOutOfRangeException("Invalid Expression - please use something VB could evaluate")
+        End If
         Dim vbc As New VBCodeProvider
         Dim parms As New CompilerParameters
         parms.GenerateExecutable = False

@@ -179,8 +179,8 @@ Partial Public Class frmMain
             ' ticked row whose template is missing under Forms\sState is skipped.
             For i = 0 To DtGrid.Rows.Count - 1
                 If InStr(UCase(DtGrid.Rows(i).Cells("FormName").Value), ".XLS") <> 0 AndAlso DtGrid.Rows(i).Cells("Select").Value = True Then
-                    du = True
                     If System.IO.File.Exists(apppath & "\Forms\" & sState & "\" & DtGrid.Rows(i).Cells("FormName").Value) Then
+                        du = True
                         strFrom = Format(dtpFrom.Value, "ddMMMyyyy")
                         strto = Format(dtpTo.Value, "ddMMMyyyy")
                         ' The output folder is named after the range. For example, 01 Apr 2024 to

@@ -156,6 +156,49 @@ Public Class VatGeneratorTests
         Directory.Delete(Path.Combine(apppath, "C_VAT_FORM"), True)
     End Sub
 
+    ' --- Forms: formula, consolidation and settings dialog ---
+
+    <Fact>
+    Public Sub Formula_takes_plain_arithmetic_and_refuses_calls()
+        Dim m = GetType(frmMain).GetMethod("ProcessCommand", BindingFlags.NonPublic Or BindingFlags.Instance)
+        Assert.Equal(14.0, m.Invoke(fx.Main, {"2 * (3 + 4)"}))
+        Dim ex = Assert.Throws(Of TargetInvocationException)(Function() m.Invoke(fx.Main, {"Math.Sqrt(16)"}))
+        Assert.IsType(Of ArgumentOutOfRangeException)(ex.InnerException)
+    End Sub
+
+    <Fact>
+    Public Sub Consolidated_report_adds_branch_numbers_stored_as_text()
+        Dim xls = Path.Combine(Generate(), "VAT100.xls")
+        Dim branches = Path.Combine(apppath, "C_VAT_FORM", "VAT100")
+        Directory.CreateDirectory(branches)
+        For Each n In {"branch1.xls", "branch2.xls"}
+            Dim b As NPOI.HSSF.UserModel.HSSFWorkbook
+            Using fs As New FileStream(xls, FileMode.Open, FileAccess.Read) : b = New NPOI.HSSF.UserModel.HSSFWorkbook(fs) : End Using
+            b.GetSheet("FORM100").GetRow(8).GetCell(5).SetCellValue("50") ' F9 as text
+            Using fs As New FileStream(Path.Combine(branches, n), FileMode.Create) : b.Write(fs) : End Using
+        Next
+        GetType(frmMain).GetMethod("UltraButton1_Click", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(fx.Main, {Nothing, EventArgs.Empty})
+        Directory.Delete(Path.Combine(apppath, "C_VAT_FORM"), True)
+        Assert.Equal(100.0, VatFixture.Cell(xls, "FORM100", "F9"))
+        Assert.Equal(390.0, VatFixture.Cell(xls, "FORM100", "F12"))
+    End Sub
+
+    <Fact>
+    Public Sub Settings_dialog_restores_the_saved_region_of_a_later_country()
+        Dim cfg = Path.Combine(apppath, "VAT_Config.XML"), old = File.ReadAllText(cfg)
+        File.WriteAllText(cfg, "<CONFIG><VAT><S><C>OMAN</C><N>MUSCAT</N></S><S><C>INDIA</C><N>GOA</N></S><S><C>INDIA</C><N>KARNATAKA</N></S></VAT>" &
+                          "<COUNTRY_MASTER><C><N>OMAN</N></C><C><N>INDIA</N></C></COUNTRY_MASTER></CONFIG>")
+        For Each d In {"GOA", "MUSCAT"} : Directory.CreateDirectory(Path.Combine(apppath, "Forms", d)) : Next
+        Dim dlg As New VatSettings
+        Try
+            dlg.Show() : Application.DoEvents()
+            Assert.Equal("INDIA|KARNATAKA|GOA,KARNATAKA", dlg.cmbcountry.Text & "|" & dlg.Cmbstate.Text & "|" & String.Join(",", dlg.Cmbstate.Items.Cast(Of String)()))
+        Finally
+            dlg.Close() : File.WriteAllText(cfg, old)
+            For Each d In {"GOA", "MUSCAT"} : Directory.Delete(Path.Combine(apppath, "Forms", d)) : Next
+        End Try
+    End Sub
+
     <Fact>
     Public Sub Vat_summary_writes_the_page_and_shows_it()
         Seed()
