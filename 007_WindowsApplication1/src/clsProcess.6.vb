@@ -221,6 +221,7 @@ Partial Friend Class clsProcess
                         CommonVariable.cmn_xd.LoadXml(response)
                         errormessage = CommonVariable.clsprs.getXMLValue("message")
                         Call ErrorHandler.WriteErrorLog(errormessage, False, "clsProcess", "SendBillAck", False)
+                        End
                     Else
                         CommonVariable.IsserverActive = True
                     End If

@@ -254,6 +254,7 @@ Partial Friend Class clsProcess
                     CommonVariable.cmn_xd.LoadXml(Result_)
                     RESPONSE_MSGS = CommonVariable.clsprs.getXMLValue("message")
                     WriteErrorLog(RESPONSE_MSGS, False, "clsProcess", "AMC_Remind", False)
+                    End
                 Else
                     CommonVariable.IsserverActive = True
                 End If

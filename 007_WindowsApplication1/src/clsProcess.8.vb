@@ -70,9 +70,10 @@ Partial Class clsProcess
                     cmn_xd.LoadXml(ServProcress)
                     Dim msg As String = clsprs.getXMLValue("message")
 
-                    ' The reply is logged and its status is still read below, so the scheduler
-                    ' goes on with its other jobs.
+                    ' The bare End that follows terminates the whole application, so nothing else
+                    ' in this run or in the program executes after a "not active" reply.
                     ErrorHandler.WriteErrorLog(msg, True, "clsProcess", "TenderWiseSummary", False)
+                    End
                 Else
                     IsserverActive = True
                 End If
@@ -256,8 +257,8 @@ Partial Class clsProcess
                                     cmn_xd.LoadXml(ServProcress)
                                     Dim msg As String = clsprs.getXMLValue("message")
 
-                                    ' The process keeps running here and the loop goes on to the
-                                    ' next appointment.
+                                    ' Unlike TenderwiseSummary, the process keeps running here and
+                                    ' the loop goes on to the next appointment.
                                     ErrorHandler.WriteErrorLog(msg, True, "clsProcess", "AppRem", True)
                                 Else
                                     IsserverActive = True

@@ -321,12 +321,14 @@ Partial Friend Class clsProcess
                         WriteErrorLog(message.ToString.ToLower, True, "clsProcess", "sendallpartyoutstandoverview", False)
                         Exit Function
                     Else
-                        ' A "not active" reply is logged and its status is still read below.
+                        ' The End statement below terminates the whole application, not just this
+                        ' method.
                         If message.ToString.Contains("not active") Then
                             IsserverActive = False
                             cmn_xd.LoadXml(message)
                             Dim msgtext As String = clsprs.getXMLValue("message")
                             WriteErrorLog(msgtext, True, "clsProcess", "sendallpartyoutstandoverview", False)
+                            End
                         Else
                             IsserverActive = True
                         End If

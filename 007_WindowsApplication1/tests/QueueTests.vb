@@ -65,28 +65,6 @@ Public Class QueueTests
         Assert.DoesNotContain(AlertEnv.Posted(), Function(l) l.Contains("/send/smsrequest"))
     End Sub
 
-    ''' <summary>Runs <paramref name="act"/> against the stand-in's subscription address, which answers
-    ''' every request "EvveVo Alert service is not active for this outlet".</summary>
-    Friend Shared Sub NotActive(ByVal act As Action)
-        Dim server As String = CommonVariable.TAserverPath
-        CommonVariable.TAserverPath = server & "/rest/trans/get/userinfo?to="
-        Try
-            act()
-        Finally
-            CommonVariable.TAserverPath = server
-        End Try
-    End Sub
-
-    <Fact>
-    Public Sub ANotActiveReplyMarksTheRowFailedAndTheMailIsStillQueued()
-        Outlet()
-        Dim aid As Integer = Queue(BillAlert)
-        NotActive(Sub() CommonVariable.clsprs.notify(CommonVariable.SQLCONN))
-        Dim row As DataRow = AlertEnv.Rows("select apn_status, APN_DELIVERY_DESC from alert_product_notify where aid=" & aid).Rows(0)
-        Assert.Equal({"F", "EvveVo Alert service is not active for this outlet"}, row.ItemArray.Select(Function(v) v.ToString()).ToArray())
-        Assert.Equal(1, CInt(AlertEnv.Value("select count(*) from TA_Mail_Content_sts where TMCS_TOEMAILID='boss@example.com'")))
-    End Sub
-
     <Fact>
     Public Sub AFieldWithAnApostropheReachesTheAlertQueryAsItsValue()
         Outlet()

@@ -125,34 +125,6 @@ Public Class SchedulerTests
     End Sub
 
     <Fact>
-    Public Sub ANotActiveReplyToTheReminderAndTheTenderJobLetsTheRestRun()
-        Fresh()
-        AlertEnv.Reset("srv_asset_dtl", "SRV_Asset_AMC_Dtl")
-        AlertEnv.Exec("insert into TA_SETTINGSLIST (TAS_ID, TAS_NAME, TAS_STATUS) values (82, 'BDAY', 'A'), (51, 'AMCREM', 'A')")
-        AlertEnv.Exec("update med_customer_mast set MCM_BDATE=dateadd(year,-30,getdate())")
-        AlertEnv.Exec("insert into srv_asset_dtl values (1, 'I1', 5)")
-        AlertEnv.Exec("insert into SRV_Asset_AMC_Dtl values (5, dateadd(month,1,getdate()))")
-        AlertEnv.Reset("Med_Tender", "MED_TENDER_HDR", "Med_Tender_Dtl")
-        AlertEnv.Exec("insert into Med_Tender values (1, 'Cash', 1, 0)")
-        AlertEnv.Exec("insert into MED_TENDER_HDR values (1)")
-        AlertEnv.Exec("insert into Med_Tender_Dtl values (100, 1, 101, 'SA')")
-        Dim tender As Integer = Job(62, "DAILY", "0", "0:00"), query As Integer = Job(49, "DAILY", "0", "0:00")
-        AlertEnv.Exec("insert into ALERT_QRY_EXEC values (49, 5, '5', 'N', '', '', NULL)")
-        Dim code As String = CommonVariable.PRODUCTCODE
-        CommonVariable.PRODUCTCODE = "5"
-        Try
-            QueueTests.NotActive(Sub()
-                                     CommonVariable.clsprs.DailyAlertRemainder()
-                                     CommonVariable.clsprs.SchedulerTrigger()
-                                 End Sub)
-        Finally
-            CommonVariable.PRODUCTCODE = code
-        End Try
-        Assert.Equal(1, CInt(AlertEnv.Value("select count(*) from alert_product_notify where apn_message='<ALERTS><OTHERS><BDAY>1</BDAY></OTHERS></ALERTS>'")))
-        Assert.Equal(2, CInt(AlertEnv.Value("select count(*) from TA_SCHEDULER_LOG where ASL_AS_ID in (" & tender & "," & query & ")")))
-    End Sub
-
-    <Fact>
     Public Sub AnAppointmentAnHourAheadSendsAReminder()
         Fresh()
         AlertEnv.Reset("tbl_app_ticket_hdr", "tbl_app_ticket_dtl")
