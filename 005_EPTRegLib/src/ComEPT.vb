@@ -237,10 +237,10 @@ Public Class ComEPT
 
             If check Then
                 For j = 0 To Printers.Count - 1
-                    ' This comparison is case-sensitive. If no name matches, vbPrinter stays as it
+                    ' Compared ignoring case, as above. If no name matches, vbPrinter stays as it
                     ' was; if it is still Nothing, the ScaleMode line throws and False is
                     ' returned.
-                    If Printers(j).DeviceName = eptPrinter Then
+                    If Printers(j).DeviceName.ToLower = eptPrinter.ToLower Then
                         vbPrinter = Printers(j)
                         Exit For
                     End If
@@ -316,8 +316,6 @@ Public Class ComEPT
         Try
             If TempDocType = ComEPT.DocType.Print Then
 
-                ' The Print branch sets only the font. The text is drawn in the printer's current
-                ' ForeColor, and foreColor is not applied.
                 vbPrinter.FontName = fontName
                 vbPrinter.FontSize = fontSize
                 ' The printer object keeps its font settings between calls, so all four flags are
@@ -331,6 +329,9 @@ Public Class ComEPT
                 If fontUnderLine = 1 Then vbPrinter.FontUnderline = True
                 If fontItalic = 1 Then vbPrinter.FontItalic = True
                 If fontStrikethru = 1 Then vbPrinter.FontStrikethru = True
+
+                ' The string colour is converted to a number for the printer, as in WriteText.
+                vbPrinter.ForeColor = foreColor
 
                 wordWidth = vbPrinter.TextWidth(printContent)
                 wordHeight = vbPrinter.TextHeight(printContent)
@@ -566,7 +567,8 @@ Public Class ComEPT
                     vbPrinter.FillColor = fillColor
                     vbPrinter.FillStyle = fillStyle
                     vbPrinter.DrawWidth = borderWidth
-                    vbPrinter.Line(CurrentX, CurrentY, BHVWidth, BHVHeight, BorderColor1, True)
+                    ' For a box, BHVWidth and BHVHeight are its size; Line takes the far corner.
+                    vbPrinter.Line(CurrentX, CurrentY, CurrentX + BHVWidth, CurrentY + BHVHeight, BorderColor1, True)
 
                 ElseIf shapeType = 2 Then
                     ' For lines, BHVHeight and BHVWidth are end coordinates, not lengths. Line and
@@ -583,6 +585,16 @@ Public Class ComEPT
                 ' gives a pen 1.67 units wide.
                 Dim BorderPen As New Pen(boxcolor, borderWidth / 3) 'Pen width correction factor of 3
                 If shapeType = 1 Then       'Box
+                    ' As on the printer: fillStyle 0 fills solid, 2 to 7 with hatch lines, 1 leaves it clear.
+                    If fillStyle = 0 Then
+                        grp.FillRectangle(New SolidBrush(fillcolor1), CurrentX, CurrentY, BHVWidth, BHVHeight)
+                    ElseIf fillStyle >= 2 And fillStyle <= 7 Then
+                        Dim hatches() As Drawing2D.HatchStyle = {Drawing2D.HatchStyle.Horizontal, Drawing2D.HatchStyle.Vertical, _
+                            Drawing2D.HatchStyle.BackwardDiagonal, Drawing2D.HatchStyle.ForwardDiagonal, _
+                            Drawing2D.HatchStyle.Cross, Drawing2D.HatchStyle.DiagonalCross}
+                        grp.FillRectangle(New Drawing2D.HatchBrush(hatches(fillStyle - 2), fillcolor1, Color.Transparent), _
+                                          CurrentX, CurrentY, BHVWidth, BHVHeight)
+                    End If
                     grp.DrawRectangle(BorderPen, CurrentX, CurrentY, BHVWidth, BHVHeight)
 
                 ElseIf shapeType = 2 Then
@@ -980,6 +992,9 @@ Public Class ComEPT
                     vbPrinter.FontBold = False
                     vbPrinter.FontUnderline = False
                     vbPrinter.FontItalic = False
+                    vbPrinter.FontStrikethru = False
+                    ' Black, as in Preview, whatever colour an earlier call left.
+                    vbPrinter.ForeColor = 0
                     vbPrinter.CurrentX = currentX
                     vbPrinter.CurrentY = currentY
 
@@ -1007,6 +1022,10 @@ Public Class ComEPT
                         Else
                             grp.DrawImage(currentImg, currentX, currentY)
                         End If
+
+                        ' Disposed straight after drawing, as in WriteImage, so the file is not
+                        ' held locked.
+                        currentImg.Dispose()
                     End If
                 End If
             End If

@@ -213,6 +213,10 @@ Public Class PreviewGraphics
         g.DrawRectangle(pen, x, y, width, height)
     End Sub
 
+    Public Sub FillRectangle(brush As Brush, x As Single, y As Single, width As Single, height As Single)
+        g.FillRectangle(brush, x, y, width, height)
+    End Sub
+
     Public Sub DrawImage(picture As Image, rect As Rectangle)
         g.DrawImage(picture, rect)
     End Sub

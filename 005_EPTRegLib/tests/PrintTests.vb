@@ -122,12 +122,42 @@ Public Class PrintTests
         Assert.InRange(sizes(1).Height, 79.4 - 1, 79.4 + 1)
     End Sub
 
-    ' The bounds of the dark pixels between rows top and bottom.
-    Private Shared Function Ink(page As Bitmap, top As Integer, bottom As Integer) As Rectangle
+    ' Print and Preview (PDF) alike: a box at its position with its width and height, filled with its
+    ' colour; the watermark in its own colour and a barcode in black after a red title.
+    <Fact>
+    Public Sub PrintAndPdfDrawAFilledBoxAtItsSizeAndTheWatermarkAndBarcodeInTheirColours()
+        Dim green As Func(Of Color, Boolean) = Function(c) c.G > 200 AndAlso c.R < 60 AndAlso c.B < 60
+        Dim blue As Func(Of Color, Boolean) = Function(c) c.B > 200 AndAlso c.R < 60 AndAlso c.G < 60
+        Dim red As Func(Of Color, Boolean) = Function(c) c.R > 150 AndAlso c.G < 60 AndAlso c.B < 60
+        For Each pdf In {0, 1}
+            Dim ept = NewEPT()
+            Dim before = PrinterFiles("EPT Printer").Length
+            Assert.True(ept.setPrintName("EPT Printer"))
+            Assert.True(ept.setPaperSize("1", 7, "INV", "Invoice", Print, 210, 297, pdf, 1, 0, 0))
+            ept.WriteText("INVOICE", "DejaVu Sans", 28, "255", 20, 10, 1, 0, 0, 0)
+            ept.WriteWaterMark(1, 1, True, "COPY", "DejaVu Sans", 20, "16711680", 1, 0, 0, 0)
+            ept.WriteBoxHLineVLine(20, 160, 60, 30, "65280", "65280", 0, 2, 1)
+            ept.writeBarcode(10, 250, True, "INV42", "128", 3, False, 20, "")
+            ept.endDoc()
+            Dim page = If(pdf = 1, ModCommon.bmap, New Bitmap(PrinterFiles("EPT Printer").OrderBy(Function(f) f).Skip(before).First()))
+            Dim pxPerMm = page.Width / If(pdf = 1, 212, 210)
+            Dim box = Ink(page, CInt(150 * pxPerMm), CInt(200 * pxPerMm), green)
+            Assert.InRange(box.Width / pxPerMm, 59, 62)
+            Assert.InRange(box.Height / pxPerMm, 29, 32)
+            Assert.True(green(page.GetPixel(box.X + box.Width \ 2, box.Y + box.Height \ 2)), "filled")
+            Assert.True(Ink(page, CInt(100 * pxPerMm), CInt(155 * pxPerMm), blue).Width > 0, "blue watermark")
+            Assert.True(Ink(page, CInt(245 * pxPerMm), CInt(280 * pxPerMm)).Width > 0, "barcode")
+            Assert.True(Ink(page, CInt(245 * pxPerMm), CInt(280 * pxPerMm), red).Width <= 0, "black barcode")
+            ept.closeComEPT()
+        Next
+    End Sub
+
+    ' The bounds of the dark pixels (or those isInk picks) between rows top and bottom.
+    Private Shared Function Ink(page As Bitmap, top As Integer, bottom As Integer, Optional isInk As Func(Of Color, Boolean) = Nothing) As Rectangle
         Dim x0 = page.Width, y0 = bottom, x1 = -1, y1 = -1
         For y = top To bottom - 1 Step 1
             For x = 0 To page.Width - 1 Step 1
-                If page.GetPixel(x, y).GetBrightness() < 0.5 Then
+                If If(isInk Is Nothing, page.GetPixel(x, y).GetBrightness() < 0.5, isInk(page.GetPixel(x, y))) Then
                     x0 = Math.Min(x0, x) : x1 = Math.Max(x1, x) : y0 = Math.Min(y0, y) : y1 = Math.Max(y1, y)
                 End If
             Next
@@ -144,7 +174,7 @@ Public Class PrintTests
     End Sub
 
     <Fact>
-    Public Sub PrinterIsChosenByItsExactName()
+    Public Sub PrinterIsChosenByItsNameInAnyCase()
         Dim ept = NewEPT()
         ModCommon.vbPrinter = Nothing
         Assert.False(ept.checkVBPowerpackInstalled())
@@ -153,9 +183,11 @@ Public Class PrintTests
         Assert.True(ept.checkVBPowerpackInstalled())
         Assert.True(ept.setPrintName("Office Printer"))
         Assert.Equal("Office Printer", ModCommon.vbPrinter.DeviceName)
-        ' The lookup is case-sensitive; an unknown name keeps the printer already chosen.
+        ' The lookup ignores case; an unknown name keeps the printer already chosen.
         Assert.True(ept.setPrintName("ept printer"))
-        Assert.Equal("Office Printer", ModCommon.vbPrinter.DeviceName)
+        Assert.Equal("EPT Printer", ModCommon.vbPrinter.DeviceName)
+        Assert.True(ept.setPrintName("No Such Printer"))
+        Assert.Equal("EPT Printer", ModCommon.vbPrinter.DeviceName)
     End Sub
 
     <Fact>
