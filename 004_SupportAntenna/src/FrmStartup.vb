@@ -164,6 +164,7 @@ Public Class FrmStartup
             Next
         Catch ex As Exception
         Finally
+            Connection?.closeConnection()
             If Connection IsNot Nothing Then Connection = Nothing
             Connection = Nothing
         End Try
