@@ -224,7 +224,7 @@ Partial Public Class Functions
                             dtPurTax = GetDataTable("select sum(PurchaseRetAmt)- sum(TaxAmt) - sum(Surcharge) as TotPurAmt, sum(TaxAmt)  as TotPTaxamt, sum(DiscAmt) as TotDiscamt, sum(Surcharge) as TotSurchargeAmt,PurcType  from qryVATPurchaseRetDtl WHERE " & sSqlCondtnPurRow & " PRAdjdt >= " & sDateSpliter & Format(dtpFrom, dteFormat) & sDateSpliter & " and PRAdjdt <= " & sDateSpliter & Format(dtpTo, dteFormat) & sDateSpliter & sSqlCondtnWRow & " AND PTaxPerc = " & dt12.Rows(iCount)("PTaxPerc") & " Group By PurcType", SQLCONN)
                         End If
                     Else
-                        If CoMMonVariable.iPurRetAdjDate = 1 Then
+                        If CoMMonVariable.iPurRetAdjDate = 0 Then
                             dtPurTax = GetDataTable("select sum(PurchaseRetAmt)- sum(TaxAmt) - sum(Surcharge) as TotPurAmt, sum(TaxAmt)  as TotPTaxamt, sum(DiscAmt) as TotDiscamt, sum(Surcharge) as TotSurchargeAmt,PurcType from qryVATPurchaseRetDtl WHERE PRDate >= " & sDateSpliter & Format(dtpFrom, dteFormat) & sDateSpliter & " and PRDate <= " & sDateSpliter & Format(dtpTo, dteFormat) & sDateSpliter & sSqlCondtnWRow & " " & " AND PTaxPerc = " & dt12.Rows(iCount)("PTaxPerc") & " Group By PurcType", SQLCONN)
                         Else
                             dtPurTax = GetDataTable("select sum(PurchaseRetAmt)- sum(TaxAmt) - sum(Surcharge) as TotPurAmt, sum(TaxAmt)  as TotPTaxamt, sum(DiscAmt) as TotDiscamt, sum(Surcharge) as TotSurchargeAmt,PurcType from qryVATPurchaseRetDtl WHERE PRAdjdt >= " & sDateSpliter & Format(dtpFrom, dteFormat) & sDateSpliter & " and PRAdjdt <= " & sDateSpliter & Format(dtpTo, dteFormat) & sDateSpliter & sSqlCondtnWRow & " AND  PTaxPerc = " & dt12.Rows(iCount)("PTaxPerc") & " Group By PurcType", SQLCONN)
@@ -246,13 +246,13 @@ Partial Public Class Functions
 
                             ' CST and URD rows are still counted in the overall totals above.
                             ' Their tax is taken back out of the return value below.
-                            If UCase(dtPurTax.Rows(iCount1)("PurcType")) = "CST PURCHASE" Then
+                            If UCase(dtPurTax.Rows(iCount1)("PurcType").ToString) = "CST PURCHASE" Then
                                 'cst amt added
                                 TotCSTAmt += dtPurTax.Rows(iCount1)("TotPurAmt")
                                 TotCSTTaxAmt += dtPurTax.Rows(iCount1)("TotPTaxAmt")
 
                             End If
-                            If UCase(dtPurTax.Rows(iCount1)("PurcType")) = "URD PURCHASE" Then
+                            If UCase(dtPurTax.Rows(iCount1)("PurcType").ToString) = "URD PURCHASE" Then
                                 TotWOAmt += dtPurTax.Rows(iCount1)("TotPurAmt")
                                 TotWOTaxAmt += dtPurTax.Rows(iCount1)("TotPTaxAmt")
                             End If
@@ -336,13 +336,13 @@ Partial Public Class Functions
                             PrhsAmtR += dtPurTax.Rows(iCount1)("TotPurAmt")
                             CDiscAmtR += dtPurTax.Rows(iCount1)("TotDiscAmt")
                             STAmtR += dtPurTax.Rows(iCount1)("TotSurchargeAmt")
-                            If UCase(dtPurTax.Rows(iCount1)("PurcType")) = "CST PURCHASE" Then
+                            If UCase(dtPurTax.Rows(iCount1)("PurcType").ToString) = "CST PURCHASE" Then
                                 'cst amt added
                                 TotCSTAmtR += dtPurTax.Rows(iCount1)("TotPurAmt")
                                 TotCSTTaxAmtR += dtPurTax.Rows(iCount1)("TotPTaxAmt")
 
                             End If
-                            If UCase(dtPurTax.Rows(iCount1)("PurcType")) = "URD PURCHASE" Then
+                            If UCase(dtPurTax.Rows(iCount1)("PurcType").ToString) = "URD PURCHASE" Then
                                 TotWOAmtR += dtPurTax.Rows(iCount1)("TotPurAmt")
                                 TotWOTaxAmtR += dtPurTax.Rows(iCount1)("TotPTaxAmt")
                             End If

@@ -191,11 +191,11 @@ Partial Public Class Functions
                     dTotPurTaxAmt = dTotPurTaxAmt + Val("0" & dtPurcTax.Rows(ir)("TotPTaxAmt"))
                     dTotDiscAmt = dTotDiscAmt + Val("0" & dtPurcTax.Rows(ir)("TotDiscAmt"))
                     dtotSurcharge = dtotSurcharge + Val("0" & dtPurcTax.Rows(ir)("TotSurchargeAmt"))
-                    If UCase(dtPurcTax.Rows(ir)("PurcType")) = "CST PURCHASE" Then
+                    If UCase(dtPurcTax.Rows(ir)("PurcType").ToString) = "CST PURCHASE" Then
                         dCstPurAmt = dCstPurAmt + Val("0" & dtPurcTax.Rows(ir)("TotPurAmt"))
                         dCstPTaxAmt = dCstPTaxAmt + Val("0" & dtPurcTax.Rows(ir)("TotPTaxAmt"))
                     End If
-                    If UCase(dtPurcTax.Rows(ir)("PurcType")) = "URD PURCHASE" Then
+                    If UCase(dtPurcTax.Rows(ir)("PurcType").ToString) = "URD PURCHASE" Then
                         dWoTAxPurAmt = dWoTAxPurAmt + Val("0" & dtPurcTax.Rows(ir)("TotPurAmt"))
                         dWoTaxPurTaxAmt = dWoTaxPurTaxAmt + Val("0" & dtPurcTax.Rows(ir)("TotPTaxAmt"))
                     End If

@@ -193,16 +193,16 @@ Partial Public Class Functions
                             TotIncTax += dtSalRtnDetl.Rows(iCancelRow)("TotIncTaxAmt")
                             TotSurcharge += dtSalRtnDetl.Rows(iCancelRow)("TotSurchargeAmt")
                             tTotMRPAmt += dtSalRtnDetl.Rows(iCancelRow)("mrpval") : tTotMRPTaxAmt += dtSalRtnDetl.Rows(iCancelRow)("mrptax")
-                        End If
-                        ' These CST checks are outside the null test above, so they run for every
-                        ' grouped row of cancelled sales.
-                        If dtSalRtnDetl.Rows(iCancelRow)("SlsType") = "CST SALES" Then
-                            tCstTaxAmt += dtSalRtnDetl.Rows(iCancelRow)("TotSTaxAmt")
-                            vCstNet += dtSalRtnDetl.Rows(iCancelRow)("TotSlsAmt")
-                        End If
-                        If UCase(dtSalRtnDetl.Rows(iCancelRow)("PrhsType")) = "CST PURCHASE" Then
-                            tWOTaxAmt += dtSalRtnDetl.Rows(iCancelRow)("TotSTaxAmt")
-                            vWoNet += dtSalRtnDetl.Rows(iCancelRow)("TotSlsAmt")
+                            ' As for returns, the CST checks run only for a grouped row that passed
+                            ' the null test above.
+                            If dtSalRtnDetl.Rows(iCancelRow)("SlsType") = "CST SALES" Then
+                                tCstTaxAmt += dtSalRtnDetl.Rows(iCancelRow)("TotSTaxAmt")
+                                vCstNet += dtSalRtnDetl.Rows(iCancelRow)("TotSlsAmt")
+                            End If
+                            If UCase(dtSalRtnDetl.Rows(iCancelRow)("PrhsType")) = "CST PURCHASE" Then
+                                tWOTaxAmt += dtSalRtnDetl.Rows(iCancelRow)("TotSTaxAmt")
+                                vWoNet += dtSalRtnDetl.Rows(iCancelRow)("TotSlsAmt")
+                            End If
                         End If
                     Next
                     tTotAmt = tTotAmt + TotTax + TotSurcharge
@@ -221,10 +221,10 @@ Partial Public Class Functions
                     iCountr = iCountr + 1
                 Next
             End If
-                ' This is the only place the return value is set. If iHideCancel is not 0, the
-                ' function returns 0 and writes nothing to vat_values, even when return totals
-                ' were gathered above. For example, returns at 5% with tax 12 and surcharge 1
-                ' still give a result of 0 when cancelled sales are hidden.
+                ' This is the only place the return value is set. It covers the return totals
+                ' and the cancelled totals gathered above, whichever of the two are not hidden.
+                ' For example, returns at 5% with tax 12 and surcharge 1 give 13 when cancelled
+                ' sales are hidden.
                 GetSlsReturnTax = tTotAmt
                 ' Every column of the work table uses this one SQL type.
                 sCSTTaxable = "float"
@@ -250,8 +250,8 @@ Partial Public Class Functions
                                    ArRate(Countr, 9) & ", " & ArRate(Countr, 8) & ", " & ArRate(Countr, 10) & ", " & ArRate(Countr, 11) & ")", CoMMonVariable.SQLCONN, True)
                     Next
                 End If
-                ' Within this block iHideCancel is already 0, so cancelled rows are always
-                ' inserted here.
+                ' Cancelled rows are inserted only when they were gathered. Otherwise
+                ' ArCancelRate was never sized.
                 If CoMMonVariable.iHideCancel = 0 Then
                     For Countr = 0 To UBound(ArCancelRate, 1) - 1
                         ExecuteQry("Insert into tblTotSlsRet(TaxPerc, TaxAmt,PurRetAmt, DiscAmt, IncTaxAmt, SurchargeAmt,CSTTaxAmt,CSTPurRetAmt,WOTaxAmt,WOPurRetAmt,MRPVal,MRPTax) values (" & _

@@ -131,7 +131,7 @@ Partial Public Class Functions
 
                     strVATTIN = dtable.Rows(iCnt).Item("GIRNO")
                     ' A bare "&" cannot stand in XML text, so it is replaced with "-" in the shop
-                    ' name. The other fields are written exactly as read.
+                    ' name. The other fields are escaped where they are written below.
                     strshopname = Replace(dtable.Rows(iCnt).Item("CNAME"), "&", "-")
                     strshopaddr1 = dtable.Rows(iCnt).Item("STREET")
                     strshopaddr2 = dtable.Rows(iCnt).Item("Address")
@@ -191,7 +191,7 @@ Partial Public Class Functions
 
             objWriter.Write("<FORM200>" & vbNewLine)
 
-            objWriter.Write("<TIN>" & strVATTIN & "</TIN>" & vbNewLine)
+            objWriter.Write("<TIN>" & System.Security.SecurityElement.Escape(strVATTIN) & "</TIN>" & vbNewLine)
 
             ' DATE is the day the file is made, not a date within the period.
             objWriter.Write("<DATE>" & Format(Now(), "dd/MM/yy") & "</DATE>" & vbNewLine)
@@ -213,15 +213,15 @@ Partial Public Class Functions
             objWriter.Write("<FROMDATE>" & dtFrm & "</FROMDATE>" & vbNewLine)
             objWriter.Write("<TODATE>" & dtTo & "</TODATE>" & vbNewLine)
 
-            objWriter.Write("<SHOPNAME>" & strshopname & "</SHOPNAME>" & vbNewLine)
+            objWriter.Write("<SHOPNAME>" & System.Security.SecurityElement.Escape(strshopname) & "</SHOPNAME>" & vbNewLine)
 
-            objWriter.Write("<SHOPADDR1>" & strshopaddr1 & "</SHOPADDR1>" & vbNewLine)
-            objWriter.Write("<SHOPADDR2>" & strshopaddr2 & "</SHOPADDR2>" & vbNewLine)
-            objWriter.Write("<SHOPADDR3>" & strshopaddr3 & "</SHOPADDR3>" & vbNewLine)
-            objWriter.Write("<FAXNO>" & strShopFAX & "</FAXNO>" & vbNewLine)
-            objWriter.Write("<PHONENO>" & strshoptel & "</PHONENO>" & vbNewLine)
-            objWriter.Write("<PIN>" & strshopPin & "</PIN>" & vbNewLine)
-            objWriter.Write("<EMAIL>" & strshopEmail & "</EMAIL>" & vbNewLine)
+            objWriter.Write("<SHOPADDR1>" & System.Security.SecurityElement.Escape(strshopaddr1) & "</SHOPADDR1>" & vbNewLine)
+            objWriter.Write("<SHOPADDR2>" & System.Security.SecurityElement.Escape(strshopaddr2) & "</SHOPADDR2>" & vbNewLine)
+            objWriter.Write("<SHOPADDR3>" & System.Security.SecurityElement.Escape(strshopaddr3) & "</SHOPADDR3>" & vbNewLine)
+            objWriter.Write("<FAXNO>" & System.Security.SecurityElement.Escape(strShopFAX) & "</FAXNO>" & vbNewLine)
+            objWriter.Write("<PHONENO>" & System.Security.SecurityElement.Escape(strshoptel) & "</PHONENO>" & vbNewLine)
+            objWriter.Write("<PIN>" & System.Security.SecurityElement.Escape(strshopPin) & "</PIN>" & vbNewLine)
+            objWriter.Write("<EMAIL>" & System.Security.SecurityElement.Escape(strshopEmail) & "</EMAIL>" & vbNewLine)
             objWriter.Write("<CARRYFWD>" & Format(dbCarryFwd, "#0.00") & "</CARRYFWD>" & vbNewLine)
             objWriter.Write("<CARRYFWDCESS>" & Format(dbCarryfwdCess, "#0.00") & "</CARRYFWDCESS>" & vbNewLine)
 

@@ -76,8 +76,8 @@ Public Class classConnection
             ' first.
             If conn Is Nothing Then conn = SQLCONN
             If conn.State = ConnectionState.Closed Then conn.Open()
-            SQLCMD.CommandTimeout = 6000000
             SQLCMD = New SqlCommand(strQry, conn)
+            SQLCMD.CommandTimeout = 6000000
 
             objValue = SQLCMD.ExecuteScalar
 
@@ -100,8 +100,8 @@ Public Class classConnection
         Try
             If Conn Is Nothing Then Conn = SQLCONN
             If Conn.State = ConnectionState.Closed Then Conn.Open()
-            SQLCMD.CommandTimeout = 6000000
             SQLCMD = New SqlCommand(strQry, Conn)
+            SQLCMD.CommandTimeout = 6000000
             SQLCMD.ExecuteNonQuery()
 
             If boolClosecon = True Then Conn.Close()
@@ -135,8 +135,8 @@ Public Class classConnection
         Try
             If Conn Is Nothing Then Conn = SQLCONN
             If Conn.State = ConnectionState.Closed Then Conn.Open()
-            SQLCMD.CommandTimeout = 6000000
             SQLCMD = New SqlCommand(strQry, Conn)
+            SQLCMD.CommandTimeout = 6000000
             Dim objRD As SqlDataReader
             objRD = SQLCMD.ExecuteReader
             ' Load reads the reader to the end, which is why the connection can be closed right

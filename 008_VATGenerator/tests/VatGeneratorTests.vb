@@ -136,6 +136,36 @@ Public Class VatGeneratorTests
     End Sub
 
     <Fact>
+    Public Sub Tag_totals_take_every_purchase_kind_returns_with_cancelled_sales_hidden_and_an_address_with_ampersand()
+        Seed()
+        ' A CST purchase and one whose kind is unknown (NULL), both at 5%.
+        fx.Sql("INSERT INTO med_vat_purchase VALUES ('2024-04-06', '2024-04-06', 5, 1050, 50, 'N', 0, 0, 'CST PURCHASE', 0, 'PUR', 'CA', '1', 'N'), " &
+               "('2024-04-07', '2024-04-07', 5, 525, 25, 'N', 0, 0, NULL, 0, 'PUR', 'CA', '1', 'N')")
+        Dim addr = strshopaddr1
+        strshopaddr1 = "12 Main Road & 3rd Cross" : iHideCancel = 1
+        Try
+            fx.Main.pbMain.Value = 0
+            Call New Functions().DynamicGroupValuesToForm(FromDay, ToDay)
+        Finally
+            strshopaddr1 = addr : iHideCancel = 0
+        End Try
+        Assert.Equal("175.00", FormValue("D5PURTAX"))
+        Assert.Equal("1000.00", FormValue("CSTPUR5"))
+        Assert.Equal("10.00", FormValue("D5SLSRETTAX"))
+        Assert.Equal("12 Main Road & 3rd Cross", FormValue("SHOPADDR1"))
+        ' The command each query ran with keeps the long timeout.
+        Assert.Equal(6000000, SQLCMD.CommandTimeout)
+    End Sub
+
+    <Fact>
+    Public Sub Purchase_return_tax_without_medical_items_lists_and_totals_by_the_return_date()
+        Seed()
+        ' Returned in April, adjusted in May.
+        fx.Sql("INSERT INTO med_vat_purchase_ret VALUES ('2024-04-18', '2024-05-03', 5, 210, 10, 0, 0, 'LOCAL PURCHASE', 'PUR', '1', 'N')")
+        Assert.Equal(35.0, New Functions().GetPrhsReturnTax(FromDay, ToDay, 0))
+    End Sub
+
+    <Fact>
     Public Sub Consolidated_report_sums_the_VC_cells_and_joins_the_efiling_sheets_of_the_branches()
         Dim folder = Generate()
         Dim xls = Path.Combine(folder, "VAT100.xls"), ef = Path.Combine(folder, "EF_SALES.xls")
