@@ -242,7 +242,7 @@ Partial Public Class frmMain
             If CommonVariable.defExportType = "E" Then
 
                 Excel.Quit()
-            Else
+            ElseIf oDoc IsNot Nothing Then
                 oDoc.Close(True)
 
             End If

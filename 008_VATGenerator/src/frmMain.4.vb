@@ -179,7 +179,7 @@ Partial Public Class frmMain
         Catch ex As Exception
             If CoMMonVariable.defExportType = "E" Then
                 Excel.Quit()
-            Else
+            ElseIf oDoc IsNot Nothing Then
                 oDoc.Close(True)
             End If
             WriteErrorLog("Function method", "CommonVAtAnnexure", ex.Message, True)
