@@ -32,7 +32,7 @@ Public Module ModConnectionDb
 
     Public Function GetInstanceName() As String
         Try
-            DSServer = CType(common_connection.getLocalData("datasourcename", "LOCAL"), String)
+            DSServer = common_connection.getLocalData("datasourcename", "LOCAL")
             DSInstance = DSServer
             DbConnectInstance = DSServer
             If DbConnectInstance <> "" Then
