@@ -16,12 +16,11 @@ Module readConfiguration
         sValue.Append(Space(255))
         validValueLength = sValue.Capacity
 
-        Dim sFile As String = ""
+        Dim sDefault As String = ""
 
-        GetPrivateProfileString(section, key, sFile, sValue, validValueLength, iniPath)
+        GetPrivateProfileString(section, key, sDefault, sValue, validValueLength, iniPath)
 
-        readIniValue = Trim(Left(sValue.ToString(), validValueLength))
-        Return readIniValue
+        Return Trim(Left(sValue.ToString(), validValueLength))
     End Function
 
 End Module
