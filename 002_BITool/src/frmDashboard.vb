@@ -11,7 +11,7 @@ Public Class frmDashboard
     ''' <summary>
     ''' Title of the x (category) column, read from mrf_dash_axis 'x'.
     ''' </summary>
-    Dim SyAxis As String
+    Dim pXAxis As String
     ''' <summary>
     ''' Title of the secondary series column, read from mrf_dash_axis 'z'. It is empty when the
     ''' report has none.
@@ -358,7 +358,7 @@ Public Class frmDashboard
                             ' secondary series, and GenerateXML subtracts 1 before indexing. For
                             ' columns Month, Sales, Qty with x = Month, y = Sales and z = Qty this
                             ' gives 1, 2 and 3.
-                            FirstPos = dtCheck.Columns(SyAxis).Ordinal + 1
+                            FirstPos = dtCheck.Columns(pXAxis).Ordinal + 1
                             SecondPos = dtCheck.Columns(pyAxis).Ordinal + 1
                             If pZAxis <> "" Then
                                 ThirdPos = dtCheck.Columns(pZAxis).Ordinal + 1
@@ -586,7 +586,7 @@ Public Class frmDashboard
             Next
 
             If IsGraphNeeded = True Then
-                SyAxis = GetValueFromTbl("Select mrf_title from med_report_field where mrf_report_id = " & Val(m_RptId) & " and mrf_dash_axis = 'x'")
+                pXAxis = GetValueFromTbl("Select mrf_title from med_report_field where mrf_report_id = " & Val(m_RptId) & " and mrf_dash_axis = 'x'")
                 pyAxis = GetValueFromTbl("Select mrf_title from med_report_field where mrf_report_id = " & Val(m_RptId) & " and mrf_dash_axis = 'y'")
                 pZAxis = GetValueFromTbl("Select mrf_title from med_report_field where mrf_report_id = " & Val(m_RptId) & " and mrf_dash_axis = 'z'")
             End If
