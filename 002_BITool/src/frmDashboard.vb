@@ -306,7 +306,7 @@ Public Class frmDashboard
 
     Private Sub GenerateReport()
         Try
-            Dim boolGridView As Boolean = False
+            Dim boolCardView As Boolean = False
             Dim m_Qry As String = ""
             ' Checked before any query is built, and the From date may equal the To date.
             If dtpFrom.Value > dtpTo.Value Then
@@ -320,7 +320,7 @@ Public Class frmDashboard
 
             If rDrItem Is Nothing = False Then
                 For Each dRowItem As DataRow In rDrItem.Rows
-                    boolGridView = dRowItem("mdq_card_view")
+                    boolCardView = dRowItem("mdq_card_view")
                     ' IsGraphNeeded must be set before Get_Query runs, because Get_Query loads the
                     ' axis column titles only when this flag is True. Swapping these two lines
                     ' would build the chart with the previous report's axes.
@@ -386,8 +386,8 @@ Public Class frmDashboard
             If dtCheck IsNot Nothing AndAlso dtCheck.Rows.Count > 0 Then
                 With grdData1
                     .DataSource = dtCheck
-                    .DisplayLayout.Bands(0).CardView = boolGridView
-                    If boolGridView Then
+                    .DisplayLayout.Bands(0).CardView = boolCardView
+                    If boolCardView Then
                         .DisplayLayout.Bands(0).Override.HeaderAppearance.TextHAlign = Infragistics.Win.HAlign.Left
                         .DisplayLayout.Bands(0).Override.HeaderAppearance.TextVAlign = Infragistics.Win.VAlign.Default
                     Else
