@@ -225,7 +225,7 @@ Public Class frmDashboard
                 ' multiplied by 10. A stored 12 gives 120 pixels and a null gives 100. If no field
                 ' row matches the column title, the width is 0.
                 col.Width = Convert.ToInt32(GetValueFromTbl_Int("select (case when isnull(mrf_width,10)=0 then 0 when isnull(mrf_width,10) < 0 then 10 else isnull(mrf_width,10) end) * 10 mrf_width from med_report_field where mrf_report_id = " & m_RptId & " and mrf_title = '" & Replace(col.Key, "'", "''") & "'"))
-                If GetValueFromTblValue("select isnull(mrf_total,0) mrf_total from med_report_field where mrf_report_id = " & m_RptId & " and mrf_title = '" & Replace(col.Key, "'", "''") & "'") = True Then
+                If GetValueFromTbl_Bool("select isnull(mrf_total,0) mrf_total from med_report_field where mrf_report_id = " & m_RptId & " and mrf_title = '" & Replace(col.Key, "'", "''") & "'") = True Then
                     ' Any summary already under this key is removed first, so rebinding the grid
                     ' leaves each totalled column with exactly one sum.
                     If .DisplayLayout.Bands(0).Summaries.Exists(LCase(col.Key) & "_SumIndex") = True Then
@@ -720,17 +720,17 @@ Public Class frmDashboard
     ''' Same rule as GetValueFromTbl, with False as the default. The column value is converted to
     ''' Boolean, so a 0/1 field works.
     ''' </summary>
-    Private Function GetValueFromTblValue(ByVal Qry As String) As Boolean
-        GetValueFromTblValue = False
+    Private Function GetValueFromTbl_Bool(ByVal Qry As String) As Boolean
+        GetValueFromTbl_Bool = False
         Try
             rDr = Con.GetDataTable(Qry, Nothing)
             For Each rRow As DataRow In rDr.Rows
-                GetValueFromTblValue = rRow(0)
+                GetValueFromTbl_Bool = rRow(0)
             Next
             rDr = Nothing
         Catch ex As Exception
             rDr = Nothing
-            GetValueFromTblValue = False
+            GetValueFromTbl_Bool = False
         End Try
     End Function
 
