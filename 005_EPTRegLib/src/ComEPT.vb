@@ -1161,7 +1161,7 @@ Public Class ComEPT
             frm.ShowDialog()
 
         Catch ex As Exception
-            MessageBox.Show(ex.Message.ToString, Application.ProductName, MessageBoxButtons.OK)
+            MessageBox.Show(ex.Message, Application.ProductName, MessageBoxButtons.OK)
         End Try
 
     End Sub
@@ -1203,7 +1203,7 @@ Public Class ComEPT
             ' Runs only after the connection above has opened.
             openEditor()
         Catch ex As Exception
-            MessageBox.Show(ex.Message.ToString, Application.ProductName, MessageBoxButtons.OK)
+            MessageBox.Show(ex.Message, Application.ProductName, MessageBoxButtons.OK)
 
         End Try
 
@@ -1220,7 +1220,7 @@ Public Class ComEPT
             frm.ShowDialog()
 
         Catch ex As Exception
-            MessageBox.Show(ex.Message.ToString, Application.ProductName, MessageBoxButtons.OK)
+            MessageBox.Show(ex.Message, Application.ProductName, MessageBoxButtons.OK)
 
         End Try
 
@@ -1239,7 +1239,7 @@ Public Class ComEPT
             ' Errors are shown in a message box and are not returned to the caller.
             RawPrinter.rawPrinter_SendToPrinter(printerJobName, rawStringToSendToThePrinter, printerNameAsDescribedByPrintManager)
         Catch ex As Exception
-            MessageBox.Show(ex.Message.ToString, Application.ProductName, MessageBoxButtons.OK)
+            MessageBox.Show(ex.Message, Application.ProductName, MessageBoxButtons.OK)
         End Try
     End Sub
 
