@@ -1080,8 +1080,8 @@ Public Class ComEPT
     ''' <remarks></remarks>
     Public Function showRegionalEditor(ByVal cnString As String, ByVal profileId As Long) As Boolean
         ' Stored in shared fields before the modal editor opens. The caller waits until it closes.
-        cnRegLongString = cnString
-        regLongProfileId = profileId
+        cnRegLangString = cnString
+        regLangProfileId = profileId
 
         Dim frm As New FrmUniCodeEditer
 

@@ -1,6 +1,6 @@
-' The unicode editor: the regional-language (unicode) texts of print profile regLongProfileId
+' The unicode editor: the regional-language (unicode) texts of print profile regLangProfileId
 ' (BuyerMaster.ProfileId), read from and saved to ProfileRegionalText. It connects with the RLE
-' settings to the database cnRegLongString (the RLE database when that is empty) as glb_RLE_CON, and
+' settings to the database cnRegLangString (the RLE database when that is empty) as glb_RLE_CON, and
 ' refuses as the other editors do.
 Imports System.Data.SqlClient
 
@@ -36,7 +36,7 @@ Public Class FrmUniCodeEditer
     End Function
 
     Private Sub FrmUniCodeEditer_Load(sender As Object, e As EventArgs) Handles MyBase.Load
-        Dim database = If(cnRegLongString <> "", cnRegLongString, glb_RLE_EditorServerDatabase)
+        Dim database = If(cnRegLangString <> "", cnRegLangString, glb_RLE_EditorServerDatabase)
         If (glb_RLE_EditorServerName = "" AndAlso Refused("Server name empty.")) OrElse
            (glb_RLE_EditorServerPassword = "" AndAlso Refused("Server password empty.")) OrElse
            (database = "" AndAlso Refused("Server database empty.")) OrElse
@@ -54,11 +54,11 @@ Public Class FrmUniCodeEditer
             glb_RLE_CON = New SqlConnection(conStr.ConnectionString)
             glb_RLE_CON.Open()
             Using cmd As New SqlCommand("SELECT BuyerName FROM BuyerMaster WHERE ProfileId = @id", glb_RLE_CON)
-                cmd.Parameters.AddWithValue("@id", regLongProfileId)
-                Text = "Unicode Editor - " & regLongProfileId & " " & CStr(If(cmd.ExecuteScalar(), ""))
+                cmd.Parameters.AddWithValue("@id", regLangProfileId)
+                Text = "Unicode Editor - " & regLangProfileId & " " & CStr(If(cmd.ExecuteScalar(), ""))
             End Using
             Using cmd As New SqlCommand("SELECT SeqNo, OriginalText, RegionalText FROM ProfileRegionalText WHERE ProfileId = @id ORDER BY SeqNo", glb_RLE_CON)
-                cmd.Parameters.AddWithValue("@id", regLongProfileId)
+                cmd.Parameters.AddWithValue("@id", regLangProfileId)
                 Using rd = cmd.ExecuteReader()
                     While rd.Read()
                         grdTexts.Rows.Add(rd("SeqNo"), rd("OriginalText"), rd("RegionalText"))
@@ -86,7 +86,7 @@ Public Class FrmUniCodeEditer
             If row.Tag IsNot Nothing Then
                 Using cmd As New SqlCommand("UPDATE ProfileRegionalText SET RegionalText = @text WHERE ProfileId = @id AND SeqNo = @seq", glb_RLE_CON)
                     cmd.Parameters.AddWithValue("@text", If(row.Cells("RegionalText").Value, DBNull.Value))
-                    cmd.Parameters.AddWithValue("@id", regLongProfileId)
+                    cmd.Parameters.AddWithValue("@id", regLangProfileId)
                     cmd.Parameters.AddWithValue("@seq", row.Cells("SeqNo").Value)
                     cmd.ExecuteNonQuery()
                 End Using

@@ -44,8 +44,8 @@ Public Module ModCommon
     Public printerlist As Object
 
     '---- editors
-    Public cnRegLongString As String = ""
-    Public regLongProfileId As Long
+    Public cnRegLangString As String = ""
+    Public regLangProfileId As Long
     Public glb_RLE_ProductCode As Integer
     Public glb_RLE_EditorServerName As String = ""
     Public glb_RLE_EditorServerPassword As String = ""
