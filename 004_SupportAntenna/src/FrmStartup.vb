@@ -118,7 +118,7 @@ Public Class FrmStartup
         Catch ex As WebException
             Dim res As String = ""
             If ex.Response IsNot Nothing Then
-                res = String.Format(CType(CType(ex.Response, HttpWebResponse).StatusCode, System.Net.HttpStatusCode).ToString + ex.Message)
+                res = String.Format(CType(ex.Response, HttpWebResponse).StatusCode.ToString + ex.Message)
             Else
                 res = ex.Message
             End If
