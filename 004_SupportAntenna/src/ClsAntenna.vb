@@ -219,10 +219,6 @@ Public Class ClsAntenna
         Dim writer As StreamWriter
         Dim res As HttpWebResponse
 
-        Dim resmsgs As New ArrayList()
-        Dim strextension As String = String.Empty
-
-        Dim respchk As String = "something"
         Try
             req = TryCast(Net.WebRequest.Create(msg), Net.HttpWebRequest)
             req.Method = WebRequestMethods.Http.Get
@@ -235,7 +231,6 @@ Public Class ClsAntenna
             End If
 
 
-            Dim pxservername As String = ""
             Dim pxserveraddress As String = ""
 
             Dim regKey As Microsoft.Win32.RegistryKey
@@ -272,7 +267,6 @@ Public Class ClsAntenna
                 datastream.Dispose()
             End Using
 
-            Dim strResult As String = strResponse
             ' Each successful request URL and its full response are appended to WEBREQ.txt in the
             ' application folder; the file is never truncated here.
             writer = New StreamWriter(My.Application.Info.DirectoryPath & "\WEBREQ.txt", True)

@@ -434,7 +434,6 @@ Public Class FrmStartup
     Private Sub send_user_mapping(Optional ByVal pk_id As Integer = 0)
         Dim Connection As classConnection = Nothing
         Try
-            Dim sync_purpose As String = "UserAddonMapping"
             Connection = New classConnection(getLocalData("DBName", "LOCAL"))
             If Connection.GetValueFromTbl("select count(*) from post_to_crm where PTC_PURPOSE = 'UserMappingSync' and PTC_STATUS = 'P'", True) > 0 Then
                 uploadData_BodyTag(SAMserverPath + "/sam_posting.php", _
