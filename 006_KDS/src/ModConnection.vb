@@ -24,7 +24,7 @@ Module ModConnection
                 sqlconn.Close()
             End Using
         Catch ex As Exception
-            MsgBox(ex.Message.ToString)
+            MsgBox(ex.Message)
         End Try
     End Function
     Public Function getBlowFishValue(ByVal encType As String, ByVal encStr As String) As String

@@ -99,7 +99,7 @@ Partial Public Class frmKDS
                 grid(Count).RowCount = plus.Count
 
                 With gridFooter(Count)
-                    .Rows(0).Cells(0).Value = "Kitchen Note:" & IIf(row.Field(Of String)("Kitchen_Note") <> "", Convert.ToString(row.Field(Of String)("Kitchen_Note")), "<Not Available>")
+                    .Rows(0).Cells(0).Value = "Kitchen Note:" & IIf(row.Field(Of String)("Kitchen_Note") <> "", row.Field(Of String)("Kitchen_Note"), "<Not Available>")
 
                     .Rows(0).Cells(1).Value = row.Field(Of Integer)("Track_Status_Code")
 
@@ -140,7 +140,7 @@ Partial Public Class frmKDS
                                 ' A cancelled item, a zero quantity or a cancelled bill is struck
                                 ' out in red, and its status cell is made read-only. BillStatus is
                                 ' only read from the row when KOTCancel is on.
-                                If details.Field(Of String)("ItemStatus") = "C" Or CStr(details.Field(Of Decimal)("qty").ToString(0)) = 0 Or BillStatus = "C" Then
+                                If details.Field(Of String)("ItemStatus") = "C" Or details.Field(Of Decimal)("qty").ToString(0) = 0 Or BillStatus = "C" Then
                                     .Rows(j).Cells(0).Style.Font = New Font("Arial", 10, FontStyle.Bold Or FontStyle.Italic Or FontStyle.Strikeout)
                                     .Rows(j).Cells(1).Style.Font = New Font("Arial", 10, FontStyle.Bold Or FontStyle.Italic Or FontStyle.Strikeout)
                                     .Rows(j).DefaultCellStyle.ForeColor = Color.FromArgb(239, 49, 49)
@@ -153,14 +153,14 @@ Partial Public Class frmKDS
                                     .Rows(j).DefaultCellStyle.ForeColor = Color.FromArgb(145, 23, 15)
                                 End If
                             Else
-                                If CStr(details.Field(Of Decimal)("qty").ToString(0)) = 0 Or BillStatus = "C" Then
+                                If details.Field(Of Decimal)("qty").ToString(0) = 0 Or BillStatus = "C" Then
                                     .Rows(j).Cells(0).Style.Font = New Font("Arial", 10, FontStyle.Bold Or FontStyle.Italic Or FontStyle.Strikeout)
                                     .Rows(j).Cells(1).Style.Font = New Font("Arial", 10, FontStyle.Bold Or FontStyle.Italic Or FontStyle.Strikeout)
                                     .Rows(j).DefaultCellStyle.ForeColor = Color.FromArgb(239, 49, 49)
                                     .Rows(j).Cells(2).ReadOnly = True
                                 End If
                             End If
-                            .Rows(j).Cells(0).Value = CStr(details.Field(Of Decimal)("qty").ToString(0))
+                            .Rows(j).Cells(0).Value = details.Field(Of Decimal)("qty").ToString(0)
                             ' The item name is cut to 45 characters. Remarks go on a new line. The
                             ' serve order follows the remarks after "/", or gets its own
                             ' "Priority:" line when there are no remarks.

@@ -62,9 +62,7 @@ Partial Public Class frmKDS
 
     'Logic to change the Detail grid status & color change based on the selection in Dropdown
     Private Sub StatusColorChange(ByVal SelectedItem As Integer, ByVal Currentgrid As Integer, ByVal CurrentRow As Integer, Optional ByVal FromFooterGrid As Boolean = False)
-        Dim SelectedData As String
         Try
-            SelectedData = SelectedItem 'Getting Selected Item
             'Identifing from which grid
             If Not FromFooterGrid Then
                 Dim Gridview As DataGridView = grid(Currentgrid)

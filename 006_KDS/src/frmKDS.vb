@@ -74,7 +74,7 @@ Partial Public Class frmKDS
                 ' All three grids of a card share one width. Example: a panel 1236 wide gives 412
                 ' - 12 = 400 per card, and 3 x 400 + 2 x 7 gap = 1214 fits.
                 gridHeader(n).Width = Panel1.Width / 3 - 12
-                grid(n).Width = gridHeader(n).Width + 0
+                grid(n).Width = gridHeader(n).Width
                 gridFooter(n).Width = gridHeader(n).Width
 
                 ' The 15/74/11 split of half the panel fits two rows of cards. Example: height 810
@@ -145,8 +145,7 @@ Partial Public Class frmKDS
                     .DefaultCellStyle.Font = New Drawing.Font("verdana", 10, FontStyle.Regular)
                     .DefaultCellStyle.ForeColor = Drawing.Color.Black
                     .DefaultCellStyle.NullValue = "NEW"
-                    Dim padDD As New System.Windows.Forms.Padding(0, 7, 8, 7)
-                    .DefaultCellStyle.Padding = padDD
+                    .DefaultCellStyle.Padding = New System.Windows.Forms.Padding(0, 7, 8, 7)
                 End With
                 Dim cmbclose As New DataGridViewComboBoxColumn
                 With cmbclose
@@ -158,8 +157,7 @@ Partial Public Class frmKDS
                     .DefaultCellStyle.Font = New Drawing.Font("verdana", 10, FontStyle.Regular)
                     .DefaultCellStyle.ForeColor = Drawing.Color.Black
                     .DefaultCellStyle.NullValue = "CLOSE"
-                    Dim padDD As New System.Windows.Forms.Padding(0, 7, 8, 7)
-                    .DefaultCellStyle.Padding = padDD
+                    .DefaultCellStyle.Padding = New System.Windows.Forms.Padding(0, 7, 8, 7)
                 End With
                 ' The same handlers serve every card; the grid's Tag holds its card index.
                 AddHandler grid(n).EditingControlShowing, AddressOf grid_EditingControlShowing
