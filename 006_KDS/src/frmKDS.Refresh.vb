@@ -76,22 +76,22 @@ Partial Public Class frmKDS
 
     Private Sub TimerRefresh_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TimerRefresh.Tick
         Try
-            Dim Min As Integer
-            ' This is the clock's second (0-59), not a minute. The label's Tag holds the second
+            Dim CurSecond As Integer
+            ' This is the clock's second (0-59). The label's Tag holds the second
             ' seen on the last tick.
-            Min = Second(Now)
+            CurSecond = Second(Now)
 
-            Dim PrevMin As Integer = CInt(lblSecondsValue.Tag)
-            If PrevMin = Min Then Exit Sub
+            Dim PrevSecond As Integer = CInt(lblSecondsValue.Tag)
+            If PrevSecond = CurSecond Then Exit Sub
 
-            If PrevMin < Min Then
-                lblSecondsValue.Text = CStr(Val(lblSecondsValue.Text) - (Min - PrevMin))
-                lblSecondsValue.Tag = Min
-            ElseIf PrevMin > Min Then
+            If PrevSecond < CurSecond Then
+                lblSecondsValue.Text = CStr(Val(lblSecondsValue.Text) - (CurSecond - PrevSecond))
+                lblSecondsValue.Tag = CurSecond
+            ElseIf PrevSecond > CurSecond Then
                 ' This handles the wrap past a full minute. For example, a previous second of 58
                 ' and a current second of 2 gives 2 + 60 - 58 = 4 seconds elapsed.
-                lblSecondsValue.Text = CStr(Val(lblSecondsValue.Text) - (Min + 60 - PrevMin))
-                lblSecondsValue.Tag = Min
+                lblSecondsValue.Text = CStr(Val(lblSecondsValue.Text) - (CurSecond + 60 - PrevSecond))
+                lblSecondsValue.Tag = CurSecond
             End If
 
             ' The label counts down by the real seconds elapsed rather than by ticks, so late
