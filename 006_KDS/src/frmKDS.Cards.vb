@@ -94,9 +94,9 @@ Partial Public Class frmKDS
                 End With
                 ' Only rows with Modifier = 0 get their own grid row. Modifier rows are appended
                 ' to the text of the item above them.
-                Dim plus() As DataRow = DTDET.Select("Ref_no = " & row.Field(Of Integer)("Ref_No") & "and Modifier = 0")
+                Dim ItemRows() As DataRow = DTDET.Select("Ref_no = " & row.Field(Of Integer)("Ref_No") & "and Modifier = 0")
 
-                grid(Count).RowCount = plus.Count
+                grid(Count).RowCount = ItemRows.Count
 
                 With gridFooter(Count)
                     .Rows(0).Cells(0).Value = "Kitchen Note:" & IIf(row.Field(Of String)("Kitchen_Note") <> "", row.Field(Of String)("Kitchen_Note"), "<Not Available>")

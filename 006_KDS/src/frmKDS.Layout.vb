@@ -20,9 +20,9 @@ Partial Public Class frmKDS
 
             ' There is one button column per grid, each named "Status". They differ only in the
             ' caption text.
-            Dim My_DataGrid_first_1 As New DataGridViewButtonColumn
-            Dim my_dataGrid_Second_1 As New DataGridViewButtonColumn
-            Dim my_dataGrid_third As New DataGridViewButtonColumn
+            Dim NewStatusColumn As New DataGridViewButtonColumn
+            Dim ProcessStatusColumn As New DataGridViewButtonColumn
+            Dim ReadyStatusColumn As New DataGridViewButtonColumn
 
             Me.BackColor = Color.FromArgb(229, 229, 229)
             Me.StartPosition = FormStartPosition.CenterScreen
@@ -301,7 +301,7 @@ Partial Public Class frmKDS
             End With
 
 
-            With My_DataGrid_first_1
+            With NewStatusColumn
                 .FlatStyle = Windows.Forms.FlatStyle.Standard
                 .Width = 5
                 .Name = "Status"
@@ -315,7 +315,7 @@ Partial Public Class frmKDS
             With DataGridNew
                 ' Columns(2) and Columns(3) depend on this Add order coming after ColumnCount = 2.
                 ' Inserting a column earlier shifts these indexes.
-                .Columns.Add(My_DataGrid_first_1)
+                .Columns.Add(NewStatusColumn)
                 .Columns(2).Width = .Width * 0.25
                 .Columns.Add("ItemCode", "ItemCode")
                 .Columns(3).Width = Math.Max(.Width * 0, 5)
@@ -357,7 +357,7 @@ Partial Public Class frmKDS
                 .DefaultCellStyle.SelectionForeColor = .DefaultCellStyle.ForeColor
             End With
 
-            With my_dataGrid_Second_1
+            With ProcessStatusColumn
                 .FlatStyle = Windows.Forms.FlatStyle.Standard
                 .Width = 5
                 .Name = "Status"
@@ -366,7 +366,7 @@ Partial Public Class frmKDS
                 .DefaultCellStyle.NullValue = "Ready"
             End With
             With DataGridProcess
-                .Columns.Add(my_dataGrid_Second_1)
+                .Columns.Add(ProcessStatusColumn)
                 .Columns(2).Width = .Width * 0.25
                 .Columns.Add("ItemCode", "ItemCode")
                 .Columns(3).Width = Math.Max(.Width * 0, 5)
@@ -407,7 +407,7 @@ Partial Public Class frmKDS
                 .DefaultCellStyle.SelectionForeColor = .DefaultCellStyle.ForeColor
 
             End With
-            With my_dataGrid_third
+            With ReadyStatusColumn
                 .FlatStyle = Windows.Forms.FlatStyle.Standard
                 .Width = 5
                 .Name = "Status"
@@ -417,7 +417,7 @@ Partial Public Class frmKDS
             End With
 
             With DataGridReady
-                .Columns.Add(my_dataGrid_third)
+                .Columns.Add(ReadyStatusColumn)
                 .Columns(2).Width = .Width * 0.25
                 .Columns.Add("ItemCode", "ItemCode")
 
