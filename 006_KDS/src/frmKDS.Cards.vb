@@ -16,7 +16,7 @@ Partial Public Class frmKDS
             Dim DTDET As DataTable
             Dim BillStatus As String = ""
             Dim SQL As String
-            Dim DH As Integer
+            Dim ItemsHeight As Integer
 
             ' A value of 1 in this label selects table orders (KOT) and anything else selects
             ' bills. Every branch below tests the same label, so both queries and the row layout
@@ -55,7 +55,7 @@ Partial Public Class frmKDS
             ' step with the rows of DT.
             Count = 1
             For Each row As DataRow In DT.Rows
-                Dim dett As DataRow() = DTDET.Select("Ref_no = " & row.Field(Of Integer)("Ref_No") & "") ' Detail kot 
+                Dim DetailRows As DataRow() = DTDET.Select("Ref_no = " & row.Field(Of Integer)("Ref_No") & "") ' Detail kot 
                 With gridHeader(Count)
                     If lblOrderTypeCode.Text = 1 Then
                         If MobileUser = True Then
@@ -120,7 +120,7 @@ Partial Public Class frmKDS
                     Call StatusColorChange(row.Field(Of Integer)("Track_Status_Code"), Count, 0, True)
                 End With
 
-                For Each details As DataRow In dett
+                For Each details As DataRow In DetailRows
                     With grid(Count)
                         If details.Field(Of Integer)("Modifier") = 1 Then
                             ' Modifiers go onto row j-1, so each modifier must come after its item
@@ -170,7 +170,7 @@ Partial Public Class frmKDS
                             .Rows(j).Cells(3).Value = details.Field(Of Integer)("TSID")
 
                             Call StatusColorChange(details.Field(Of Integer)("Detail_Track_Status"), Count, j, False)
-                            DH = DH + grid(Count).Rows(j).Height
+                            ItemsHeight = ItemsHeight + grid(Count).Rows(j).Height
                             j = j + 1
 
                         End If
@@ -181,16 +181,16 @@ Partial Public Class frmKDS
                 ' the name column gets 58% and the status column 28%. For a width of 400 that is
                 ' 232 and 112.
                 If ItemwiseKDS = True Then
-                    If DH + grid(Count).ColumnHeadersHeight <= grid(Count).Height Then
+                    If ItemsHeight + grid(Count).ColumnHeadersHeight <= grid(Count).Height Then
                         grid(Count).Columns(2).Width = grid(Count).Width * 0.3
                     Else
                         grid(Count).Columns(1).Width = grid(Count).Width * 0.58
                         grid(Count).Columns(2).Width = (grid(Count).Width * 0.32) - (grid(Count).Width * 0.04)
                     End If
                 End If
-                ' DH and j count per order and must be reset before the next order. isFirstTime is
-                ' not reset here.
-                DH = 0
+                ' ItemsHeight and j count per order and must be reset before the next order.
+                ' isFirstTime is not reset here.
+                ItemsHeight = 0
                 Count = Count + 1
                 j = 0
             Next
