@@ -1,7 +1,5 @@
-Imports WindowsApplication1.ServerClass
 Imports System.Web.HttpUtility
 Imports System.Security.Cryptography
-Imports WindowsApplication1.CrystalDecisions.CrystalReports.Engine
 Imports Infragistics.Win.UltraWinGrid
 Imports Infragistics.Win.UltraWinEditors
 Partial Class clsProcess
