@@ -370,9 +370,7 @@ Partial Friend Class clsProcess
         End Try
     End Function
     Public Function IsLastDay(ByVal TdyDate As Date) As Boolean
-        Dim ReturnValue As Boolean
         ' In a 30-day month, day 30 gives True and day 29 gives False.
-        ReturnValue = TdyDate.Day = DateTime.DaysInMonth(TdyDate.Year, TdyDate.Month)
-        Return ReturnValue
+        Return TdyDate.Day = DateTime.DaysInMonth(TdyDate.Year, TdyDate.Month)
     End Function
 End Class

@@ -62,7 +62,6 @@ Partial Friend Class clsProcess
         Finally
             Xdod = Nothing
             DT = Nothing
-            Xdod = Nothing
             chilNode = Nothing
             Res = Nothing
             Node = Nothing
@@ -131,7 +130,6 @@ Partial Friend Class clsProcess
         Finally
             Xdod = Nothing
             DT = Nothing
-            Xdod = Nothing
             chilNode = Nothing
             CurrentSetID = Nothing
             Node = Nothing

@@ -29,33 +29,33 @@ Partial Friend Class clsProcess
         CommonVariable.alertsxmlstr = ""
         Try
 
-            If Val(CStr(dtlCode) & "") = 30 Then
+            If dtlCode = 30 Then
 
                 CreateAccObject()
                 msstatus = CommonVariable.AccountsDLL.GetRecdPaidAmount(1, Now.Date, "R", "", "", 0)
                 field_caption = "AMOUNT"
-            ElseIf Val(CStr(dtlCode) & "") = 31 Then
+            ElseIf dtlCode = 31 Then
 
                 CreateAccObject()
                 msstatus = CommonVariable.AccountsDLL.GetRecdPaidAmount(1, Now.Date, "P", "", "", 0)
                 field_caption = "AMOUNT"
-            ElseIf Val(CStr(dtlCode) & "") = 5001 Then
+            ElseIf dtlCode = 5001 Then
 
                 CreateAccObject()
                 ' The group balance is sent with its sign flipped.
                 msstatus = Val(CommonVariable.AccountsDLL.GetGroupBalance(13, Now.Date)) * -1
                 field_caption = "AMOUNT"
-            ElseIf Val(CStr(dtlCode) & "") = 5002 Then
+            ElseIf dtlCode = 5002 Then
 
                 CreateAccObject()
                 msstatus = Val(CommonVariable.AccountsDLL.GetGroupBalance(12, Now.Date)) * -1
                 field_caption = "AMOUNT"
-            ElseIf Val(CStr(dtlCode) & "") = 5003 Then
+            ElseIf dtlCode = 5003 Then
 
                 CreateAccObject()
                 msstatus = CommonVariable.AccountsDLL.GetRecdPaidAmount(1, Now.Date, "E", "", "", 0)
                 field_caption = "AMOUNT"
-            ElseIf Val(CStr(dtlCode) & "") = 5004 Then
+            ElseIf dtlCode = 5004 Then
                 ' This alert is sent by sendAllPartyOutstndOverview, so this function returns its
                 ' result and builds no request of its own.
                 CreateTrigger = sendAllPartyOutstndOverview(SH_ID)
@@ -63,7 +63,7 @@ Partial Friend Class clsProcess
             Else
                 ' Any other code is looked up in ALERT_QRY_EXEC, and the query is built from that
                 ' row's column, table, audit database and condition.
-                dt = CommonVariable.SQLCONN.GetDataTable("Select * from ALERT_QRY_EXEC where AQE_ACD_ID=" & Val(CStr(dtlCode) & "") & " and   AQE_PRODUCT_ID = " & CommonVariable.PRODUCTCODE, Nothing)
+                dt = CommonVariable.SQLCONN.GetDataTable("Select * from ALERT_QRY_EXEC where AQE_ACD_ID=" & dtlCode & " and   AQE_PRODUCT_ID = " & CommonVariable.PRODUCTCODE, Nothing)
                 If dt.Rows.Count > 0 Then
                     field_name = Trim(dt.Rows(0).Item("AQE_COLUMN_NAME"))
                     field_caption = Trim(dt.Rows(0).Item("AQE_COLUMN_CAPTION"))
@@ -156,7 +156,6 @@ Partial Friend Class clsProcess
             End If
             CommonVariable.cmn_xd.LoadXml(response)
             If getXMLValue("status") = "success" Then
-                CreateTrigger = True
                 CreateTrigger = True
             ElseIf getXMLValue("status") = "failed" Then
                 ' Single quotes are doubled so the server message fits inside the SQL string

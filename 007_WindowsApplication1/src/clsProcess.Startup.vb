@@ -200,7 +200,6 @@ Partial Friend Class clsProcess
         Finally
             dtshop = Nothing
             dt = Nothing
-            dtshop = Nothing
         End Try
 
     End Sub
