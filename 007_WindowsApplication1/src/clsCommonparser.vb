@@ -90,7 +90,7 @@ Public Class clsCommonparser
                 stockcomment = "SELECT MIH_ITEM_CODE ,MIH_ITEM_TOT_STOCK,ISNULL(MIH_ITEM_MIN_QTY,0),ISNULL(MIH_ITEM_MAX_QTY,0) FROM MED_ITEM_HDR WHERE MIH_ITEM_CODE IN(select mbd_item_code from med_bill_dtl where mbd_bill_no in(@PARM1) group by mbd_item_code) "
             ElseIf PRODUCTCODE = 3 Then
                 stockcomment = "SELECT MIH_ITEM_CODE ,MIH_ITEM_TOT_STOCK,ISNULL(MIH_ITEM_MIN_QTY,0),ISNULL(MIH_ITEM_MAX_QTY,0) FROM MED_ITEM_HDR WHERE MIH_ITEM_CODE IN(select mbd_item_code from med_bill_dtl where mbd_bill_no in(@PARM1) group by mbd_item_code) "
-            ElseIf PRODUCTCODE = 1 Then
+            ElseIf PRODUCTCODE = products.TAC Then
                 stockcomment = "select a.pcode,Sum(Qty+Fqty) as Stock," & _
                     "a.mqty MinQty," & _
                     "A.MaxQty MaxQty " & _
@@ -108,7 +108,7 @@ Public Class clsCommonparser
                 intmaxlimit = dt.Rows(i).Item(3)
                 Dim fields As String = ""
                 Dim fieldvalues As String = ""
-                If PRODUCTCODE = 1 Then
+                If PRODUCTCODE = products.TAC Then
                     fields = ",APN_DB_NAME"
                     fieldvalues = ",'" & fetchDBName & "'"
                 End If
@@ -141,7 +141,7 @@ Public Class clsCommonparser
                 LoyaltyNo = "select mcm_cust_code from med_bill_hdr inner join med_customer_mast on mbh_Bill_cust_code=mcm_cust_code where mbh_bill_no in(@PARM1) and MCM_ALLOW_LOYALTY=1"
             ElseIf PRODUCTCODE = 3 Then
                 LoyaltyNo = "select mcm_cust_code from med_bill_hdr inner join med_customer_mast on mbh_Bill_cust_code=mcm_cust_code where mbh_bill_no in(@PARM1) and mcm_loyalty_allowed=1"
-            ElseIf PRODUCTCODE = 1 Then
+            ElseIf PRODUCTCODE = products.TAC Then
                 LoyaltyNo = "select ccode from outstand  inner join acmas on code=ccode  where seqno=@PARM1"
             End If
             dt = GetParmTable(LoyaltyNo, seqno)
@@ -188,7 +188,7 @@ Public Class clsCommonparser
             msgqry = Replace(msgqry, "STRCONDB", "RPOS7" & ".")
         ElseIf PRODUCTCODE = 3 Then
             msgqry = Replace(msgqry, "STRCONDB", "medishopdb" & ".")
-        ElseIf PRODUCTCODE = 1 Then 'for Rpos6.1 DB
+        ElseIf PRODUCTCODE = products.TAC Then 'for Rpos6.1 DB
             msgqry = Replace(msgqry, "STRCONDB", fetchDBName & ".")
         End If
         Try

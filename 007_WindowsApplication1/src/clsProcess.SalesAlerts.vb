@@ -31,7 +31,7 @@ Partial Class clsProcess
                         Statval = Statval + TblHead + " : " + smscontent + " :: "
                     Next
                 Next
-            ElseIf PRODUCTCODE = 1 Then
+            ElseIf PRODUCTCODE = products.TAC Then
                 ' Replace swaps every occurrence of strcndb for fetchDBName. bill_type null or 0
                 ' counts as Credit, 1 as Cash and 2 as Discount. UNION ALL takes column names from
                 ' the first select, so the rows are read back as SalesType.
@@ -178,7 +178,7 @@ Partial Class clsProcess
         JsonDetValue = ""
         Sqlstring = ""
 
-        If PRODUCTCODE = 1 Then
+        If PRODUCTCODE = products.TAC Then
 
         Else
             Try

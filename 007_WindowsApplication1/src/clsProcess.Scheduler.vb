@@ -30,7 +30,7 @@ Partial Class clsProcess
             dr = CommonVariable.SQLCONN.GetDataTable("select * from TA_scheduler where as_enabled <> 0 and cast(left(as_time,charindex(':',as_time)-1) as int) * 60 + cast(right(as_time,len(as_time)-charindex(':',as_time)) as int) <= " & Dcount & " and  AS_ID NOT IN(select ASL_AS_ID from ta_scheduler_log WHERE ASL_DATE= '" & Format(Now.Date, "yyyy-MM-dd") & "' AND cast(left(as_time,charindex(':',as_time)-1) as int) * 60 + cast(right(as_time,len(as_time)-charindex(':',as_time)) as int)<=" & Dcount & ") ", Nothing)
 
             For i = 0 To dr.Rows.Count - 1
-                If CommonVariable.PRODUCTCODE = 1 Then
+                If CommonVariable.PRODUCTCODE = products.TAC Then
                     CommonVariable.fetchDBName = getFetchDBname(dr.Rows(i)("AS_CMP_CODE"))
                 End If
                 If dr.Rows(i)("AS_ACD_ID") = 62 Then   ' IF GFT BIZTRAC DOWNLOAD
@@ -116,7 +116,7 @@ Partial Class clsProcess
             Case 5
                 CommonVariable.AccountsDLL = CreateObject("AccountsRetailGFT.clsGFTAccounts")
                 CommonVariable.AccountsDLL.tracdbconnection("RPOS7")
-            Case 1 ' Distribution
+            Case products.TAC ' Distribution
                 CommonVariable.AccountsDLL = CreateObject("AccountsDistGFT.clsGFTAccounts")
                 CommonVariable.AccountsDLL.tracdbconnection("DE")
         End Select

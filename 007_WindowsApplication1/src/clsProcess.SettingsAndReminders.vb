@@ -216,7 +216,7 @@ Partial Friend Class clsProcess
             AMC_remaind()
         End If
 
-        If CommonVariable.PRODUCTCODE <> 1 Then
+        If CommonVariable.PRODUCTCODE <> products.TAC Then
             CustomerRemainder()
         End If
 
@@ -279,7 +279,7 @@ Partial Friend Class clsProcess
 
                     If CommonVariable.PRODUCTCODE = 5 Or CommonVariable.PRODUCTCODE = 3 Then
                         CMD = "select mcm_cust_code as CUST_CODE from med_customer_mast where month(mcm_bdate)= month(getdate()) and day(mcm_bdate)=day(getdate()) and year(mcm_bdate)<>'1900'"
-                    ElseIf CommonVariable.PRODUCTCODE = 1 Then
+                    ElseIf CommonVariable.PRODUCTCODE = products.TAC Then
 
                     End If
 
@@ -302,7 +302,7 @@ Partial Friend Class clsProcess
 
                 If CommonVariable.PRODUCTCODE = 5 Or CommonVariable.PRODUCTCODE = 3 Then
                     CMD = "select mcm_cust_code from med_customer_mast where month(mcm_mar_date)= month(getdate()) and day(mcm_mar_date)=day(getdate()) and year(mcm_mar_date)<>'1900'"
-                ElseIf CommonVariable.PRODUCTCODE = 1 Then
+                ElseIf CommonVariable.PRODUCTCODE = products.TAC Then
 
                 End If
                 DT = Nothing

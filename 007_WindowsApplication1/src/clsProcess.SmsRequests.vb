@@ -105,7 +105,7 @@ Partial Friend Class clsProcess
                     If qry = "" Then
                         msstatus = 0
                     Else
-                        If CommonVariable.PRODUCTCODE = 1 Then
+                        If CommonVariable.PRODUCTCODE = products.TAC Then
                             ' The whole query is upper-cased before the STRCONDB placeholder is
                             ' replaced, so any text literals in the condition are upper-cased as
                             ' well.
