@@ -96,17 +96,17 @@ Partial Friend Class clsProcess
     Public Sub ScheduledReport()
         Dim dt As New DataTable
         Dim query As String
-        Dim A As String = "", B As String = "", htmlbody1 As String = "", C As String = "", D As Integer
+        Dim EmpMail As String = "", EmpUserId As String = "", htmlbody1 As String = "", NowMinutes As Integer
         Dim ReportDtl As Boolean
         Dim REportId As Integer, SchTime As String
         Try
             SchTime = Format(Now, "HH:mm")
             ' Minutes since midnight, so 14:30 gives 870. Schedules are due once their time is at
             ' or before this.
-            D = (CInt(Format(Now, "HH")) * 60) + CInt(Format(Now, "mm"))
+            NowMinutes = (CInt(Format(Now, "HH")) * 60) + CInt(Format(Now, "mm"))
             ' Selects schedules whose time has already passed today, compared as minutes since
             ' midnight, and that have no log row for today.
-            query = "select * from TA_REP_SCHEDULER inner join TA_REP_SCH_TIME on TRS_ID=TRST_SCH_id where cast(left(TRST_Time,charindex(':',TRST_Time)-1) as int) * 60 + cast(right(TRST_Time,len(TRST_Time)-charindex(':',TRST_Time)) as int) <= " & D & " and  TRS_ID NOT IN(select TRS_AS_ID from TA_REP_SCHEDULER_LOG WHERE TRS_DATE= '" & Format(Now.Date, "yyyy-MM-dd") & "' AND cast(left(TRST_Time,charindex(':',TRST_Time)-1) as int) * 60 + cast(right(TRST_Time,len(TRST_Time)-charindex(':',TRST_Time)) as int) <=" & D & ")"
+            query = "select * from TA_REP_SCHEDULER inner join TA_REP_SCH_TIME on TRS_ID=TRST_SCH_id where cast(left(TRST_Time,charindex(':',TRST_Time)-1) as int) * 60 + cast(right(TRST_Time,len(TRST_Time)-charindex(':',TRST_Time)) as int) <= " & NowMinutes & " and  TRS_ID NOT IN(select TRS_AS_ID from TA_REP_SCHEDULER_LOG WHERE TRS_DATE= '" & Format(Now.Date, "yyyy-MM-dd") & "' AND cast(left(TRST_Time,charindex(':',TRST_Time)-1) as int) * 60 + cast(right(TRST_Time,len(TRST_Time)-charindex(':',TRST_Time)) as int) <=" & NowMinutes & ")"
             dt = SQLCONN.GetDataTable(query, Nothing)
             For i As Integer = 0 To dt.Rows.Count - 1
 
@@ -122,10 +122,10 @@ Partial Friend Class clsProcess
                     ReportDtl = True
                 End If
 
-                A = SQLCONN.GetValueFromTbl("select REM_EMAIL  from rsm_employee_master where rem_emp_id=" & dt.Rows(i)("TRS_EMPID") & "", True, Nothing, 30)
-                B = SQLCONN.GetValueFromTbl("select REM_EMP_USERID from rsm_employee_master where rem_emp_id=" & dt.Rows(i)("TRS_EMPID") & "", True, Nothing, 30)
+                EmpMail = SQLCONN.GetValueFromTbl("select REM_EMAIL  from rsm_employee_master where rem_emp_id=" & dt.Rows(i)("TRS_EMPID") & "", True, Nothing, 30)
+                EmpUserId = SQLCONN.GetValueFromTbl("select REM_EMP_USERID from rsm_employee_master where rem_emp_id=" & dt.Rows(i)("TRS_EMPID") & "", True, Nothing, 30)
 
-                htmlbody1 = Replace(htmlbody1, "<<EMPLOYEE>>", B) : htmlbody1 = Replace(htmlbody1, "<<REPORT>>", UCase(dt.Rows(i)("TRS_ReportName")))
+                htmlbody1 = Replace(htmlbody1, "<<EMPLOYEE>>", EmpUserId) : htmlbody1 = Replace(htmlbody1, "<<REPORT>>", UCase(dt.Rows(i)("TRS_ReportName")))
 
                 If ReportDtl = True Then
                     ' This log row is written before mailing. It keeps the schedule out of the
@@ -134,8 +134,8 @@ Partial Friend Class clsProcess
                     REportId = 1 : Dim ReadyforAllocation As Boolean = False
                     ' An employee with no email gets no mail, but the schedule is still logged as
                     ' processed for today.
-                    If A <> "" Then
-                        mailHistory(PRODUCT_NAME & " - " & UCase(dt.Rows(i)("TRS_ReportName")), htmlbody1, A, "TACC Report Scheduler", REportId, dt.Rows(i)("TRS_REPID"))
+                    If EmpMail <> "" Then
+                        mailHistory(PRODUCT_NAME & " - " & UCase(dt.Rows(i)("TRS_ReportName")), htmlbody1, EmpMail, "TACC Report Scheduler", REportId, dt.Rows(i)("TRS_REPID"))
                     End If
                 End If
             Next

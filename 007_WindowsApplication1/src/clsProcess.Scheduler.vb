@@ -10,7 +10,7 @@ Imports System.Timers
 Partial Class clsProcess
 
     Public Sub SchedulerTrigger()
-        Dim Dcount As Integer
+        Dim NowMinutes As Integer
         Dim dr As DataTable = New DataTable
         Dim validTime As Boolean
         Dim tmptime As String
@@ -22,12 +22,12 @@ Partial Class clsProcess
             tmptime = Format(Now, "HH:mm")
             ' Minutes since midnight, so 14:05 gives 14 * 60 + 5 = 845 for comparing against each
             ' job's time.
-            Dcount = CInt(Format(Now, "HH")) * 60 + CInt(Format(Now, "mm"))
+            NowMinutes = CInt(Format(Now, "HH")) * 60 + CInt(Format(Now, "mm"))
 
             ' Picks enabled jobs whose time is at or before now and that have no log row today. A
             ' job whose time has passed still runs later that day, and the log row keeps it from
             ' running twice.
-            dr = CommonVariable.SQLCONN.GetDataTable("select * from TA_scheduler where as_enabled <> 0 and cast(left(as_time,charindex(':',as_time)-1) as int) * 60 + cast(right(as_time,len(as_time)-charindex(':',as_time)) as int) <= " & Dcount & " and  AS_ID NOT IN(select ASL_AS_ID from ta_scheduler_log WHERE ASL_DATE= '" & Format(Now.Date, "yyyy-MM-dd") & "' AND cast(left(as_time,charindex(':',as_time)-1) as int) * 60 + cast(right(as_time,len(as_time)-charindex(':',as_time)) as int)<=" & Dcount & ") ", Nothing)
+            dr = CommonVariable.SQLCONN.GetDataTable("select * from TA_scheduler where as_enabled <> 0 and cast(left(as_time,charindex(':',as_time)-1) as int) * 60 + cast(right(as_time,len(as_time)-charindex(':',as_time)) as int) <= " & NowMinutes & " and  AS_ID NOT IN(select ASL_AS_ID from ta_scheduler_log WHERE ASL_DATE= '" & Format(Now.Date, "yyyy-MM-dd") & "' AND cast(left(as_time,charindex(':',as_time)-1) as int) * 60 + cast(right(as_time,len(as_time)-charindex(':',as_time)) as int)<=" & NowMinutes & ") ", Nothing)
 
             For i = 0 To dr.Rows.Count - 1
                 If CommonVariable.PRODUCTCODE = products.TAC Then
