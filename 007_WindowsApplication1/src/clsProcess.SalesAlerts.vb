@@ -52,9 +52,9 @@ Partial Class clsProcess
             Dim Vstring As String = ""
             Vstring = Vstring & "<key>VALUES</key><value>" & Statval & "</value>"
 
-            Dim jsondata As String = "<sms><type>62</type><attributeValue><entry>" & Vstring & "</entry></attributeValue></sms>"
+            Dim xmldata As String = "<sms><type>62</type><attributeValue><entry>" & Vstring & "</entry></attributeValue></sms>"
             url = TAserverPath & "/rest/trans/send/smsrequest?service_user_id=" & CustId & "&passcode=" & PassCode & "&orderno=" & OrdNo
-            ServProcress = WRequest(url, "POST", jsondata, "*/*")
+            ServProcress = WRequest(url, "POST", xmldata, "*/*")
             TenderwiseSummary = ServProcress
             ' A reply starting with "error" is not XML, so it is logged and the function stops
             ' before parsing.
@@ -98,26 +98,26 @@ Partial Class clsProcess
 
     Function ProductWiseSales(ByVal st_date As DateTime, ByVal item As String)
 
-        Dim ServProcress, datetoFetch, url, JsonDetValue, prodno As String
-        Dim tableheader As String = ""
+        Dim ServProcress, datetoFetch, url, XmlDetValue, prodno As String
+        Dim SqlQry As String = ""
         Dim DtPRODUCT As DataTable
         prodno = ""
         datetoFetch = Now.Date().ToString("yyyy-MM-dd")
         Try
             ' For any other PRODUCTCODE the query text stays empty.
             If PRODUCTCODE = 5 Then
-                tableheader = " select mih_item_code as code, "
+                SqlQry = " select mih_item_code as code, "
                 ' Value is rate times quantity per unit, e.g. rate 50, qty 10, unit 10 gives
                 ' 50.00. A zero mbd_item_unit raises a SQL divide error, which the Catch logs.
-                tableheader = tableheader + " convert(decimal(10,2),isnull(sum(mbd_item_rate*mbd_item_qty/mbd_item_unit),0)) as prodvalue,"
-                tableheader = tableheader + " convert(decimal(10, 2), IsNull(Sum(mbd_item_qty / mbd_item_unit), 0)) As prodqty"
-                tableheader = tableheader + " From med_item_hdr, med_bill_dtl, med_bill_hdr "
-                tableheader = tableheader + " Where mih_item_code = mbd_item_code And mbd_bill_no = mbh_bill_no "
-                tableheader = tableheader + " and mbh_bill_status <> 'C' and mbh_bill_date "
-                tableheader = tableheader + " between '" & st_date.ToString("yyyy-MM-dd") & "' and  '" & datetoFetch & "'"
-                tableheader = tableheader + " and mih_item_code in( " & QuoteItemList(item) & ") group by  mih_item_code"
+                SqlQry = SqlQry + " convert(decimal(10,2),isnull(sum(mbd_item_rate*mbd_item_qty/mbd_item_unit),0)) as prodvalue,"
+                SqlQry = SqlQry + " convert(decimal(10, 2), IsNull(Sum(mbd_item_qty / mbd_item_unit), 0)) As prodqty"
+                SqlQry = SqlQry + " From med_item_hdr, med_bill_dtl, med_bill_hdr "
+                SqlQry = SqlQry + " Where mih_item_code = mbd_item_code And mbd_bill_no = mbh_bill_no "
+                SqlQry = SqlQry + " and mbh_bill_status <> 'C' and mbh_bill_date "
+                SqlQry = SqlQry + " between '" & st_date.ToString("yyyy-MM-dd") & "' and  '" & datetoFetch & "'"
+                SqlQry = SqlQry + " and mih_item_code in( " & QuoteItemList(item) & ") group by  mih_item_code"
             End If
-            DtPRODUCT = SQLCONN.GetDataTable(tableheader, Nothing)
+            DtPRODUCT = SQLCONN.GetDataTable(SqlQry, Nothing)
             For i As Integer = 0 To DtPRODUCT.Rows.Count - 1
                 ' Each entry reads " code~value~qty :: ".
                 prodno = prodno & " " & DtPRODUCT.Rows(i)("code") & "~" & DtPRODUCT.Rows(i)("prodvalue") & "~" & DtPRODUCT.Rows(i)("prodqty") & " :: "
@@ -131,13 +131,13 @@ Partial Class clsProcess
             ' Drops the last three characters. " A1~50.00~10.00 :: " becomes " A1~50.00~10.00 "
             ' with its outer spaces kept.
             prodno = Mid(prodno, 1, Len(prodno) - 3)
-            JsonDetValue = ""
+            XmlDetValue = ""
 
-            JsonDetValue = JsonDetValue & "<key>VALUE</key><value>" & prodno & "</value>"
+            XmlDetValue = XmlDetValue & "<key>VALUE</key><value>" & prodno & "</value>"
 
-            Dim jsondata As String = "<sms><type>101</type><attributeValue><entry>" & JsonDetValue & "</entry></attributeValue></sms>"
+            Dim xmldata As String = "<sms><type>101</type><attributeValue><entry>" & XmlDetValue & "</entry></attributeValue></sms>"
             url = TAserverPath & "/rest/trans/send/smsrequest?service_user_id=" & CustId & "&passcode=" & PassCode & "&orderno=" & OrdNo
-            ServProcress = WRequest(url, "POST", jsondata, "*/*")
+            ServProcress = WRequest(url, "POST", xmldata, "*/*")
             ProductWiseSales = ServProcress
             cmn_xd.LoadXml(ServProcress)
             If getXMLValue("status") = "success" Then
@@ -161,9 +161,9 @@ Partial Class clsProcess
         Dim pid As Integer = 0
         Dim pDate As DateTime
         Dim ticket As String = ""
-        Dim reason As DateTime
+        Dim appDate As DateTime
         Dim item As String = ""
-        Dim ServProcress, datetoFetch, Sqlstring, url, JsonDetValue, prodno As String
+        Dim ServProcress, datetoFetch, Sqlstring, url, XmlDetValue, prodno As String
         Dim CustName As String = ""
         Dim CustNumber As String = ""
         Dim fabno As Long
@@ -175,7 +175,7 @@ Partial Class clsProcess
         Dim DtApp As DataTable
         Dim DtFab As DataTable
         prodno = ""
-        JsonDetValue = ""
+        XmlDetValue = ""
         Sqlstring = ""
 
         If PRODUCTCODE = products.TAC Then
@@ -224,7 +224,7 @@ Partial Class clsProcess
                         pDate = Format(DtApp.Rows(i)("tatd_app_begintime"), "HH:mm")
                         CustName = Trim(DtApp.Rows(i)("tath_customer_name") & "")
                         Duration = Trim(DtApp.Rows(i)("tatd_app_duration") & "")
-                        reason = Format(DtApp.Rows(i)("tatd_app_begintime"), "dd-MMM-yyyy")
+                        appDate = Format(DtApp.Rows(i)("tatd_app_begintime"), "dd-MMM-yyyy")
                         CustNumber = Trim(DtApp.Rows(i)("tath_customer_phone") & "")
                         ptime = Trim(DtApp.Rows(i)("SMSEmailTime") & "")
                         Amt = DtApp.Rows(i)("tatd_amount")
@@ -233,17 +233,17 @@ Partial Class clsProcess
 
 
                         If fabno = 0 Then
-                            JsonDetValue = ""
-                            JsonDetValue = JsonDetValue & "<key>CONTACT_NAME</key><value>" & CustName & "</value>"
-                            JsonDetValue = JsonDetValue & "<key>CONTACT_TEL</key><value>" & CustNumber & "</value>"
-                            JsonDetValue = JsonDetValue & "<key>STARTTIME</key><value>" & pDate.ToString("HH:mm") & "</value>"
-                            JsonDetValue = JsonDetValue & "<key>DURATION</key><value>" & Duration & "</value>"
-                            JsonDetValue = JsonDetValue & "<key>AMOUNT</key><value>" & Amt & "</value>"
-                            JsonDetValue = JsonDetValue & "<key>DATE</key><value>" & reason.ToString("yyyy-MM-dd") & "</value>"
+                            XmlDetValue = ""
+                            XmlDetValue = XmlDetValue & "<key>CONTACT_NAME</key><value>" & CustName & "</value>"
+                            XmlDetValue = XmlDetValue & "<key>CONTACT_TEL</key><value>" & CustNumber & "</value>"
+                            XmlDetValue = XmlDetValue & "<key>STARTTIME</key><value>" & pDate.ToString("HH:mm") & "</value>"
+                            XmlDetValue = XmlDetValue & "<key>DURATION</key><value>" & Duration & "</value>"
+                            XmlDetValue = XmlDetValue & "<key>AMOUNT</key><value>" & Amt & "</value>"
+                            XmlDetValue = XmlDetValue & "<key>DATE</key><value>" & appDate.ToString("yyyy-MM-dd") & "</value>"
 
-                            Dim jsondata As String = "<sms><type>" & get_SMSTYPEID("CUSTAPPREM") & "</type><attributeValue><entry>" & JsonDetValue & "</entry></attributeValue></sms>"
+                            Dim xmldata As String = "<sms><type>" & get_SMSTYPEID("CUSTAPPREM") & "</type><attributeValue><entry>" & XmlDetValue & "</entry></attributeValue></sms>"
                             url = TAserverPath & "/rest/trans/send/smsrequest?service_user_id=" & CustId & "&passcode=" & PassCode & "&orderno=" & OrdNo
-                            ServProcress = WRequest(url, "POST", jsondata, "*/*")
+                            ServProcress = WRequest(url, "POST", xmldata, "*/*")
 
                             If ServProcress.ToString().StartsWith("error") Then
                                 IsserverActive = False
