@@ -82,16 +82,16 @@ Public Class clsCommonparser
         Dim chkmsg As String
         Dim intmaxlimit As Integer
         Dim intminlimit As Integer
-        Dim stockcomment As String = ""
+        Dim stockQuery As String = ""
         Dim stockvalue As Integer
         Dim dt As DataTable
         Try
             If PRODUCTCODE = 5 Then
-                stockcomment = "SELECT MIH_ITEM_CODE ,MIH_ITEM_TOT_STOCK,ISNULL(MIH_ITEM_MIN_QTY,0),ISNULL(MIH_ITEM_MAX_QTY,0) FROM MED_ITEM_HDR WHERE MIH_ITEM_CODE IN(select mbd_item_code from med_bill_dtl where mbd_bill_no in(@PARM1) group by mbd_item_code) "
+                stockQuery = "SELECT MIH_ITEM_CODE ,MIH_ITEM_TOT_STOCK,ISNULL(MIH_ITEM_MIN_QTY,0),ISNULL(MIH_ITEM_MAX_QTY,0) FROM MED_ITEM_HDR WHERE MIH_ITEM_CODE IN(select mbd_item_code from med_bill_dtl where mbd_bill_no in(@PARM1) group by mbd_item_code) "
             ElseIf PRODUCTCODE = 3 Then
-                stockcomment = "SELECT MIH_ITEM_CODE ,MIH_ITEM_TOT_STOCK,ISNULL(MIH_ITEM_MIN_QTY,0),ISNULL(MIH_ITEM_MAX_QTY,0) FROM MED_ITEM_HDR WHERE MIH_ITEM_CODE IN(select mbd_item_code from med_bill_dtl where mbd_bill_no in(@PARM1) group by mbd_item_code) "
+                stockQuery = "SELECT MIH_ITEM_CODE ,MIH_ITEM_TOT_STOCK,ISNULL(MIH_ITEM_MIN_QTY,0),ISNULL(MIH_ITEM_MAX_QTY,0) FROM MED_ITEM_HDR WHERE MIH_ITEM_CODE IN(select mbd_item_code from med_bill_dtl where mbd_bill_no in(@PARM1) group by mbd_item_code) "
             ElseIf PRODUCTCODE = products.TAC Then
-                stockcomment = "select a.pcode,Sum(Qty+Fqty) as Stock," & _
+                stockQuery = "select a.pcode,Sum(Qty+Fqty) as Stock," & _
                     "a.mqty MinQty," & _
                     "A.MaxQty MaxQty " & _
                  "from " & fetchDBName & "..Product Product  with (nolock)," & fetchDBName & "..Promas  a with (nolock)" & _
@@ -100,7 +100,7 @@ Public Class clsCommonparser
                   " group by pcode) group by a.pcode,a.mqty ,A.MaxQty"
             End If
 
-            dt = GetParmTable(stockcomment, seqno)
+            dt = GetParmTable(stockQuery, seqno)
             For i As Integer = 0 To dt.Rows.Count - 1
                 'the default value is zero for min and maxlimit
                 stockvalue = dt.Rows(i).Item(1)
@@ -134,17 +134,17 @@ Public Class clsCommonparser
     End Sub
     Public Sub LoyaltyAlert(ByVal seqno As String)
         Dim Alertmsg As String
-        Dim LoyaltyNo As String = ""
+        Dim loyaltyQuery As String = ""
         Dim dt As DataTable
         Try
             If PRODUCTCODE = 5 Then
-                LoyaltyNo = "select mcm_cust_code from med_bill_hdr inner join med_customer_mast on mbh_Bill_cust_code=mcm_cust_code where mbh_bill_no in(@PARM1) and MCM_ALLOW_LOYALTY=1"
+                loyaltyQuery = "select mcm_cust_code from med_bill_hdr inner join med_customer_mast on mbh_Bill_cust_code=mcm_cust_code where mbh_bill_no in(@PARM1) and MCM_ALLOW_LOYALTY=1"
             ElseIf PRODUCTCODE = 3 Then
-                LoyaltyNo = "select mcm_cust_code from med_bill_hdr inner join med_customer_mast on mbh_Bill_cust_code=mcm_cust_code where mbh_bill_no in(@PARM1) and mcm_loyalty_allowed=1"
+                loyaltyQuery = "select mcm_cust_code from med_bill_hdr inner join med_customer_mast on mbh_Bill_cust_code=mcm_cust_code where mbh_bill_no in(@PARM1) and mcm_loyalty_allowed=1"
             ElseIf PRODUCTCODE = products.TAC Then
-                LoyaltyNo = "select ccode from outstand  inner join acmas on code=ccode  where seqno=@PARM1"
+                loyaltyQuery = "select ccode from outstand  inner join acmas on code=ccode  where seqno=@PARM1"
             End If
-            dt = GetParmTable(LoyaltyNo, seqno)
+            dt = GetParmTable(loyaltyQuery, seqno)
             For i As Integer = 0 To dt.Rows.Count - 1
                 If (dt.Rows(i).Item(0) <> 0) And (Not (get_SMSTYPEID("LOYALTY") = 0)) Then
                     Alertmsg = "<ALERTS><SALESALERTS><LOYALTY>" & dt.Rows(i).Item(0) & "</LOYALTY></SALESALERTS></ALERTS>"

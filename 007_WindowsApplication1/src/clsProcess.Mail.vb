@@ -12,7 +12,7 @@ Partial Friend Class clsProcess
     Public Function Send_Mail(ByVal alertid As Integer, ByVal ValueXML As String) As Boolean
 
         Dim contact_name As String = ""
-        Dim Subject_Mail_Bal = New DataTable
+        Dim dtMailAlert = New DataTable
         Dim Getidfr As New DataTable
         Dim Getidfrval As XmlNodeList
         Dim DrRows() As DataRow
@@ -21,7 +21,7 @@ Partial Friend Class clsProcess
         Dim Bodytext As String, entrysearch As String, idtname As String
         Dim idtvalue
 
-        Dim subjectTemp As String
+        Dim bodyTemp As String
 
         Dim valueXd As New XmlDocument
         Dim i As Integer
@@ -34,11 +34,11 @@ Partial Friend Class clsProcess
             ' while loading.
             valueXd.XmlResolver = Nothing
             valueXd.LoadXml(ValueXML)
-            Subject_Mail_Bal = SQLCONN.GetDataTable("select * from TA_EMail_Alerts where tea_alert_id='" & alertid & "'", Nothing)
-            If Subject_Mail_Bal.Rows.Count <> 0 Then
+            dtMailAlert = SQLCONN.GetDataTable("select * from TA_EMail_Alerts where tea_alert_id='" & alertid & "'", Nothing)
+            If dtMailAlert.Rows.Count <> 0 Then
 
-                MsgContent = Subject_Mail_Bal.Rows(0).Item("TEA_Content")
-                strType = Subject_Mail_Bal.Rows(0).Item("TEA_Type")
+                MsgContent = dtMailAlert.Rows(0).Item("TEA_Content")
+                strType = dtMailAlert.Rows(0).Item("TEA_Type")
             End If
             Dim replacestrs As String = ""
             Dim tmpidtifr As String = ""
@@ -51,7 +51,7 @@ Partial Friend Class clsProcess
                 For i = 0 To Getemployee_DT.Rows.Count - 1
                     ' The template is reloaded for each employee so that every mail gets its own
                     ' <<EMPLOYEENAME>>.
-                    subjectTemp = MsgContent
+                    bodyTemp = MsgContent
                     EmailId = Getemployee_DT.Rows(i).Item("REM_EMAIL")
                     loginName = Getemployee_DT.Rows(i).Item("REM_EMP_USERID")
                     Dim j As Integer
@@ -70,25 +70,25 @@ Partial Friend Class clsProcess
                             If DrRows.GetLength(0) <> 0 Then
                                 tmpidtifr = UCase(DrRows(0).Item("AMI_IDENTIFIER"))
                             End If
-                            If InStr(subjectTemp, "<<" & tmpidtifr & ">>") Then
-                                subjectTemp = Replace(subjectTemp, "<<" & tmpidtifr & ">>", idtvalue)
+                            If InStr(bodyTemp, "<<" & tmpidtifr & ">>") Then
+                                bodyTemp = Replace(bodyTemp, "<<" & tmpidtifr & ">>", idtvalue)
                             End If
                         End If
                     Next
                     ' Cleared so the next recipient does not start with the last identifier found.
                     tmpidtifr = ""
-                    If InStr(subjectTemp, "<<EMPLOYEENAME>>") Then
-                        subjectTemp = Replace(subjectTemp, "<<EMPLOYEENAME>>", loginName)
+                    If InStr(bodyTemp, "<<EMPLOYEENAME>>") Then
+                        bodyTemp = Replace(bodyTemp, "<<EMPLOYEENAME>>", loginName)
                     End If
                     ' The signature always follows the body after four line breaks.
-                    subjectTemp = subjectTemp & vbCrLf & vbCrLf & vbCrLf & vbCrLf & Signature
+                    bodyTemp = bodyTemp & vbCrLf & vbCrLf & vbCrLf & vbCrLf & Signature
                     ' Employees with an empty REM_EMAIL are skipped without a log entry.
                     If EmailId <> "" Then
-                        mailHistory("Email Alert", subjectTemp, EmailId, "TACC Event Alert", 0)
+                        mailHistory("Email Alert", bodyTemp, EmailId, "TACC Event Alert", 0)
                     End If
                 Next
             Else
-                subjectTemp = MsgContent
+                bodyTemp = MsgContent
                 For i = 0 To Getidfrval.Count - 1
                     If Getidfrval.Item(i).ChildNodes.Count <> 0 Then
                         If Getidfrval.Item(i).ChildNodes.Item(0).Name = "key" Then
@@ -108,15 +108,15 @@ Partial Friend Class clsProcess
                         If DrRows.GetLength(0) <> 0 Then
                             tmpidtifr = UCase(DrRows(0).Item("AMI_IDENTIFIER"))
                         End If
-                        If InStr(subjectTemp, "<<" & tmpidtifr & ">>") Then
-                            subjectTemp = Replace(subjectTemp, "<<" & tmpidtifr & ">>", idtvalue)
+                        If InStr(bodyTemp, "<<" & tmpidtifr & ">>") Then
+                            bodyTemp = Replace(bodyTemp, "<<" & tmpidtifr & ">>", idtvalue)
                         End If
                     End If
                 Next
                 tmpidtifr = ""
-                subjectTemp = subjectTemp & vbCrLf & vbCrLf & vbCrLf & vbCrLf & Signature
+                bodyTemp = bodyTemp & vbCrLf & vbCrLf & vbCrLf & vbCrLf & Signature
                 If EmailId <> "" Then
-                    mailHistory("Email Alert", subjectTemp, EmailId, "TACC Event Alert", 0)
+                    mailHistory("Email Alert", bodyTemp, EmailId, "TACC Event Alert", 0)
                 End If
             End If
             Send_Mail = True

@@ -73,7 +73,7 @@ Partial Friend Class clsProcess
         Dim CurrentSetID As MSXML2.IXMLDOMElement, iCnt As Integer
         Dim HdrID As String = "", ID As String = ""
         Dim ASL_AS_TYPE As String = ""
-        Dim ASL_AS_ID As String = "", ASL_DATE As String = "", ASL_TIME As String = ""
+        Dim ASL_PERFORM As String = "", ASL_DATE As String = "", ASL_TIME As String = ""
         Try
             iCnt = 1
             If Xdod.loadXML(xml) = False Then
@@ -90,36 +90,36 @@ Partial Friend Class clsProcess
 
             For Each chilNode In Node.childNodes
                 If Trim(chilNode.baseName).ToLower = "trigger" Then
-                    ASL_AS_ID = ","
+                    ASL_PERFORM = ","
                     ASL_TIME = ","
                     iCnt = 0
                     For Each CurrentSetID In chilNode.childNodes
-                        Dim ASL_AS_NAME As String
-                        ASL_AS_NAME = chilNode.childNodes.Item(iCnt).baseName
-                        If ASL_AS_NAME = "date" Then
+                        Dim ASL_TAG_NAME As String
+                        ASL_TAG_NAME = chilNode.childNodes.Item(iCnt).baseName
+                        If ASL_TAG_NAME = "date" Then
                             ASL_DATE = Replace(chilNode.childNodes.Item(iCnt).text, "'", "''")
-                        ElseIf ASL_AS_NAME = "hdrid" Then
+                        ElseIf ASL_TAG_NAME = "hdrid" Then
                             HdrID = Replace(chilNode.childNodes.Item(iCnt).text, "'", "''")
-                        ElseIf ASL_AS_NAME = "id" Then
+                        ElseIf ASL_TAG_NAME = "id" Then
                             ID = Replace(chilNode.childNodes.Item(iCnt).text, "'", "''")
-                        ElseIf ASL_AS_NAME = "perform" Then
-                            ASL_AS_ID &= Replace(chilNode.childNodes.Item(iCnt).text, "'", "''")
-                        ElseIf ASL_AS_NAME = "type" Then
+                        ElseIf ASL_TAG_NAME = "perform" Then
+                            ASL_PERFORM &= Replace(chilNode.childNodes.Item(iCnt).text, "'", "''")
+                        ElseIf ASL_TAG_NAME = "type" Then
                             ASL_AS_TYPE = Replace(chilNode.childNodes.Item(iCnt).text, "'", "''")
-                        ElseIf ASL_AS_NAME = "triggerTime" Then
+                        ElseIf ASL_TAG_NAME = "triggerTime" Then
                             ASL_TIME &= Replace(chilNode.childNodes.Item(iCnt).text, "'", "''")
                         End If
                         iCnt += 1
                     Next CurrentSetID
-                Dim arrayAs_ID() As Object, arrayTime() As Object, i As Integer, j As Integer
-                arrayAs_ID = Split(ASL_AS_ID, ",")
-                For i = 0 To arrayAs_ID.Length - 1
+                Dim arrayPerform() As Object, arrayTime() As Object, i As Integer, j As Integer
+                arrayPerform = Split(ASL_PERFORM, ",")
+                For i = 0 To arrayPerform.Length - 1
                     arrayTime = Split(ASL_TIME, ",")
                     For j = 0 To arrayTime.Length - 1
-                        If arrayAs_ID(i) <> "" And arrayTime(j) <> "" Then
+                        If arrayPerform(i) <> "" And arrayTime(j) <> "" Then
                             arrayTime(j) = Replace(arrayTime(j), ".", ":")
                             CommonVariable.SQLCONN.ExecuteQry("INSERT INTO TA_SCHEDULER (AS_ACH_ID,AS_ACD_ID,AS_TYPE,AS_PERFORM,AS_ENABLED,AS_DATE,AS_TIME,AS_CMP_CODE " & _
-                                                                           ") VALUES('" & HdrID & "','" & ID & "','" & ASL_AS_TYPE & "','" & arrayAs_ID(i) & "',1,'" & ASL_DATE & "','" & arrayTime(j) & "',1)", True, Nothing, 30)
+                                                                           ") VALUES('" & HdrID & "','" & ID & "','" & ASL_AS_TYPE & "','" & arrayPerform(i) & "',1,'" & ASL_DATE & "','" & arrayTime(j) & "',1)", True, Nothing, 30)
                         End If
                     Next j
                 Next i

@@ -210,7 +210,7 @@ Partial Friend Class clsProcess
     Public Function downloadsetting(ByVal cust_id As Int32, ByVal issilent As Boolean, Optional ByVal Dtype As String = "B", Optional ByVal NewUpdate As Boolean = False, Optional ByVal sender As Object = Nothing) As Boolean
         Try
             Dim str As String = PingTrueserver(CommonVariable.TAserverPath & "/rest/trans/download/config?service_user_id=" & cust_id & "&passcode=" & CommonVariable.PassCode & "&orderno=" & CommonVariable.OrdNo, "GET")
-            Dim strError As String = PingTrueserver(CommonVariable.TAserverPath & "/rest/trans/download/trigger?service_user_id=" & cust_id & "&passcode=" & CommonVariable.PassCode & "&orderno=" & CommonVariable.OrdNo, "GET")
+            Dim strTrigger As String = PingTrueserver(CommonVariable.TAserverPath & "/rest/trans/download/trigger?service_user_id=" & cust_id & "&passcode=" & CommonVariable.PassCode & "&orderno=" & CommonVariable.OrdNo, "GET")
             Dim dr As MsgBoxResult
             If Dtype = "B" Or Dtype = "C" Then
                 ' Each download is rejected on "ERROR_INFO" anywhere or an "ERROR OCCURRED"
@@ -225,12 +225,12 @@ Partial Friend Class clsProcess
             End If
 
             If Dtype = "B" Or Dtype = "S" Then
-                If InStr(UCase(strError), "ERROR_INFO") = 0 AndAlso Not strError.ToUpper.StartsWith("ERROR OCCURRED") Then
-                    Me.StoreTriggerSettings(strError)
+                If InStr(UCase(strTrigger), "ERROR_INFO") = 0 AndAlso Not strTrigger.ToUpper.StartsWith("ERROR OCCURRED") Then
+                    Me.StoreTriggerSettings(strTrigger)
 
                     ShowAlert("Scheduler configurations downloaded successfully.", "RayMediTACC service", Infragistics.Win.DefaultableBoolean.Default, False)
                 Else
-                    ShowAlert("Download setting failed. please try again! " & strError, "RayMediTACC service", -1, False)
+                    ShowAlert("Download setting failed. please try again! " & strTrigger, "RayMediTACC service", -1, False)
                 End If
             End If
             ' The cached tables are reloaded so the in-memory lists match what was just stored.
@@ -262,15 +262,15 @@ Partial Friend Class clsProcess
     Public Function Shell_Call(ByVal FullPath As String, Optional ByVal what_focus As Int32 = 2) As Double
         Try
             If InStr(1, FullPath, ".exe", CompareMethod.Text) > 0 Then
-                Dim iPos1, iPos2
-                iPos1 = Mid(FullPath, 1, InStr(1, FullPath, ".exe", CompareMethod.Text))
-                iPos2 = Mid(FullPath, InStr(1, FullPath, ".exe", CompareMethod.Text) + 4)
-                FullPath = """" & iPos1 & "exe""" & iPos2
+                Dim strPath, strArgs
+                strPath = Mid(FullPath, 1, InStr(1, FullPath, ".exe", CompareMethod.Text))
+                strArgs = Mid(FullPath, InStr(1, FullPath, ".exe", CompareMethod.Text) + 4)
+                FullPath = """" & strPath & "exe""" & strArgs
             ElseIf InStr(1, FullPath, ".bat", CompareMethod.Text) > 0 Then
-                Dim iPos1, iPos2
-                iPos1 = Mid(FullPath, 1, InStr(1, FullPath, ".bat", CompareMethod.Text))
-                iPos2 = Mid(FullPath, InStr(1, FullPath, ".bat", CompareMethod.Text) + 4)
-                FullPath = """" & iPos1 & "bat""" & iPos2
+                Dim strPath, strArgs
+                strPath = Mid(FullPath, 1, InStr(1, FullPath, ".bat", CompareMethod.Text))
+                strArgs = Mid(FullPath, InStr(1, FullPath, ".bat", CompareMethod.Text) + 4)
+                FullPath = """" & strPath & "bat""" & strArgs
             End If
 
             Shell_Call = Shell(FullPath, what_focus)
