@@ -1,6 +1,4 @@
 Imports System.Data.SqlClient
-Imports VATGenerator.ClsMain.Temp
-Imports VATGenerator.ClsMain
 Imports Microsoft.Office.Interop
 Imports System.io
 Partial Public Class Functions
