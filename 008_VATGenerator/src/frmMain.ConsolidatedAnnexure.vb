@@ -4,9 +4,9 @@ Imports Microsoft.Office.Interop.Excel
 Partial Public Class frmMain
     Inherits System.Windows.Forms.Form
 
-    Private b As String
-    Private g As Object
-    Private k As Object
+    Private conAnnexCell As String
+    Private conAnnexWorkBook As Object
+    Private conAnnexSheet As Object
 
     Sub ConsolidatedVatAnnexure(ByVal conSolVatFolder As String, ByVal xlsPath As String, ByVal iniPath As String, ByVal ExpType As String, ByVal shname As String, Optional ByVal sType As String = "")
 
@@ -34,9 +34,9 @@ Partial Public Class frmMain
 
             If CommonVariable.defExportType = "E" And Excel Is Nothing Then
 
-                k = New Microsoft.Office.Interop.Excel.Worksheet
+                conAnnexSheet = New Microsoft.Office.Interop.Excel.Worksheet
                 Excel = CreateObject("Excel.Application")
-                g = Excel.Workbooks.Open(xlsPath)
+                conAnnexWorkBook = Excel.Workbooks.Open(xlsPath)
                 Excel.Visible = False
             ElseIf CommonVariable.defExportType = "O" And oDoc Is Nothing Then
 
@@ -167,7 +167,7 @@ Partial Public Class frmMain
 
                     For C = 1 To fld - 1
 
-                        b = rCol(C) & R
+                        conAnnexCell = rCol(C) & R
 
                         If iArrayf(C) = "INC" Then
 
@@ -177,7 +177,7 @@ Partial Public Class frmMain
                             fValue = StartRow - StartRowf + 1
 
                         Else
-                            fValue = Excelobj(t).Range(b).Value()
+                            fValue = Excelobj(t).Range(conAnnexCell).Value()
 
                         End If
 
@@ -189,11 +189,11 @@ Partial Public Class frmMain
 
                             '' insert the data in open office cell by its name
                             If IsNumeric(fValue) = True Then
-                                oSheet.getCellRangeByName(b).SetValue(fValue)
+                                oSheet.getCellRangeByName(conAnnexCell).SetValue(fValue)
 
                             Else
                                 ' Database nulls are written as empty strings.
-                                oSheet.getCellRangeByName(b).setString(IIf(IsDBNull(fValue) = True, "", fValue))
+                                oSheet.getCellRangeByName(conAnnexCell).setString(IIf(IsDBNull(fValue) = True, "", fValue))
 
                             End If
 
@@ -206,11 +206,11 @@ Partial Public Class frmMain
                     ' its own line.
                     StartRow = StartRow + 1
 
-                    b = "A" & StartRow
+                    conAnnexCell = "A" & StartRow
 
                     If CommonVariable.defExportType = "E" Then
 
-                        Excel.Range(b).EntireRow.Insert() '' insert the copy of row
+                        Excel.Range(conAnnexCell).EntireRow.Insert() '' insert the copy of row
 
                     ElseIf CommonVariable.defExportType = "O" Then
 

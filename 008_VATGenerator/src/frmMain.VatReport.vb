@@ -2,8 +2,8 @@ Imports System.Xml
 
 Partial Public Class frmMain
     Inherits System.Windows.Forms.Form
-    Private h As Object
-    Private l As Object
+    Private conVatWorkBook As Object
+    Private conVatSheet As Object
 
     Sub ConsolidatedVAT(ByVal conSolVatFolder As String, ByVal xlsPath As String, ByVal iniPath As String, ByVal ExpType As String, ByVal shname As String, Optional ByVal stype As String = "")
         Dim myArray() As Object
@@ -18,10 +18,10 @@ Partial Public Class frmMain
             CreateExcelObj(conSolVatFolder, shname, stype)
             Dim streamreader As System.IO.StreamReader
             Dim st As String
-            l = New Microsoft.Office.Interop.Excel.Worksheet
+            conVatSheet = New Microsoft.Office.Interop.Excel.Worksheet
             If Excel IsNot Nothing Then Excel.Quit()
             Excel = CreateObject("Excel.Application")
-            h = Excel.Workbooks.Open(xlsPath)
+            conVatWorkBook = Excel.Workbooks.Open(xlsPath)
             Excel.Visible = False
             If defExportType = "E" Then
                 ' Range calls go to the active sheet, so the named sheet must be activated
@@ -65,7 +65,7 @@ Partial Public Class frmMain
             streamreader.Close()
             If defExportType = "E" Then
                 Excel.ActiveWorkbook.Save()
-                Me.h = Nothing
+                Me.conVatWorkBook = Nothing
             End If
         Catch ex As Exception
             If defExportType = "E" Then
