@@ -44,7 +44,7 @@ Partial Public Class frmMain
         ' StName is set from the INI in consolidatedEFilling before ExportCSV runs.
         e.CurrentWorksheet.Workbook.Worksheets(0).Name = StName
     End Sub
-    Private Sub PictureBox1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles picVat.Click
+    Private Sub picVat_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles picVat.Click
 
         Dim strPath As String
         ' The folder is created if missing so that explorer has something to open.
@@ -54,7 +54,7 @@ Partial Public Class frmMain
 
     End Sub
 
-    Private Sub PictureBox2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles picWebSite.Click
+    Private Sub picWebSite_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles picWebSite.Click
         Try
             Dim strHtmlPath As String
             Dim XmlStNd As XmlNode
@@ -152,7 +152,7 @@ Partial Public Class frmMain
         End If
     End Sub
     'exporting of reports.
-    Private Sub UltraButton1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CmdConsolidate.Click
+    Private Sub CmdConsolidate_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CmdConsolidate.Click
         Dim strto As String
         Dim strFrom As String
         Dim du As Boolean

@@ -93,7 +93,7 @@ Partial Public Class frmMain
         End Try
     End Function
 
-    Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub frmMain_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
         CoMMonVariable.Cnobj.DBConnection()
         cmdExport.Enabled = True

@@ -175,7 +175,7 @@ Public Class VatGeneratorTests
             File.Copy(xls, Path.Combine(branches, n), True) : File.Copy(ef, Path.Combine(efBranches, n), True)
         Next
         Assert.True(fx.Main.CmdConsolidate.Visible)
-        GetType(frmMain).GetMethod("UltraButton1_Click", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(fx.Main, {Nothing, EventArgs.Empty})
+        GetType(frmMain).GetMethod("CmdConsolidate_Click", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(fx.Main, {Nothing, EventArgs.Empty})
         Assert.Equal(100.0, VatFixture.Cell(xls, "FORM100", "F9"))
         Assert.Equal(390.0, VatFixture.Cell(xls, "FORM100", "F12"))
         Assert.Equal("29123456789", CStr(VatFixture.Cell(xls, "FORM100", "B3")).Replace(".0", ""))
@@ -207,7 +207,7 @@ Public Class VatGeneratorTests
             b.GetSheet("FORM100").GetRow(8).GetCell(5).SetCellValue("50") ' F9 as text
             Using fs As New FileStream(Path.Combine(branches, n), FileMode.Create) : b.Write(fs) : End Using
         Next
-        GetType(frmMain).GetMethod("UltraButton1_Click", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(fx.Main, {Nothing, EventArgs.Empty})
+        GetType(frmMain).GetMethod("CmdConsolidate_Click", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(fx.Main, {Nothing, EventArgs.Empty})
         Directory.Delete(Path.Combine(apppath, "C_VAT_FORM"), True)
         Assert.Equal(100.0, VatFixture.Cell(xls, "FORM100", "F9"))
         Assert.Equal(390.0, VatFixture.Cell(xls, "FORM100", "F12"))
@@ -255,8 +255,8 @@ Public Class VatGeneratorTests
 
     <Fact>
     Public Sub Output_folder_and_state_web_site_open_through_the_shell()
-        GetType(frmMain).GetMethod("PictureBox1_Click", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(fx.Main, {Nothing, EventArgs.Empty})
-        GetType(frmMain).GetMethod("PictureBox2_Click", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(fx.Main, {Nothing, EventArgs.Empty})
+        GetType(frmMain).GetMethod("picVat_Click", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(fx.Main, {Nothing, EventArgs.Empty})
+        GetType(frmMain).GetMethod("picWebSite_Click", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(fx.Main, {Nothing, EventArgs.Empty})
         Threading.Thread.Sleep(500)
         Dim folder = sDefPath.Replace("\", "/")
         Assert.Contains("explorer.exe " & folder & vbLf, File.ReadAllText(VatFixture.ShellLog))
