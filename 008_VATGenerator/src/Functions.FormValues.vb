@@ -20,7 +20,7 @@ Partial Public Class Functions
         Dim dTot As Double
         Dim dValue As Object
         Dim iCnt As Integer
-        Dim dbInterState As Double
+        Dim dbRetailSal As Double
         Dim dbRetailSlsRet As Double
         Dim iMonth As Integer
         Dim iYear As Integer
@@ -973,10 +973,10 @@ Partial Public Class Functions
             ' and Surcharge 20 give 1000.00. Only taxed, local, retail-invoice rows whose Status
             ' is not 'C' are counted. For PRODUCTCODE 5, only the current company's rows count. An
             ' empty range makes the inner sums NULL, and the outer isnull turns that into 0.
-            dbInterState = GetValueFromTbl("Select isnull(Sum(isnull(SlsAmount,0)) - sum(isnull(SlsTaxAmt,0))-sum(isnull(Surcharge,0)),0) From QryVatSalesDtl where TAXPERC <> 0 and Status <> 'C' and SlsType ='LOCAL SALES' " _
+            dbRetailSal = GetValueFromTbl("Select isnull(Sum(isnull(SlsAmount,0)) - sum(isnull(SlsTaxAmt,0))-sum(isnull(Surcharge,0)),0) From QryVatSalesDtl where TAXPERC <> 0 and Status <> 'C' and SlsType ='LOCAL SALES' " _
                  & "and SalesType = 'RETAIL INVOICE' and Sdate >=" & sDateSpliter & Format(dtpFrom, dteFormat) & sDateSpliter & " and Sdate <=" & sDateSpliter & Format(dtpTo, dteFormat) & sDateSpliter & strComp, SQLCONN, True)
 
-            objWriter.Write("<RETAILSAL>" & Format(dbInterState, "#0.00") & "</RETAILSAL>" & vbNewLine)
+            objWriter.Write("<RETAILSAL>" & Format(dbRetailSal, "#0.00") & "</RETAILSAL>" & vbNewLine)
 
             objWriter.Write("<RETAILSR>" & Format(dbRetailSlsRet, "#0.00") & "</RETAILSR>" & vbNewLine)
 

@@ -21,7 +21,7 @@ Partial Public Class Functions
         Dim iRow As Integer
         Dim strTransPur As String = ""
         Dim sSqlCondtnWRow As String = ""
-        Dim STR11 As String
+        Dim sColType As String
         Dim strPRPC As String = ""
         ' With bMrpPur the rows are limited to TAXON = 'MRP' and are tagged PRPCMRP instead of
         ' PRPC. This keeps MRP figures apart from ordinary ones in vat_values. sSqlCondtnWRow
@@ -370,7 +370,7 @@ Partial Public Class Functions
             GetPrhsReturnTax = TotPrhsTax
 
             ' Every column of the scratch table is float.
-            STR11 = "float"
+            sColType = "float"
 
             ' Removes a scratch table left behind by an earlier run that failed before its closing
             ' drop. Without this, the create below would fail.
@@ -378,9 +378,9 @@ Partial Public Class Functions
                        "DROP TABLE " & "tblTotPurRet", SQLCONN, True)
             ' The column order here puts tax before amount for CST and WO. That is the reverse of
             ' the array layout.
-            ExecuteQry("Create table tblTotPurRet (TaxPerc " & STR11 & ", TaxAmt " & STR11 & " , PurRetAmt  " & STR11 & ", DiscAmt " & STR11 & _
-                       ", SurchargeAmt " & STR11 & ", CSTTaxAmt " & STR11 & " , CSTPurRetAmt  " & STR11 & _
-                       ", WOTaxAmt " & STR11 & " , WOPurRetAmt  " & STR11 & ")", SQLCONN, True)
+            ExecuteQry("Create table tblTotPurRet (TaxPerc " & sColType & ", TaxAmt " & sColType & " , PurRetAmt  " & sColType & ", DiscAmt " & sColType & _
+                       ", SurchargeAmt " & sColType & ", CSTTaxAmt " & sColType & " , CSTPurRetAmt  " & sColType & _
+                       ", WOTaxAmt " & sColType & " , WOPurRetAmt  " & sColType & ")", SQLCONN, True)
             If CoMMonVariable.iHideReturn = 0 Then
                 ' UBound - 1 skips the spare zero row left by the ReDim.
                 For iLoopVar = 0 To UBound(aDataArrNotInv) - 1

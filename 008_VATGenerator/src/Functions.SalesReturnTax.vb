@@ -16,20 +16,20 @@ Partial Public Class Functions
 
         Dim ArRate(,) As Double, dblSalesRT(,) As Double, ArCancelRate(,) As Double
         Dim dtSalRtn As DataTable, dtTotSlsRet As DataTable, strQryMain As String = "", strDataFilter As String = "", strQryDetl As String
-        Dim TotSrbc As Double, TotTax As Double, TotDisc As Double, TotIncTax As Double, TotCancelAmt As Double, strColumnList As String
+        Dim TotSrbc As Double, TotTax As Double, TotDisc As Double, TotIncTax As Double, TotCancelAmt As Double, strVatTag As String
         Dim TotSurcharge As Double = 0
         Dim dtSalRtnDetl As New DataTable, iCount As Integer, iCountr As Integer, iCancelRow As Integer, iCancelCount As Integer
         Dim Countr As Integer, tTotAmt As Double = 0
         Dim vCstNet As Double, vWoNet As Double, tCstTaxAmt As Double, tWOTaxAmt As Double
-        Dim strMrpSalFilter As String, strTaxdEcription As String
-        Dim tTotMRPAmt As Double = 0, tTotMRPTaxAmt As Double = 0, sCSTTaxable As String
+        Dim strMrpSalFilter As String, strWOCTFilter As String
+        Dim tTotMRPAmt As Double = 0, tTotMRPTaxAmt As Double = 0, sColType As String
         Try
             If CoMMonVariable.iSalWOCT = 1 Then
                 ' The trailing " And " joins this condition to the date condition that follows.
                 ' When it is empty, the WHERE clause starts directly with the date test.
-                strTaxdEcription = " BillType <> 'CT'" & " And " 'Used to have sales along with CT item or not
+                strWOCTFilter = " BillType <> 'CT'" & " And " 'Used to have sales along with CT item or not
             Else
-                strTaxdEcription = ""
+                strWOCTFilter = ""
             End If
 
             'When bMrpSal is true then filtering the taxable items only which has MRP
@@ -37,22 +37,22 @@ Partial Public Class Functions
                 strMrpSalFilter = " And TAXON = 'MRP' " 'When bMrpSal is true then filtering the taxable items only which has MRP
                 ' This tag is written to vv_tag, so MRP-only rows (SRBCMRP) can be told apart from
                 ' rows for all items (SRBC).
-                strColumnList = "SRBCMRP"
+                strVatTag = "SRBCMRP"
             Else
                 strMrpSalFilter = "" 'When bMrpSal is false then all taxable items data are filtered
-                strColumnList = "SRBC"
+                strVatTag = "SRBC"
             End If
 
             'Filtering the sales return data based on the value got in the CommonVariables
             If CoMMonVariable.iHideReturn = 0 Then
                 If iIncludeMedicalItems = 1 Then 'If inlcude medical items option was selected
-                    strQryMain = "SELECT DISTINCT STaxPerc From QryVATSalesRetDtl Where " & strDataFilter & strTaxdEcription & _
+                    strQryMain = "SELECT DISTINCT STaxPerc From QryVATSalesRetDtl Where " & strDataFilter & strWOCTFilter & _
                                  " SRDATE >= " & _
                                   CoMMonVariable.sDateSpliter & Format(dtpFrom, CoMMonVariable.dteFormat) & CoMMonVariable.sDateSpliter & _
                                  " And SRDATE  <=" & _
                                   CoMMonVariable.sDateSpliter & Format(dtpTo, CoMMonVariable.dteFormat) & CoMMonVariable.sDateSpliter & strMrpSalFilter & " AND STaxPerc IS NOT NULL"
                 ElseIf iIncludeMedicalItems = 0 Then  'If exlude medical items option was selected
-                    strQryMain = "SELECT DISTINCT STaxPerc From QryVATSalesRetDtl Where " & strTaxdEcription & _
+                    strQryMain = "SELECT DISTINCT STaxPerc From QryVATSalesRetDtl Where " & strWOCTFilter & _
                                  " SRDATE >= " & _
                                   CoMMonVariable.sDateSpliter & Format(dtpFrom, CoMMonVariable.dteFormat) & CoMMonVariable.sDateSpliter & _
                                  " And SRDATE  <=" & _
@@ -76,7 +76,7 @@ Partial Public Class Functions
                                       "sum(IncTaxAmt) As TotsalesIncTaxAmt, sum(Surcharge) as TotSurchargeAmt," & _
                                       "SlsType,PrhsType,Sum(MRPVALUE) AS MRPVAL,sum(MRPTAXVALUE) AS MRPTAX " & _
                                       "FROM " & _
-                                      "qryVATSalesRetDtl WHERE " & strDataFilter & strTaxdEcription & " SRDate >= " & CoMMonVariable.sDateSpliter & _
+                                      "qryVATSalesRetDtl WHERE " & strDataFilter & strWOCTFilter & " SRDate >= " & CoMMonVariable.sDateSpliter & _
                                       Format(dtpFrom, CoMMonVariable.dteFormat) & CoMMonVariable.sDateSpliter & " and SRDate <= " & CoMMonVariable.sDateSpliter & Format(dtpTo, CoMMonVariable.dteFormat) & _
                                        CoMMonVariable.sDateSpliter & strMrpSalFilter & " AND STaxPerc =" & dtSalRtn.Rows(Countr)("STaxPerc") & " Group By SlsType,PrhsType"
                     Else
@@ -84,7 +84,7 @@ Partial Public Class Functions
                                       "sum(SlsTaxRetAmt) As TotSalesTaxRetAmt, sum(SlsDiscAmt) As TotSalesDiscAmt, " & _
                                       "sum(IncTaxAmt) As TotsalesIncTaxAmt, sum(Surcharge) as TotSurchargeAmt,SlsType,PrhsType " & _
                                       ",Sum(MRPVALUE) AS MRPVAL,sum(MRPTAXVALUE) AS MRPTAX FROM " & _
-                                      "qryVATSalesRetDtl WHERE " & strTaxdEcription & " SRDate >= " & CoMMonVariable.sDateSpliter & Format(dtpFrom, CoMMonVariable.dteFormat) & _
+                                      "qryVATSalesRetDtl WHERE " & strWOCTFilter & " SRDate >= " & CoMMonVariable.sDateSpliter & Format(dtpFrom, CoMMonVariable.dteFormat) & _
                                       CoMMonVariable.sDateSpliter & " and SRDate <= " & CoMMonVariable.sDateSpliter & Format(dtpTo, CoMMonVariable.dteFormat) & CoMMonVariable.sDateSpliter & _
                                       strMrpSalFilter & " AND STaxPerc =" & dtSalRtn.Rows(Countr)("STaxPerc") & " " & " Group By SlsType,PrhsType"
                     End If
@@ -143,13 +143,13 @@ Partial Public Class Functions
                 If iIncludeMedicalItems = 1 Then
                     ' Only sales with STATUS 'C' are read, and they are filtered on SDate, not on
                     ' the return date.
-                    strQryMain = "SELECT DISTINCT TaxPerc From QryVATSalesDtl Where " & strDataFilter & strTaxdEcription & _
+                    strQryMain = "SELECT DISTINCT TaxPerc From QryVATSalesDtl Where " & strDataFilter & strWOCTFilter & _
                                  " STATUS = 'C' AND SDATE >= " & _
                                   CoMMonVariable.sDateSpliter & Format(dtpFrom, CoMMonVariable.dteFormat) & CoMMonVariable.sDateSpliter & _
                                  " And SDate <= " & _
                                   CoMMonVariable.sDateSpliter & Format(dtpTo, CoMMonVariable.dteFormat) & CoMMonVariable.sDateSpliter & strMrpSalFilter & "  AND TaxPerc IS NOT NULL"
                 ElseIf iIncludeMedicalItems = 0 Then
-                    strQryMain = "SELECT DISTINCT TaxPerc From QryVATSalesDtl Where " & strTaxdEcription & _
+                    strQryMain = "SELECT DISTINCT TaxPerc From QryVATSalesDtl Where " & strWOCTFilter & _
                                  " STATUS = 'C' AND SDATE >= " & _
                                   CoMMonVariable.sDateSpliter & Format(dtpFrom, CoMMonVariable.dteFormat) & CoMMonVariable.sDateSpliter & _
                                  " And SDate <= " & _
@@ -171,14 +171,14 @@ Partial Public Class Functions
                     If iIncludeMedicalItems = 1 Then
                         dtSalRtnDetl = GetDataTable("select sum(SlsAmount)-sum(SlsTaxAmt) - sum(Surcharge) as TotSlsAmt, sum(SlsTaxAmt) as TotSTaxamt, " & _
                                       "sum(Discamt) as TotSDiscAmt, sum(Inctaxamt) as TotIncTaxAmt, sum(Surcharge) as TotSurchargeAmt,SlsType,PrhsType, " & _
-                                      "sum(mrpvalue) as mrpval, sum(mrptaxvalue) as mrptax from qryVATSalesDtl WHERE " & strDataFilter & strTaxdEcription & _
+                                      "sum(mrpvalue) as mrpval, sum(mrptaxvalue) as mrptax from qryVATSalesDtl WHERE " & strDataFilter & strWOCTFilter & _
                                       " sdate >= " & CoMMonVariable.sDateSpliter & Format(dtpFrom, CoMMonVariable.dteFormat) & CoMMonVariable.sDateSpliter & _
                                       " and sdate <= " & CoMMonVariable.sDateSpliter & Format(dtpTo, CoMMonVariable.dteFormat) & CoMMonVariable.sDateSpliter & _
                                       strMrpSalFilter & " AND STATUS = 'C' AND TaxPerc = " & dtSalRtn.Rows(Countr)("TaxPerc") & " Group By SlsType,PrhsType", CoMMonVariable.SQLCONN)
                     Else
                         dtSalRtnDetl = GetDataTable("select sum(SlsAmount)-sum(SlsTaxAmt)-sum(Surcharge) as TotSlsAmt, sum(SlsTaxAmt) as TotSTaxamt, " & _
                                       "sum(Discamt) as TotSDiscAmt, sum(Inctaxamt) as TotIncTaxAmt, sum(Surcharge) as TotSurchargeAmt,SlsType,PrhsType, " & _
-                                      "sum(mrpvalue) as mrpval, sum(mrptaxvalue) as mrptax  from qryVATSalesDtl WHERE " & strTaxdEcription & _
+                                      "sum(mrpvalue) as mrpval, sum(mrptaxvalue) as mrptax  from qryVATSalesDtl WHERE " & strWOCTFilter & _
                                       " sdate >= " & CoMMonVariable.sDateSpliter & Format(dtpFrom, CoMMonVariable.dteFormat) & CoMMonVariable.sDateSpliter & _
                                       " and sdate <= " & CoMMonVariable.sDateSpliter & Format(dtpTo, CoMMonVariable.dteFormat) & CoMMonVariable.sDateSpliter & _
                                       strMrpSalFilter & " AND STATUS = 'C'  AND TaxPerc = " & dtSalRtn.Rows(Countr)("TaxPerc") & " Group By SlsType,PrhsType", CoMMonVariable.SQLCONN)
@@ -227,15 +227,15 @@ Partial Public Class Functions
                 ' sales are hidden.
                 GetSlsReturnTax = tTotAmt
                 ' Every column of the work table uses this one SQL type.
-                sCSTTaxable = "float"
+                sColType = "float"
                 ' The work table is dropped before it is created, so a table left from an earlier
                 ' run does not stop the create. It is dropped again once its grouped totals have
                 ' been read.
                 ExecuteQry("IF EXISTS(SELECT name FROM [" + CoMMonVariable.dbname + "]..sysobjects WHERE name = 'tblTotSlsRet' AND xtype='U') " + _
                          vbTab + "DROP table tblTotSlsRet", CoMMonVariable.SQLCONN, True)
-                ExecuteQry("Create table tblTotSlsRet (TaxPerc " + sCSTTaxable + ", TaxAmt " + sCSTTaxable + " , PurRetAmt  " + sCSTTaxable + ", DiscAmt " + _
-                           sCSTTaxable + ", IncTaxAmt " + sCSTTaxable + ", SurchargeAmt " + sCSTTaxable + ", CSTTaxAmt " + sCSTTaxable + " , CSTPurRetAmt  " + sCSTTaxable + _
-                           ", WOTaxAmt " + sCSTTaxable + " , WOPurRetAmt  " + sCSTTaxable + ", MRPval " + sCSTTaxable + ", MRPTax " + sCSTTaxable + ")", CoMMonVariable.SQLCONN, True)
+                ExecuteQry("Create table tblTotSlsRet (TaxPerc " + sColType + ", TaxAmt " + sColType + " , PurRetAmt  " + sColType + ", DiscAmt " + _
+                           sColType + ", IncTaxAmt " + sColType + ", SurchargeAmt " + sColType + ", CSTTaxAmt " + sColType + " , CSTPurRetAmt  " + sColType + _
+                           ", WOTaxAmt " + sColType + " , WOPurRetAmt  " + sColType + ", MRPval " + sColType + ", MRPTax " + sColType + ")", CoMMonVariable.SQLCONN, True)
                 ' Return rows are inserted only when returns were gathered. Otherwise ArRate was
                 ' never sized.
                 If CoMMonVariable.iHideReturn = 0 Then
@@ -296,7 +296,7 @@ Partial Public Class Functions
                     ' index 6. vv_Suramt takes index 5. Here the indices follow the grouped query,
                     ' not ArRate.
                     ExecuteQry("insert into vat_values(vv_tax_perc, vv_transamt, vv_taxamt, vv_tag, vv_Discamt, vv_Inctaxamt, vv_CSTAmt, vv_CSTTaxAmt, vv_WOAmt, vv_WOTaxAmt,vv_Suramt,vv_mrpval,vv_mrptax) values (" & _
-                              dblSalesRT(Countr, 0) & "," & dblSalesRT(Countr, 2) & "," & dblSalesRT(Countr, 1) & ",'" & strColumnList & "', " & _
+                              dblSalesRT(Countr, 0) & "," & dblSalesRT(Countr, 2) & "," & dblSalesRT(Countr, 1) & ",'" & strVatTag & "', " & _
                               dblSalesRT(Countr, 3) & ", " & dblSalesRT(Countr, 4) & ", " & dblSalesRT(Countr, 7) & ", " & dblSalesRT(Countr, 6) & ", " & _
                               dblSalesRT(Countr, 9) & ", " & dblSalesRT(Countr, 8) & "," & dblSalesRT(Countr, 5) & "," & dblSalesRT(Countr, 10) & "," & dblSalesRT(Countr, 11) & ")", CoMMonVariable.SQLCONN, True)
                 Next
