@@ -25,7 +25,7 @@ Partial Public Class frmMain
         Dim rst2 As Object
         Dim cname As String()
         Dim strval1 As String()
-        Dim mlblTo As New DataTable
+        Dim dtAnnexure As New DataTable
         Dim InitXlRow As Long, tmpstr As String, strCurval As String
         Dim cellNames(100) As String
         Dim cellValues(100) As String
@@ -114,19 +114,19 @@ Partial Public Class frmMain
                 End If
             Loop While strCurval IsNot Nothing
             FileReader1.Close()
-            mlblTo = Cnobj.GetDataTable([cstr], SQLCONN)
+            dtAnnexure = Cnobj.GetDataTable([cstr], SQLCONN)
 
-            If mlblTo.Rows.Count <> 0 Then
+            If dtAnnexure.Rows.Count <> 0 Then
                 pbMain.Visible = False
                 PgAnneX.Visible = True
                 ' Adding 10 keeps each value (at most row count minus 1) below the maximum, so the
                 ' bar never shows full.
-                PgAnneX.Maximum = mlblTo.Rows.Count + 10
+                PgAnneX.Maximum = dtAnnexure.Rows.Count + 10
             End If
 
-            PgAnneX.Maximum = mlblTo.Rows.Count + 10
+            PgAnneX.Maximum = dtAnnexure.Rows.Count + 10
 
-            For i As Integer = 0 To mlblTo.Rows.Count - 1
+            For i As Integer = 0 To dtAnnexure.Rows.Count - 1
                 My.Application.DoEvents()
                 PgAnneX.Value = i
                 For j As Object = 1 To cnt - 1
@@ -137,7 +137,7 @@ Partial Public Class frmMain
                         cellVal = xrow - InitXlRow + 1
                         'Release a value into a cell
                     Else
-                        cellVal = mlblTo.Rows(i).Item(cellValues(j))
+                        cellVal = dtAnnexure.Rows(i).Item(cellValues(j))
                     End If
 
                     If CoMMonVariable.defExportType = "E" Then

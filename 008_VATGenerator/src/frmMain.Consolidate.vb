@@ -35,13 +35,13 @@ Partial Public Class frmMain
             ErrorHandler.WriteErrorLog("frmVatSummary", "Header", ex.Message, True)
         End Try
     End Sub
-    Public Sub ExportCSV(ByVal str As String)
+    Public Sub ExportXls(ByVal str As String)
 
         ' ".xls" is always appended to str. For example, "C:\out\VAT" becomes "C:\out\VAT.xls".
         UGExcelExporter.Export(grd, str & ".xls")
     End Sub
     Private Sub UGExcelExporter_BeginExport(ByVal sender As Object, ByVal e As Infragistics.Win.UltraWinGrid.ExcelExport.BeginExportEventArgs) Handles UGExcelExporter.BeginExport
-        ' StName is set from the INI in consolidatedEFilling before ExportCSV runs.
+        ' StName is set from the INI in consolidatedEFilling before ExportXls runs.
         e.CurrentWorksheet.Workbook.Worksheets(0).Name = StName
     End Sub
     Private Sub picVat_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles picVat.Click
@@ -231,22 +231,22 @@ Partial Public Class frmMain
         Dim fInfo As FileInfo
         Dim consoltable As String
         Dim str As String = ""
-        Dim strrr As StreamReader
+        Dim iniReader As StreamReader
         Dim strUnion As String = ""
-        strrr = New StreamReader(iniPath)
+        iniReader = New StreamReader(iniPath)
         Dim read1 As String
         read1 = ""
         ' Every line containing <SNAME> overwrites StName, so the last one wins. The final
         ' ReadLine returns Nothing, which Trim turns into "", so the loop ends cleanly.
         Do
-            read1 = strrr.ReadLine
+            read1 = iniReader.ReadLine
             If Trim(read1) <> "" Then
                 If InStr(read1, "<SNAME>") Then
                     StName = Replace(read1, "<SNAME>", "")
                 End If
             End If
         Loop Until read1 Is Nothing
-        strrr.Close()
+        iniReader.Close()
         tempfolder = New DirectoryInfo(consolfolder)
         newlist = tempfolder.GetFiles
         ' Every file in consolfolder is imported, whatever its extension. Each goes into
@@ -286,7 +286,7 @@ Partial Public Class frmMain
             grd.DataSource = newtable
             ' This lets the grid bind to the new table before it is exported.
             Application.DoEvents()
-            ExportCSV(path)
+            ExportXls(path)
         End If
     End Sub
 

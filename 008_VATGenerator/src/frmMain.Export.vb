@@ -75,7 +75,7 @@ Partial Public Class frmMain
         DtGrid.DisplayLayout.Override.HeaderAppearance.ForeColor = Color.DarkBlue
     End Sub
     Private Sub cmdExport_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmdExport.Click
-        Dim Newfloer As String
+        Dim NewFile As String
         Dim oFunc As New Functions
         Dim Printenable As Boolean
         Dim ImportFileType As String = ""
@@ -86,7 +86,7 @@ Partial Public Class frmMain
         cmdExport.Enabled = False
         cmdClose.Enabled = False
         cmdVatSettings.Enabled = False
-        Newfloer = ""
+        NewFile = ""
         Try
             pbMain.Value = 0
             pbMain.Minimum = 0
@@ -114,7 +114,7 @@ Partial Public Class frmMain
                             Dim DateSel As String = ToDay + "_" + lastMonth
                             ToPath = sDefPath + "\" + DateSel
                             System.IO.Directory.CreateDirectory(ToPath)
-                            Newfloer = ToPath + "\" + DtGrid.Rows(i).Cells("FormName").Value
+                            NewFile = ToPath + "\" + DtGrid.Rows(i).Cells("FormName").Value
                             'file path
                             File.Copy(apppath + "\Forms\" & sState & "\" & DtGrid.Rows(i).Cells("FormName").Value, ToPath + "\" & DtGrid.Rows(i).Cells("FormName").Value, True)
                             ' The last argument uses a case-sensitive Replace, so only an

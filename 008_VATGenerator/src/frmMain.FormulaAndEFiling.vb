@@ -83,7 +83,7 @@ Partial Public Class frmMain
             grd.DataSource = dtgroup
             ' Processes pending window messages so the grid shows the new rows before exporting.
             Application.DoEvents()
-            ExportCSV(path & "\" & shname)
+            ExportXls(path & "\" & shname)
         Catch ex As Exception
             ' Failures are only logged; the caller is not told.
             WriteErrorLog("Function method", "CommonVAtAnnexure", ex.Message, True)
