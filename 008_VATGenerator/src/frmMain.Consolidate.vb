@@ -8,8 +8,6 @@ Imports Infragistics.Win
 Partial Public Class frmMain
     Inherits System.Windows.Forms.Form
 
-    Private a As String
-
     'method to creat new line
     Public Sub NewLine()
         objWriter.Write(vbCrLf)
@@ -155,10 +153,10 @@ Partial Public Class frmMain
     Private Sub CmdConsolidate_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CmdConsolidate.Click
         Dim strto As String
         Dim strFrom As String
-        Dim du As Boolean
+        Dim Printenable As Boolean
         Dim Strpath As String
         Dim obj As New Functions
-        Dim STR As String = ""
+        Dim ImportFileType As String = ""
         Dtfrom = dtpFrom.Value
         Dtto = dtpTo.Value
         Dim sFolder As String = ""
@@ -167,7 +165,7 @@ Partial Public Class frmMain
         cmdVatSettings.Enabled = False
         cmdClose.Enabled = False
         Me.CmdConsolidate.Enabled = False
-        Dim sdeFPath As String = ""
+        Dim ToPath As String = ""
         Try
             pbMain.Value = 0
             pbMain.Minimum = 0
@@ -180,28 +178,28 @@ Partial Public Class frmMain
             For i = 0 To DtGrid.Rows.Count - 1
                 If InStr(UCase(DtGrid.Rows(i).Cells("FormName").Value), ".XLS") <> 0 AndAlso DtGrid.Rows(i).Cells("Select").Value = True Then
                     If System.IO.File.Exists(apppath & "\Forms\" & sState & "\" & DtGrid.Rows(i).Cells("FormName").Value) Then
-                        du = True
+                        Printenable = True
                         strFrom = Format(dtpFrom.Value, "ddMMMyyyy")
                         strto = Format(dtpTo.Value, "ddMMMyyyy")
                         ' The output folder is named after the range. For example, 01 Apr 2024 to
                         ' 30 Apr 2024 gives "01Apr2024_30Apr2024".
                         sFolder = strFrom & "_" & strto
-                        sdeFPath = CommonVariable.sDefPath & "\" & sFolder
-                        System.IO.Directory.CreateDirectory(sdeFPath)
-                        Strpath = sdeFPath & "\" & DtGrid.Rows(i).Cells("FormName").Value
+                        ToPath = CommonVariable.sDefPath & "\" & sFolder
+                        System.IO.Directory.CreateDirectory(ToPath)
+                        Strpath = ToPath & "\" & DtGrid.Rows(i).Cells("FormName").Value
                         ' The copy overwrites any earlier output. If that file is open in Excel,
                         ' the copy throws the "used by another process" error handled below.
-                        System.IO.File.Copy(apppath & "\Forms\" & sState & "\" & DtGrid.Rows(i).Cells("FormName").Value, sdeFPath & "\" & DtGrid.Rows(i).Cells("FormName").Value, True)
+                        System.IO.File.Copy(apppath & "\Forms\" & sState & "\" & DtGrid.Rows(i).Cells("FormName").Value, ToPath & "\" & DtGrid.Rows(i).Cells("FormName").Value, True)
                         ' The INI path and form key come from the upper-cased file name. For
                         ' example, "Form1.xls" gives "FORM1.INI" and "FORM1".
-                        Templateselection(sdeFPath & "\" & DtGrid.Rows(i).Cells("FormName").Value, apppath & "\Forms\" & sState & "\" & Replace(UCase(DtGrid.Rows(i).Cells("FormName").Value), ".XLS", ".INI"), UCase(STR), sdeFPath, True, Replace(UCase(DtGrid.Rows(i).Cells("FormName").Value), ".XLS", ""))
+                        Templateselection(ToPath & "\" & DtGrid.Rows(i).Cells("FormName").Value, apppath & "\Forms\" & sState & "\" & Replace(UCase(DtGrid.Rows(i).Cells("FormName").Value), ".XLS", ".INI"), UCase(ImportFileType), ToPath, True, Replace(UCase(DtGrid.Rows(i).Cells("FormName").Value), ".XLS", ""))
                     End If
                 End If
             Next
             pbMain.Value = 0
-            If du = True Then
+            If Printenable = True Then
                 MsgBox("Successfully Exported to Excel! Please find the Excel from Application Path", MsgBoxStyle.Information)
-                Process.Start("explorer.exe", """" & sdeFPath & """")
+                Process.Start("explorer.exe", """" & ToPath & """")
             End If
             cmdExport.Enabled = True
             cmdClose.Enabled = True
