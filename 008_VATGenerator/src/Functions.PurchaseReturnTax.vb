@@ -10,12 +10,12 @@ Partial Public Class Functions
     ''' </summary>
     Public Function GetPrhsReturnTax(ByVal dtpFrom As Date, ByVal dtpTo As Date, ByVal iIncludeMedicalItems As Integer, Optional ByVal bMrpPur As Boolean = False) As Double
         Dim dtPurTax As New DataTable
-        Dim dt12 As New DataTable
+        Dim dtTaxPerc As New DataTable
         Dim dtTotCancel As DataTable
         Dim aDataArr(,), aDataArrNotInv(,), aDataArrMainVatType2(,) As Double
         Dim iCount, iCount1 As Integer
         Dim PrhsAmtR, PrhsTaxR, TotCSTAmt, TotCSTTaxAmt, TotWOAmt, TotWOTaxAmt, CDiscAmtR, STAmtR, TotCSTAmtR, TotCSTTaxAmtR, TotWOAmtR, TotWOTaxAmtR, TotPrhsTax As Double
-        Dim dblPurchaseAmt, dblTotPurchaseRetAmt, dblDiscAmt, dblTotSurchargeAmt As Double
+        Dim dblPurchaseAmt, dblTotPurchaseRetTax, dblDiscAmt, dblTotSurchargeAmt As Double
         Dim StrSqlStmt As String = ""
         Dim sSqlCondtnPurRow As String = ""
         Dim iRow As Integer
@@ -198,15 +198,15 @@ Partial Public Class Functions
                         StrSqlStmt = "Select Distinct PTaxPerc From qryVATPurchaseRetDtl WHERE PRAdjdt >= " & sDateSpliter & Format(dtpFrom, dteFormat) & sDateSpliter & " AND PRAdjdt <= " & sDateSpliter & Format(dtpTo, dteFormat) & sDateSpliter & sSqlCondtnWRow & " AND PTaxPerc IS NOT NULL " & sSqlCondtnPurRow & ""
                     End If
                 End If
-                dt12 = GetDataTable(StrSqlStmt, SQLCONN)
+                dtTaxPerc = GetDataTable(StrSqlStmt, SQLCONN)
                 ' VB upper bounds are inclusive, so this gives Count + 1 rows of 9 columns. For
                 ' example, 3 rates give rows 0..3, of which 0..2 are filled. The last row stays
                 ' zero, and the insert loop stops at UBound - 1 to skip it.
-                ReDim aDataArrNotInv(dt12.Rows.Count, 8)
-                For iCount = 0 To dt12.Rows.Count - 1
+                ReDim aDataArrNotInv(dtTaxPerc.Rows.Count, 8)
+                For iCount = 0 To dtTaxPerc.Rows.Count - 1
                     ' The accumulators are reset for each rate, so each array row holds only that
                     ' rate's figures.
-                    dblTotPurchaseRetAmt = 0
+                    dblTotPurchaseRetTax = 0
                     dblPurchaseAmt = 0
                     dblDiscAmt = 0
                     dblTotSurchargeAmt = 0
@@ -219,15 +219,15 @@ Partial Public Class Functions
                             ' TotPurAmt is the value net of tax and surcharge. A return of 1120
                             ' with tax 100 and surcharge 20 gives 1000. Grouping by PurcType lets
                             ' the CST and URD shares be split out below.
-                            dtPurTax = GetDataTable("select sum(PurchaseRetAmt)- sum(TaxAmt) - sum(Surcharge) as TotPurAmt, sum(TaxAmt)  as TotPTaxamt, sum(DiscAmt) as TotDiscamt, sum(Surcharge) as TotSurchargeAmt,PurcType  from qryVATPurchaseRetDtl WHERE " & sSqlCondtnPurRow & " PRDate >= " & sDateSpliter & Format(dtpFrom, dteFormat) & sDateSpliter & " and PRDate <= " & sDateSpliter & Format(dtpTo, dteFormat) & sDateSpliter & sSqlCondtnWRow & " AND PTaxPerc = " & dt12.Rows(iCount)("PTaxPerc") & " Group By PurcType", SQLCONN)
+                            dtPurTax = GetDataTable("select sum(PurchaseRetAmt)- sum(TaxAmt) - sum(Surcharge) as TotPurAmt, sum(TaxAmt)  as TotPTaxamt, sum(DiscAmt) as TotDiscamt, sum(Surcharge) as TotSurchargeAmt,PurcType  from qryVATPurchaseRetDtl WHERE " & sSqlCondtnPurRow & " PRDate >= " & sDateSpliter & Format(dtpFrom, dteFormat) & sDateSpliter & " and PRDate <= " & sDateSpliter & Format(dtpTo, dteFormat) & sDateSpliter & sSqlCondtnWRow & " AND PTaxPerc = " & dtTaxPerc.Rows(iCount)("PTaxPerc") & " Group By PurcType", SQLCONN)
                         Else
-                            dtPurTax = GetDataTable("select sum(PurchaseRetAmt)- sum(TaxAmt) - sum(Surcharge) as TotPurAmt, sum(TaxAmt)  as TotPTaxamt, sum(DiscAmt) as TotDiscamt, sum(Surcharge) as TotSurchargeAmt,PurcType  from qryVATPurchaseRetDtl WHERE " & sSqlCondtnPurRow & " PRAdjdt >= " & sDateSpliter & Format(dtpFrom, dteFormat) & sDateSpliter & " and PRAdjdt <= " & sDateSpliter & Format(dtpTo, dteFormat) & sDateSpliter & sSqlCondtnWRow & " AND PTaxPerc = " & dt12.Rows(iCount)("PTaxPerc") & " Group By PurcType", SQLCONN)
+                            dtPurTax = GetDataTable("select sum(PurchaseRetAmt)- sum(TaxAmt) - sum(Surcharge) as TotPurAmt, sum(TaxAmt)  as TotPTaxamt, sum(DiscAmt) as TotDiscamt, sum(Surcharge) as TotSurchargeAmt,PurcType  from qryVATPurchaseRetDtl WHERE " & sSqlCondtnPurRow & " PRAdjdt >= " & sDateSpliter & Format(dtpFrom, dteFormat) & sDateSpliter & " and PRAdjdt <= " & sDateSpliter & Format(dtpTo, dteFormat) & sDateSpliter & sSqlCondtnWRow & " AND PTaxPerc = " & dtTaxPerc.Rows(iCount)("PTaxPerc") & " Group By PurcType", SQLCONN)
                         End If
                     Else
                         If CoMMonVariable.iPurRetAdjDate = 0 Then
-                            dtPurTax = GetDataTable("select sum(PurchaseRetAmt)- sum(TaxAmt) - sum(Surcharge) as TotPurAmt, sum(TaxAmt)  as TotPTaxamt, sum(DiscAmt) as TotDiscamt, sum(Surcharge) as TotSurchargeAmt,PurcType from qryVATPurchaseRetDtl WHERE PRDate >= " & sDateSpliter & Format(dtpFrom, dteFormat) & sDateSpliter & " and PRDate <= " & sDateSpliter & Format(dtpTo, dteFormat) & sDateSpliter & sSqlCondtnWRow & " " & " AND PTaxPerc = " & dt12.Rows(iCount)("PTaxPerc") & " Group By PurcType", SQLCONN)
+                            dtPurTax = GetDataTable("select sum(PurchaseRetAmt)- sum(TaxAmt) - sum(Surcharge) as TotPurAmt, sum(TaxAmt)  as TotPTaxamt, sum(DiscAmt) as TotDiscamt, sum(Surcharge) as TotSurchargeAmt,PurcType from qryVATPurchaseRetDtl WHERE PRDate >= " & sDateSpliter & Format(dtpFrom, dteFormat) & sDateSpliter & " and PRDate <= " & sDateSpliter & Format(dtpTo, dteFormat) & sDateSpliter & sSqlCondtnWRow & " " & " AND PTaxPerc = " & dtTaxPerc.Rows(iCount)("PTaxPerc") & " Group By PurcType", SQLCONN)
                         Else
-                            dtPurTax = GetDataTable("select sum(PurchaseRetAmt)- sum(TaxAmt) - sum(Surcharge) as TotPurAmt, sum(TaxAmt)  as TotPTaxamt, sum(DiscAmt) as TotDiscamt, sum(Surcharge) as TotSurchargeAmt,PurcType from qryVATPurchaseRetDtl WHERE PRAdjdt >= " & sDateSpliter & Format(dtpFrom, dteFormat) & sDateSpliter & " and PRAdjdt <= " & sDateSpliter & Format(dtpTo, dteFormat) & sDateSpliter & sSqlCondtnWRow & " AND  PTaxPerc = " & dt12.Rows(iCount)("PTaxPerc") & " Group By PurcType", SQLCONN)
+                            dtPurTax = GetDataTable("select sum(PurchaseRetAmt)- sum(TaxAmt) - sum(Surcharge) as TotPurAmt, sum(TaxAmt)  as TotPTaxamt, sum(DiscAmt) as TotDiscamt, sum(Surcharge) as TotSurchargeAmt,PurcType from qryVATPurchaseRetDtl WHERE PRAdjdt >= " & sDateSpliter & Format(dtpFrom, dteFormat) & sDateSpliter & " and PRAdjdt <= " & sDateSpliter & Format(dtpTo, dteFormat) & sDateSpliter & sSqlCondtnWRow & " AND  PTaxPerc = " & dtTaxPerc.Rows(iCount)("PTaxPerc") & " Group By PurcType", SQLCONN)
                         End If
 
                     End If
@@ -239,7 +239,7 @@ Partial Public Class Functions
                         If Not (IsDBNull(dtPurTax.Rows(iCount1)("TotPurAmt")) = True Or IsDBNull(dtPurTax.Rows(iCount1)("TotPTaxamt")) = True Or IsDBNull(dtPurTax.Rows(iCount1)("TotDiscAmt")) = True) Then
                             ' This variable accumulates tax, not the return amount. It ends up in
                             ' column 1 and is stored as TaxAmt.
-                            dblTotPurchaseRetAmt += dtPurTax.Rows(iCount1)("TotPTaxAmt")
+                            dblTotPurchaseRetTax += dtPurTax.Rows(iCount1)("TotPTaxAmt")
                             dblPurchaseAmt += dtPurTax.Rows(iCount1)("TotPurAmt")
                             dblDiscAmt += dtPurTax.Rows(iCount1)("TotDiscAmt")
                             dblTotSurchargeAmt += dtPurTax.Rows(iCount1)("TotSurchargeAmt")
@@ -261,13 +261,13 @@ Partial Public Class Functions
 
                     ' Example: tax 100, surcharge 20, CST tax 30 and URD tax 10 add 80 to the
                     ' running total.
-                    TotPrhsTax = TotPrhsTax + dblTotPurchaseRetAmt + dblTotSurchargeAmt - TotCSTTaxAmt - TotWOTaxAmt
+                    TotPrhsTax = TotPrhsTax + dblTotPurchaseRetTax + dblTotSurchargeAmt - TotCSTTaxAmt - TotWOTaxAmt
 
                     ' Column layout: 0 rate, 1 tax, 2 net amount, 3 discount, 4 surcharge, 5 CST
                     ' amount, 6 CST tax, 7 URD amount, 8 URD tax. The inserts into tblTotPurRet
                     ' depend on this order.
-                    aDataArrNotInv(iTempCount, 0) = dt12.Rows(iCount)("PTaxPerc")
-                    aDataArrNotInv(iTempCount, 1) = dblTotPurchaseRetAmt
+                    aDataArrNotInv(iTempCount, 0) = dtTaxPerc.Rows(iCount)("PTaxPerc")
+                    aDataArrNotInv(iTempCount, 1) = dblTotPurchaseRetTax
                     aDataArrNotInv(iTempCount, 2) = dblPurchaseAmt
                     aDataArrNotInv(iTempCount, 3) = dblDiscAmt
                     aDataArrNotInv(iTempCount, 4) = dblTotSurchargeAmt
@@ -278,7 +278,7 @@ Partial Public Class Functions
                     iTempCount += 1
                 Next iCount
             End If
-            dt12 = Nothing
+            dtTaxPerc = Nothing
 
             ' Cancelled purchases are rows of qryVATPurchaseDtl with STATUS = 'C'. They are
             ' skipped when iHideCancel is not 0, and aDataArr then stays unsized, which matches
@@ -298,13 +298,13 @@ Partial Public Class Functions
                         StrSqlStmt = "Select Distinct PrhsTaxPerc From qryVATPurchaseDtl WHERE " & strTransPur & " STATUS = 'C' AND BILLDATE >= " & sDateSpliter & Format(dtpFrom, dteFormat) & sDateSpliter & " AND BILLDATE <= " & sDateSpliter & Format(dtpTo, dteFormat) & sDateSpliter & sSqlCondtnWRow & " AND PrhsTaxPerc IS NOT NULL"
                     End If
                 End If
-                dt12 = GetDataTable(StrSqlStmt, SQLCONN)
-                ReDim aDataArr(dt12.Rows.Count, 8)
+                dtTaxPerc = GetDataTable(StrSqlStmt, SQLCONN)
+                ReDim aDataArr(dtTaxPerc.Rows.Count, 8)
                 ' iTempCount still holds the number of return rates at this point, so it must be
                 ' reset for aDataArr to fill from row 0.
                 iTempCount = 0
                 iRow = 0
-                For iCount = 0 To dt12.Rows.Count - 1
+                For iCount = 0 To dtTaxPerc.Rows.Count - 1
                     PrhsTaxR = 0
                     PrhsAmtR = 0
                     CDiscAmtR = 0
@@ -318,15 +318,15 @@ Partial Public Class Functions
                             ' For cancelled purchases the tax includes the free-quantity tax
                             ' (FQtyTaxAmt). The net amount subtracts only PrhsTaxAmt and
                             ' surcharge.
-                            dtPurTax = GetDataTable("select sum(PurchaseAmt) - sum(PrhsTaxAmt) - sum(Surcharge) as TotPurAmt, (sum(PrhsTaxAmt)+ sum(FQtyTaxAmt)) as TotPTaxamt, sum(DiscAmt) as TotDiscamt, sum(Surcharge) as TotSurchargeAmt,PurcType from qryVATPurchaseDtl WHERE " & sSqlCondtnPurRow & strTransPur & " Pdate >= " & sDateSpliter & Format(dtpFrom, dteFormat) & sDateSpliter & " and Pdate <= " & sDateSpliter & Format(dtpTo, dteFormat) & sDateSpliter & sSqlCondtnWRow & " AND STATUS = 'C' AND PrhsTaxPerc = " & dt12.Rows(iCount)("PrhsTaxPerc") & " Group By PurcType", SQLCONN)
+                            dtPurTax = GetDataTable("select sum(PurchaseAmt) - sum(PrhsTaxAmt) - sum(Surcharge) as TotPurAmt, (sum(PrhsTaxAmt)+ sum(FQtyTaxAmt)) as TotPTaxamt, sum(DiscAmt) as TotDiscamt, sum(Surcharge) as TotSurchargeAmt,PurcType from qryVATPurchaseDtl WHERE " & sSqlCondtnPurRow & strTransPur & " Pdate >= " & sDateSpliter & Format(dtpFrom, dteFormat) & sDateSpliter & " and Pdate <= " & sDateSpliter & Format(dtpTo, dteFormat) & sDateSpliter & sSqlCondtnWRow & " AND STATUS = 'C' AND PrhsTaxPerc = " & dtTaxPerc.Rows(iCount)("PrhsTaxPerc") & " Group By PurcType", SQLCONN)
                         Else
-                            dtPurTax = GetDataTable("select sum(PurchaseAmt) - sum(PrhsTaxAmt) - sum(Surcharge) as TotPurAmt, (sum(PrhsTaxAmt)+ sum(FQtyTaxAmt)) as TotPTaxamt, sum(DiscAmt) as TotDiscamt, sum(Surcharge) as TotSurchargeAmt,PurcType from qryVATPurchaseDtl WHERE " & sSqlCondtnPurRow & strTransPur & " BILLDATE >= " & sDateSpliter & Format(dtpFrom, dteFormat) & sDateSpliter & " and BILLDATE <= " & sDateSpliter & Format(dtpTo, dteFormat) & sDateSpliter & sSqlCondtnWRow & " AND STATUS = 'C' AND PrhsTaxPerc = " & dt12.Rows(iCount)("PrhsTaxPerc") & " Group By PurcType", SQLCONN)
+                            dtPurTax = GetDataTable("select sum(PurchaseAmt) - sum(PrhsTaxAmt) - sum(Surcharge) as TotPurAmt, (sum(PrhsTaxAmt)+ sum(FQtyTaxAmt)) as TotPTaxamt, sum(DiscAmt) as TotDiscamt, sum(Surcharge) as TotSurchargeAmt,PurcType from qryVATPurchaseDtl WHERE " & sSqlCondtnPurRow & strTransPur & " BILLDATE >= " & sDateSpliter & Format(dtpFrom, dteFormat) & sDateSpliter & " and BILLDATE <= " & sDateSpliter & Format(dtpTo, dteFormat) & sDateSpliter & sSqlCondtnWRow & " AND STATUS = 'C' AND PrhsTaxPerc = " & dtTaxPerc.Rows(iCount)("PrhsTaxPerc") & " Group By PurcType", SQLCONN)
                         End If
                     Else
                         If CoMMonVariable.iPurRepGenOn = 0 Then
-                            dtPurTax = GetDataTable("select sum(PurchaseAmt) - sum(PrhsTaxAmt) - sum(Surcharge) as TotPurAmt, (sum(PrhsTaxAmt)+ sum(FQtyTaxAmt)) as TotPTaxamt, sum(DiscAmt) as TotDiscamt, sum(Surcharge) as TotSurchargeAmt,PurcType from qryVATPurchaseDtl WHERE " & strTransPur & " Pdate >= " & sDateSpliter & Format(dtpFrom, dteFormat) & sDateSpliter & " and Pdate <= " & sDateSpliter & Format(dtpTo, dteFormat) & sDateSpliter & sSqlCondtnWRow & " AND STATUS = 'C'  AND PrhsTaxPerc = " & dt12.Rows(iCount)("PrhsTaxPerc") & " Group By PurcType", SQLCONN)
+                            dtPurTax = GetDataTable("select sum(PurchaseAmt) - sum(PrhsTaxAmt) - sum(Surcharge) as TotPurAmt, (sum(PrhsTaxAmt)+ sum(FQtyTaxAmt)) as TotPTaxamt, sum(DiscAmt) as TotDiscamt, sum(Surcharge) as TotSurchargeAmt,PurcType from qryVATPurchaseDtl WHERE " & strTransPur & " Pdate >= " & sDateSpliter & Format(dtpFrom, dteFormat) & sDateSpliter & " and Pdate <= " & sDateSpliter & Format(dtpTo, dteFormat) & sDateSpliter & sSqlCondtnWRow & " AND STATUS = 'C'  AND PrhsTaxPerc = " & dtTaxPerc.Rows(iCount)("PrhsTaxPerc") & " Group By PurcType", SQLCONN)
                         Else
-                            dtPurTax = GetDataTable("select sum(PurchaseAmt) - sum(PrhsTaxAmt) - sum(Surcharge) as TotPurAmt, (sum(PrhsTaxAmt)+ sum(FQtyTaxAmt)) as TotPTaxamt, sum(DiscAmt) as TotDiscamt, sum(Surcharge) as TotSurchargeAmt,PurcType from qryVATPurchaseDtl WHERE " & strTransPur & " BILLDATE >= " & sDateSpliter & Format(dtpFrom, dteFormat) & sDateSpliter & " and BILLDATE <= " & sDateSpliter & Format(dtpTo, dteFormat) & sDateSpliter & sSqlCondtnWRow & " AND STATUS = 'C' AND PrhsTaxPerc = " & dt12.Rows(iCount)("PrhsTaxPerc") & " Group By PurcType", SQLCONN)
+                            dtPurTax = GetDataTable("select sum(PurchaseAmt) - sum(PrhsTaxAmt) - sum(Surcharge) as TotPurAmt, (sum(PrhsTaxAmt)+ sum(FQtyTaxAmt)) as TotPTaxamt, sum(DiscAmt) as TotDiscamt, sum(Surcharge) as TotSurchargeAmt,PurcType from qryVATPurchaseDtl WHERE " & strTransPur & " BILLDATE >= " & sDateSpliter & Format(dtpFrom, dteFormat) & sDateSpliter & " and BILLDATE <= " & sDateSpliter & Format(dtpTo, dteFormat) & sDateSpliter & sSqlCondtnWRow & " AND STATUS = 'C' AND PrhsTaxPerc = " & dtTaxPerc.Rows(iCount)("PrhsTaxPerc") & " Group By PurcType", SQLCONN)
                         End If
                     End If
 
@@ -352,7 +352,7 @@ Partial Public Class Functions
                     ' total.
                     TotPrhsTax = TotPrhsTax + PrhsTaxR + STAmtR - TotCSTTaxAmtR - TotWOTaxAmtR
                     ' Uses the same 9-column layout as aDataArrNotInv.
-                    aDataArr(iTempCount, 0) = dt12.Rows(iCount)("PrhsTaxPerc")
+                    aDataArr(iTempCount, 0) = dtTaxPerc.Rows(iCount)("PrhsTaxPerc")
                     aDataArr(iTempCount, 1) = PrhsTaxR
                     aDataArr(iTempCount, 2) = PrhsAmtR
                     aDataArr(iTempCount, 3) = CDiscAmtR
