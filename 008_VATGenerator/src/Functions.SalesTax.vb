@@ -12,7 +12,7 @@ Partial Public Class Functions
         Dim TotalSurcharge As Double
         Dim dtbTranDetails As New DataTable
         Dim dtbTaxDetails As DataTable
-        Dim GrossFor14P As Double
+        Dim SlsAmtForTaxRate As Double
         Dim CITotalGrossAmt As Double
         Dim CINetAmount As Double
         Dim TOTCSTTaxAmt As Double
@@ -66,7 +66,7 @@ Partial Public Class Functions
                 ' Per-rate totals restart for each rate, while TotalGross and GrForTotalNet carry
                 ' across all rates.
                 TotalTax = 0
-                GrossFor14P = 0
+                SlsAmtForTaxRate = 0
                 GrForTaxRate = 0
                 NetForTaxRate = 0
                 TotalSurcharge = 0
@@ -105,7 +105,7 @@ Partial Public Class Functions
                     End If
 
                     TotalTax = TotalTax + dtbTranDetails.Rows(j).Item("TotSTaxAmt")
-                    GrossFor14P = GrossFor14P + dtbTranDetails.Rows(j).Item("TotSlsAmt")
+                    SlsAmtForTaxRate = SlsAmtForTaxRate + dtbTranDetails.Rows(j).Item("TotSlsAmt")
                     GrForTaxRate = GrForTaxRate + dtbTranDetails.Rows(j).Item("TotSDiscAmt")
                     NetForTaxRate = NetForTaxRate + dtbTranDetails.Rows(j).Item("TotIncTaxamt")
                     TotalSurcharge = TotalSurcharge + dtbTranDetails.Rows(j).Item("TotSurchargeAmt")
@@ -125,9 +125,9 @@ Partial Public Class Functions
                 ' The returned total is tax plus surcharge over all rates, not sales value, e.g.
                 ' rates with tax 50 and 145 and surcharge 5 and 14.5 give 214.5.
                 TotalGross = TotalGross + TotalTax + TotalSurcharge
-                GrForTotalNet = GrForTotalNet + GrossFor14P
+                GrForTotalNet = GrForTotalNet + SlsAmtForTaxRate
                 TaxRate(p, 1) = TotalTax
-                TaxRate(p, 2) = GrossFor14P
+                TaxRate(p, 2) = SlsAmtForTaxRate
                 TaxRate(p, 3) = GrForTaxRate
                 TaxRate(p, 4) = NetForTaxRate
                 TaxRate(p, 5) = TotalSurcharge
