@@ -44,11 +44,9 @@ Partial Public Class frmMain
     End Sub
     Private Sub picVat_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles picVat.Click
 
-        Dim strPath As String
         ' The folder is created if missing so that explorer has something to open.
         If Not System.IO.Directory.Exists(sDefPath) Then System.IO.Directory.CreateDirectory(sDefPath)
-        strPath = sDefPath
-        Process.Start("explorer.exe", """" & strPath & """")
+        Process.Start("explorer.exe", """" & sDefPath & """")
 
     End Sub
 
