@@ -85,7 +85,7 @@ Public Class FrmStartup
                           Optional ByVal sync_purpose As String = "")
         Dim WB As WebClient = Nothing
         Dim connection As classConnection = Nothing
-        Dim response As String = ""
+        Dim statusSql As String = ""
         Dim doc As XmlDocument
         Dim responseBytes As Byte()
         Try
@@ -102,18 +102,18 @@ Public Class FrmStartup
             doc = New XmlDocument()
             doc.LoadXml(System.Text.Encoding.Default.GetString(responseBytes))
             If doc.SelectSingleNode("/POST_POS_RES/STATUS").InnerText.ToUpper = "SUCCESS" Then
-                response = String.Format("update post_to_crm set PTC_STATUS = 'S' where PTC_ID={0} ", id)
+                statusSql = String.Format("update post_to_crm set PTC_STATUS = 'S' where PTC_ID={0} ", id)
                 If sync_purpose = "UserAddonMapping" Then
                     Dim result As String = CStr(connection.GetValueFromTbl("select PTC_META_DATA from POST_TO_CRM where PTC_ID= " & id, True))
                     connection.ExecuteQry("update RSM_CONFIG set USER_LIC_MAP_DTL = '" & Replace(result, "'", "''") & "'", True)
                 End If
             ElseIf doc.SelectSingleNode("/POST_POS_RES/STATUS").InnerText.ToUpper = "FAILURE" Then
-                response = String.Format("update post_to_crm set PTC_STATUS = 'F',PTC_REMARKS = '{0}' where PTC_ID={1}", Replace(doc.SelectSingleNode("/POST_POS_RES/ERROR_MESSAGE").InnerText, "'", "''"), id)
+                statusSql = String.Format("update post_to_crm set PTC_STATUS = 'F',PTC_REMARKS = '{0}' where PTC_ID={1}", Replace(doc.SelectSingleNode("/POST_POS_RES/ERROR_MESSAGE").InnerText, "'", "''"), id)
             End If
-            connection.ExecuteQry(response, True)
+            connection.ExecuteQry(statusSql, True)
         Catch ex As XmlException
-            response = String.Format("update post_to_crm set PTC_STATUS = 'F',PTC_REMARKS = '{0}' where PTC_ID={1}", Replace(ex.Message, "'", "''"), id)
-            connection.ExecuteQry(response, True)
+            statusSql = String.Format("update post_to_crm set PTC_STATUS = 'F',PTC_REMARKS = '{0}' where PTC_ID={1}", Replace(ex.Message, "'", "''"), id)
+            connection.ExecuteQry(statusSql, True)
             WriteErrorLog(ex.Message, True, Me.Name, Reflection.MethodBase.GetCurrentMethod().Name)
         Catch ex As WebException
             Dim res As String = ""
@@ -122,12 +122,12 @@ Public Class FrmStartup
             Else
                 res = ex.Message
             End If
-            response = String.Format("update post_to_crm set PTC_STATUS = 'F',PTC_REMARKS = '{0}' where PTC_ID={1}", Replace(res, "'", "''"), id)
-            connection.ExecuteQry(response, True)
+            statusSql = String.Format("update post_to_crm set PTC_STATUS = 'F',PTC_REMARKS = '{0}' where PTC_ID={1}", Replace(res, "'", "''"), id)
+            connection.ExecuteQry(statusSql, True)
             WriteErrorLog(ex.Message, True, Me.Name, Reflection.MethodBase.GetCurrentMethod().Name)
         Catch ex As Exception
-            response = String.Format("update post_to_crm set PTC_STATUS = 'F',PTC_REMARKS = '{0}' where PTC_ID={1}", Replace(ex.Message, "'", "''"), id)
-            connection.ExecuteQry(response, True)
+            statusSql = String.Format("update post_to_crm set PTC_STATUS = 'F',PTC_REMARKS = '{0}' where PTC_ID={1}", Replace(ex.Message, "'", "''"), id)
+            connection.ExecuteQry(statusSql, True)
             WriteErrorLog(ex.Message, True, Me.Name, Reflection.MethodBase.GetCurrentMethod().Name)
         Finally
             WB = Nothing
@@ -453,10 +453,10 @@ Public Class FrmStartup
                         Optional ByVal sync_purpose As String = "")
 
         Dim connection As classConnection = Nothing
-        Dim response As String = ""
+        Dim statusSql As String = ""
         Dim doc As New XmlDocument()
         Dim responseBytes As Byte()
-        response = ""
+        statusSql = ""
         Dim WB As New WebClient()
         Try
             connection = New classConnection(getLocalData("DBName", "LOCAL"))
@@ -470,12 +470,12 @@ Public Class FrmStartup
 
 
             If doc.SelectSingleNode("/POST_POS_RES/STATUS").InnerText.ToUpper = "SUCCESS" Then
-                response = String.Format("update post_to_crm set PTC_STATUS = 'S' where PTC_ID={0} ", id)
+                statusSql = String.Format("update post_to_crm set PTC_STATUS = 'S' where PTC_ID={0} ", id)
 
             ElseIf doc.SelectSingleNode("/POST_POS_RES/STATUS").InnerText.ToUpper = "FAILURE" Then
-                response = String.Format("update post_to_crm set PTC_STATUS = 'F',PTC_REMARKS = '{0}' where PTC_ID={1}", Replace(doc.SelectSingleNode("/POST_POS_RES/ERROR_MESSAGE").InnerText, "'", "''"), id)
+                statusSql = String.Format("update post_to_crm set PTC_STATUS = 'F',PTC_REMARKS = '{0}' where PTC_ID={1}", Replace(doc.SelectSingleNode("/POST_POS_RES/ERROR_MESSAGE").InnerText, "'", "''"), id)
             End If
-            connection.ExecuteQry(response, True)
+            connection.ExecuteQry(statusSql, True)
             If sync_purpose = "UserAddonMapping" Then
                 Dim mapped_users As String = doc.SelectSingleNode("/POST_POS_RES/VALID_USERS")?.InnerText & ""
                 Dim mapped_users_list As String = toSqlInList(mapped_users)
@@ -491,8 +491,8 @@ Public Class FrmStartup
             End If
 
         Catch ex As Exception
-            response = String.Format("update post_to_crm set PTC_STATUS = 'F',PTC_REMARKS = '{0}' where PTC_ID={1}", Replace(ex.Message, "'", "''"), id)
-            connection.ExecuteQry(response, True)
+            statusSql = String.Format("update post_to_crm set PTC_STATUS = 'F',PTC_REMARKS = '{0}' where PTC_ID={1}", Replace(ex.Message, "'", "''"), id)
+            connection.ExecuteQry(statusSql, True)
             If ex.Message.Contains("Unable to connect to the remote server") Then
                 WriteErrorLog(ex.Message, False, Me.Name, Reflection.MethodBase.GetCurrentMethod().Name)
             Else
